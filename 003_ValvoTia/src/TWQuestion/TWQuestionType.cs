@@ -1,0 +1,10 @@
+namespace ValvoTia.TWQuestion
+{
+    public enum TWQuestionType
+    {
+        MultipleChoice,
+        ShortAnswer,
+        NumericResponse,
+        HotSpot
+    }
+}

@@ -1,0 +1,32 @@
+using System.Collections.Generic;
+using NorlaLio.Models;
+using BelviTroApi.Analytics.Models;
+
+namespace NorlaLio {
+    class TPWAnalyticsModel : AnalyticsModel
+    {
+        public SoftwareAnalytics software;
+        public List<SessionAnaltyics> sessions = new List<SessionAnaltyics>();
+        public List<BriviVo> slides = new List<BriviVo>();
+
+        public override List<AnalyticData> BuildData {
+            get {
+                List<AnalyticData> analyticDataList = new List<AnalyticData>();
+
+                analyticDataList.Add(new AnalyticData(SoftwareAnalytics.TABLE_NAME, software));
+
+                if (logins.Count > 0) {
+                    analyticDataList.Add(new AnalyticData("user_sign_in", logins));
+                }
+                if (sessions.Count > 0) {
+                    analyticDataList.Add(new AnalyticData(SessionAnaltyics.TABLE_NAME, sessions));
+                }
+                if (slides.Count > 0) {
+                    analyticDataList.Add(new AnalyticData(BriviVo.TABLE_NAME, slides));
+                }
+
+                return analyticDataList;
+            }
+        }
+    }
+}

@@ -1,0 +1,5 @@
+internal class AuthenticateRequest
+{
+    public string username;
+    public string password;
+}

@@ -1,0 +1,4 @@
+internal class AuthenticateResponse
+{
+    public string token;
+}

@@ -1,0 +1,10 @@
+internal class BundleAckEvent : LorvoniaCommEvent
+{
+    public string id;
+    public int numberOfMessages;
+
+    public override MessageType GeneralType
+    {
+        get { return MessageType.General; }
+    }
+}
