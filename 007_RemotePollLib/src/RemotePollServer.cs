@@ -741,8 +741,8 @@ namespace RemotePollLib
             // Check anything that came in with our last buffer
             if (startingIndex >= terminatingIndex)
             {
-                byte[] saving = new byte[data.Length - startingIndex];
-                Array.Copy(data, startingIndex, saving, 0, data.Length - startingIndex);
+                byte[] saving = new byte[bytesRead - startingIndex];
+                Array.Copy(data, startingIndex, saving, 0, bytesRead - startingIndex);
                 buffer.Enqueue(saving);
                 bufferSize += saving.Length;
             }
@@ -806,8 +806,9 @@ namespace RemotePollLib
                     writeStream(client.GetStream(), TCPWrapperMessage.CreateAckMessage(message.packetId));
                     break;
 
-                // Respond to ping without invoking anything
+                // Respond to ping (and status) without invoking anything
                 case ControlMessage.KEEP_ALIVE:
+                case ControlMessage.STATUS:
                     writeStream(client.GetStream(), TCPWrapperMessage.CreateAckMessage(message.packetId));
                     break;
 
