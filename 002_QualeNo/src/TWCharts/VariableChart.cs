@@ -167,11 +167,11 @@ namespace QualeNo.TWCharts
         {
             if (format == ValvoTia.TWDataValueFormat.Value)
             {
-                return TTChartEngine.ChartValueFormat.Value;
+                return TTChartEngine.ChartValueFormat.COUNT;
             }
             else
             {
-                return TTChartEngine.ChartValueFormat.Percentage;
+                return TTChartEngine.ChartValueFormat.PERCENT_0;
             }
         }
 

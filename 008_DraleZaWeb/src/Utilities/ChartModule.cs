@@ -98,7 +98,7 @@ namespace DraleZaWeb.Utilities
                     chartGenerator.UseBullets = true;
                 }
                 chartGenerator.ThreeDimensional = true;
-                chartGenerator.ValueFormat = chartValueFormat == ValvoTia.ChartValueFormat.Count ? TTChartEngine.ChartValueFormat.Count : TTChartEngine.ChartValueFormat.Percentage;
+                chartGenerator.ValueFormat = chartValueFormat == ValvoTia.ChartValueFormat.Count ? TTChartEngine.ChartValueFormat.COUNT : TTChartEngine.ChartValueFormat.PERCENT_0;
                 if (results.hasCorrect || correctMode)
                 {
                     List<Color> colors = new List<Color>();
@@ -158,7 +158,7 @@ namespace DraleZaWeb.Utilities
             try
             {
                 chartGenerator.ForeColor = System.Drawing.Color.Black;
-                chartGenerator.ValueFormat = UserSettings.ChartValueFormatAW == ValvoTia.ChartValueFormat.Count ? TTChartEngine.ChartValueFormat.Count : TTChartEngine.ChartValueFormat.Percentage;
+                chartGenerator.ValueFormat = UserSettings.ChartValueFormatAW == ValvoTia.ChartValueFormat.Count ? TTChartEngine.ChartValueFormat.COUNT : TTChartEngine.ChartValueFormat.PERCENT_0;
 
                 chartGenerator.Colors = PelvoZo.UserSettings.DefaultWordcloudColors;
             }

@@ -90,6 +90,8 @@ namespace TTChartEngine.ChartEngines
             this._maxResult = 0.0;
             this._barCount = 0;
             this._sectionTotals.Clear();
+            this._sectionLabels.Clear();
+            this._dataLabelWidth = 0;
 
             baseFont            = chartData.baseFont;
             _displayFont        = chartData.baseFont;
@@ -124,8 +126,9 @@ namespace TTChartEngine.ChartEngines
 
             this._graphic = Graphics.FromImage(this._image);
 
-            dpiScale.Width = _image.HorizontalResolution / 96.0f;
-            dpiScale.Height = _image.VerticalResolution / 96.0f;
+            // A new bitmap may report no resolution (Mono): take the default 96 dpi then
+            dpiScale.Width = (_image.HorizontalResolution > 0 ? _image.HorizontalResolution : 96.0f) / 96.0f;
+            dpiScale.Height = (_image.VerticalResolution > 0 ? _image.VerticalResolution : 96.0f) / 96.0f;
 
             DpiAdjustments();
             this.DetermineDataLimits();
@@ -562,6 +565,10 @@ namespace TTChartEngine.ChartEngines
                 {
                     this._graphic.FillEllipse(new SolidBrush(color), new Rectangle(x, (int)(y + offset), (int)(width + blur), Math.Abs((int)offset)));
                 }
+            }
+            else
+            {
+                this.DrawBar(x, y, width, height, color);
             }
         }
 
