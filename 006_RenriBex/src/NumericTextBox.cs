@@ -36,7 +36,7 @@ namespace RenriBex
         [System.ComponentModel.DefaultValue(10000)]
         [System.ComponentModel.Category("Appearance")]
         [System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Visible)]
-        public virtual double MaxValue { get; set; }
+        public virtual double MaxValue { get; set; } = 10000;
 
         // instance variables
         public bool IsAltered
