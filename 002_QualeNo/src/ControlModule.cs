@@ -231,7 +231,7 @@ namespace QualeNo
                 {
                     if (ex_com.HResult == unchecked((int)0x80048010))
                     {
-                        LogModule.LogOnReoccurrance(logger, LogModule.ReoccuranceWatch.SelectionMove, 10, ex_com, "Exception in SelectionMoveTimer_Elapsed");
+                        LogModule.LogOnReoccurrance(logger, LogModule.ReoccuranceWatch.SelectionMoveTimer_ObjectNotFound, 10, ex_com, "Exception in SelectionMoveTimer_Elapsed");
                         LastSelection = null;
                     }
                     else if (ex_com.HResult != unchecked((int)0x8001010A))

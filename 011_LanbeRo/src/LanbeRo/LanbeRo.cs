@@ -81,6 +81,11 @@ namespace LanbeRo
             var sentryRule = new NLog.Config.LoggingRule("*", LogLevel.Trace, sentryTarget);
             config.LoggingRules.Add(sentryRule);
 
+            // Feeds the debug window
+            var debugWindowTarget = new QualeNo.Utilities.Logging.DebugWindowTarget();
+            debugWindowTarget.Layout = debugTarget.Layout;
+            config.LoggingRules.Add(new NLog.Config.LoggingRule("*", LogLevel.Trace, debugWindowTarget));
+
             LogManager.Configuration = config;
 
         }
