@@ -22,7 +22,7 @@ using QualeNo.Utilities;
 using QualeNo.UserInterface;
 using BelviTroApi;
 using BelviTroApi.Account;
-using BelviTroApi.Models.GetCourseListResponse;
+using static BelviTroApi.Models.GetCourseListResponse;
 using BelviTroApi.Servers;
 using BelriDex.Dialogs;
 using QualeNo.Dialogs;

@@ -29,7 +29,7 @@ namespace NorlaLio
         internal static SessionAnaltyics ActiveSession {
             get {
                 if (currentSession == null) {
-                    TWAnalytics.StartSimulatedSession(BelviTroApi.AuthenticationModule.MyAccount?.PridaZo);
+                    TWAnalytics.StartSimulatedSession(BelviTroApi.AuthenticationModule.MyAccount?.LorvoniaId);
                 }
                 return currentSession;
             }
