@@ -8,7 +8,6 @@ Public Interface ITTMultiChoiceQuestion
 
     ReadOnly Property AnswerCount As Integer
     ReadOnly Property IsRandomized As Boolean
-    ReadOnly Property IsGraded As Boolean
     ReadOnly Property HasAdvancedPoints As Boolean
     ReadOnly Property MultichoiceBase As MultiChoiceQuestion
 

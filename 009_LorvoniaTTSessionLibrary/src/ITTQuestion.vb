@@ -22,6 +22,8 @@ Public Interface ITTQuestion
     Property IsPictureQuestion As Boolean
     ReadOnly Property ScoringInfo As TTScoringInfo
     ReadOnly Property IsVersion As Boolean
+    ReadOnly Property IsGraded As Boolean
+    ReadOnly Property Base As TTQuestion
     ReadOnly Property ResponseCount As Integer
 
     ReadOnly Property ResponseHistoryEntries(ByVal sDeviceID As String) As IEnumerable(Of ResponseEntry)

@@ -724,6 +724,41 @@ Public Class MultiChoiceQuestion
 
 
     ''' <summary>
+    ''' Scores a one-key response like InternalScore does a longer one: the picked answer gives its
+    ''' points and value type (all-or-nothing takes the flat value of that type). A key beyond the
+    ''' answer list, or no key, scores nothing.
+    ''' </summary>
+    Private Function ScoreSingle(response As TTResponse) As Double
+        Dim tmpState As TTValueType = TTValueType.NoValue
+        Dim points As Double = 0.0
+        If Not String.IsNullOrEmpty(response.Response) Then
+            Dim iAnswer As Integer = Asc(response.Response.Chars(0)) - 48
+            If BulletStyle <> TTBulletStyle.NUMERIC_ZERO Then
+                iAnswer -= 1
+                If iAnswer = -1 Then iAnswer = 9
+            End If
+            If iAnswer >= 0 AndAlso iAnswer < _answers.Count Then
+                points = _answers(iAnswer).Points
+                tmpState = _answers(iAnswer).ValueType
+            End If
+        End If
+
+        If AllOrNothingScoring Then
+            Select Case tmpState
+                Case TTValueType.Correct
+                    points = ScoringInfo.Correct
+                Case TTValueType.Incorrect
+                    points = ScoringInfo.Incorrect
+                Case Else
+                    points = 0.0
+            End Select
+        End If
+        response._points = points
+        response.State = tmpState
+        Return points
+    End Function
+
+    ''' <summary>
     ''' -2 marks the cached value as stale. With NUMERIC_ZERO the index is returned plus one, so
     ''' an index of 3 gives 4.
     ''' </summary>

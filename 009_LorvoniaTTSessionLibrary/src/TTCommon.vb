@@ -34,12 +34,18 @@ End Enum
 Public Enum TTQuestionType
     Unknown = 0
     SingleResponse = 1
+    ' The kinds a template names (TTQuestionListTemplate.TTExternalQuestionType) that are asked
+    ' as single-response multiple choice
+    MultipleChoice = SingleResponse
+    TrueFalse = SingleResponse
+    YesNo = SingleResponse
     MultiResponse = 2
     M2M = 3
     ShortAnswer = 4
     Essay = 5
     Matching = 6
     Numeric = 7
+    NumericResponse = Numeric
     PriorityRanking = 9
     HotSpot = 20
     M2MLegacy = 1000

@@ -337,7 +337,7 @@ Public Class TTParticipant
     ''' </summary>
     Public Function GetGroups() As List(Of String)
         Dim groups As New List(Of String)
-        For Each header In Parent._headers
+        For Each header As TTParticipantHeader In Parent._headers
             If header.Group Then
                 If _headers.ContainsKey(header.Name) Then
                     groups.Add(_headers(header.Name))
@@ -1190,12 +1190,12 @@ Public Class TTParticipant
 #Region "Headers"
     Public Property Header(ByVal index As Integer) As String
         Get
-            Return Header(Parent(index).Name)
+            Return Header(Parent.Headers(index).Name)
 
         End Get
         Set(ByVal value As String)
 
-            Dim oHeader As TTParticipantHeader = Parent(index)
+            Dim oHeader As TTParticipantHeader = Parent.Headers(index)
             ' Unknown header indexes are ignored on set.
             If oHeader Is Nothing Then
                 Return

@@ -40,7 +40,7 @@ Public Class TTParticipantList
             Return _headers
         End Get
     End Property
-    Default Public ReadOnly Property Headers(index As Integer) As TTParticipantHeader
+    Public ReadOnly Property Headers(index As Integer) As TTParticipantHeader
         Get
             ' Out-of-range indexes give Nothing instead of throwing.
             If index >= 0 AndAlso index < _headers.Count Then

@@ -599,7 +599,7 @@ Public MustInherit Class TTQuestion
         End Set
     End Property
 
-    Friend ReadOnly Property Base As TTQuestion
+    Friend ReadOnly Property Base As TTQuestion Implements ITTQuestion.Base
         Get
             Return Me
         End Get
@@ -1248,7 +1248,7 @@ Public MustInherit Class TTQuestion
         End If
     End Function
 
-    Public Overridable ReadOnly Property IsGraded As Boolean
+    Public Overridable ReadOnly Property IsGraded As Boolean Implements ITTQuestion.IsGraded
         Get
             Return False
         End Get

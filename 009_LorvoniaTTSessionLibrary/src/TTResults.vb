@@ -270,7 +270,7 @@ Public Class TTResults
         CopyTo(oRetval)
 
         ' Works on copies so sorting does not reorder this instance. SecondaryName is not copied.
-        For Each result In _results
+        For Each result As TTResult In _results
             oResultList.Add(New TTResult(result.Name, Nothing, 0))
             oResultList(oResultList.Count - 1).Count = result.Count
             oResultList(oResultList.Count - 1).ValueType = result.ValueType
@@ -306,7 +306,7 @@ Public Class TTResults
 
         oRetval._results.Clear()
 
-        For Each result In oResultList
+        For Each result As TTResult In oResultList
             oRetval.AddResult(result.Name, result)
         Next
 

@@ -815,19 +815,19 @@ Partial Public Class TTSession
         End If
     End Sub
 
-    Private ReadOnly Property Participant(index As Integer) As TTParticipant
+    Private ReadOnly Property Participant(index As Integer) As TTParticipant Implements ITTQuestionList.Participant
         Get
             Return ParticipantList.Participants(index)
         End Get
     End Property
 
-    Private ReadOnly Property Participant(deviceID As String) As TTParticipant
+    Private ReadOnly Property Participant(deviceID As String) As TTParticipant Implements ITTQuestionList.Participant
         Get
             Return ParticipantList.Participants(deviceID)
         End Get
     End Property
 
-    Public ReadOnly Property Participants() As IEnumerable(Of TTParticipant)
+    Public ReadOnly Property Participants() As IEnumerable(Of TTParticipant) Implements ITTQuestionList.Participants
         Get
             Return ParticipantList.Participants
         End Get
@@ -2732,13 +2732,13 @@ Partial Public Class TTSession
         Return _questionsLookup.ContainsKey(oQuestion.Key)
     End Function
 
-    Private ReadOnly Property QLQuestionIndex(index As Integer) As ITTQuestion Implements ITTQuestionList.Item
+    Private ReadOnly Property QLQuestionIndex(index As Integer) As ITTQuestion Implements ITTQuestionList.Question
         Get
             Return Me.Question(index)
         End Get
     End Property
 
-    Private ReadOnly Property QLQuestionKey(key As String) As ITTQuestion Implements ITTQuestionList.Item
+    Private ReadOnly Property QLQuestionKey(key As String) As ITTQuestion Implements ITTQuestionList.Question
         Get
             Return Me.Question(key)
         End Get

@@ -30,7 +30,7 @@ Public Class TTTeam
         End Get
     End Property
 
-    Default Public ReadOnly Property Participants(index As Integer) As TTParticipant
+    Public ReadOnly Property Participants(index As Integer) As TTParticipant
         Get
             ' Only the upper bound is checked; a negative index throws from the list.
             If index < oParticipants.Count Then

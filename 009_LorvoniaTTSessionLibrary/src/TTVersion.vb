@@ -100,7 +100,7 @@ Public Class TTVersion
         Get
             ' Sums MaxPoints over this version's questions, so an empty version gives 0.
             Dim result As Double = 0
-            For Each question In _questions
+            For Each question As TTVersionedQuestion In _questions
                 result += question.MaxPoints
             Next
             Return result
@@ -265,6 +265,21 @@ Public Class TTVersion
     Public ReadOnly Property Questions As IEnumerable(Of TTVersionedQuestion)
         Get
             Return _questions
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The version's question at a position, or with a key; Nothing when there is none.
+    ''' </summary>
+    Default Public ReadOnly Property Item(ByVal index As Integer) As TTVersionedQuestion
+        Get
+            Return Questions(index)
+        End Get
+    End Property
+
+    Default Public ReadOnly Property Item(ByVal key As String) As TTVersionedQuestion
+        Get
+            Return Question(key)
         End Get
     End Property
 
