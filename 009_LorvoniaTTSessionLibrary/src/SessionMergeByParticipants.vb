@@ -87,13 +87,13 @@ Public Class SessionMergeByParticipants
                         ' stays. A device is taken from this session only when none is assigned
                         ' yet.
                         If String.IsNullOrEmpty(newParticipant.AssignedDeviceID) Then
-                            If _merged.Participants(participant.AssignedDeviceID) Is Nothing OrElse _merged.Participants(participant.AssignedDeviceID) Is newParticipant Then
+                            If _merged.ParticipantList.Participants(participant.AssignedDeviceID) Is Nothing OrElse _merged.ParticipantList.Participants(participant.AssignedDeviceID) Is newParticipant Then
                                 newParticipant.AssignDeviceID(participant.AssignedDeviceID)
                             Else
                                 newParticipant.AssignDeviceID(FindFreeDeviceID(_merged, participant.AssignedDeviceID))
                             End If
                         Else
-                            If Not _merged.Participants(newParticipant.AssignedDeviceID) Is Nothing AndAlso _merged.Participants(newParticipant.AssignedDeviceID) IsNot newParticipant Then ''duplicate participant
+                            If Not _merged.ParticipantList.Participants(newParticipant.AssignedDeviceID) Is Nothing AndAlso _merged.ParticipantList.Participants(newParticipant.AssignedDeviceID) IsNot newParticipant Then ''duplicate participant
                                 newParticipant.AssignDeviceID(Nothing) ''this participant has a deviceID, another participant has the same participantID
                             End If
                         End If

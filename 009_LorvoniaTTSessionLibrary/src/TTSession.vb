@@ -213,8 +213,8 @@ Partial Public Class TTSession
         MergeResponses(originalParticipantDevice, newParticipantDevice)
         MergeAttendancePolls(originalParticipantDevice, newParticipantDevice)
         RemoveResponder(newParticipantDevice)
-        If Me.Participants(newParticipantDevice) IsNot Nothing Then
-            Me.Participants(newParticipantDevice).Remove()
+        If Me.Participant(newParticipantDevice) IsNot Nothing Then
+            Me.Participant(newParticipantDevice).Remove()
         End If
         MergeMessages(originalParticipantDevice, newParticipantDevice)
         MergeParticipantEvents(originalParticipantDevice, newParticipantDevice)
@@ -251,8 +251,8 @@ Partial Public Class TTSession
                 ' Claim any attendance poll data.
                 MergeAttendancePolls(claimParticipant.AssignedDeviceID, deviceID)
                 RemoveResponder(deviceID)
-                If Me.Participants(deviceID) IsNot Nothing Then
-                    Me.Participants(deviceID).Remove()
+                If Me.Participant(deviceID) IsNot Nothing Then
+                    Me.Participant(deviceID).Remove()
                 End If
                 RaiseEvent MergeProgress()
             Next
@@ -353,7 +353,7 @@ Partial Public Class TTSession
             If participant IsNot Nothing AndAlso participant.Responder IsNot Nothing Then
                 For Each deviceID As String In participant.Devices
                     If String.Equals(deviceID, participant.AssignedDeviceID) Then Continue For
-                    matchingParticipant = Me.Participants(deviceID)
+                    matchingParticipant = Me.Participant(deviceID)
                     If matchingParticipant IsNot Nothing AndAlso String.IsNullOrEmpty(matchingParticipant.ID) Then
                         If potentialMatches Is Nothing Then
                             potentialMatches = New List(Of TTParticipant)
@@ -398,7 +398,7 @@ Partial Public Class TTSession
                 If objQuestion.ResponseHistory(originalParticipantDevice) IsNot Nothing Then objQuestion._responseHistory.Remove(originalParticipantDevice)
                 If newResponse IsNot Nothing Then
                     newResponse.Responder._responses.Remove(objQuestion.Key)
-                    Dim originalParticipant As TTParticipant = Participants(originalParticipantDevice)
+                    Dim originalParticipant As TTParticipant = Me.Participant(originalParticipantDevice)
                     newResponse.Responder = originalParticipant.Responder
                     newResponse.Responder._responses.Add(objQuestion.Key, newResponse)
                     objQuestion._responses.Remove(newParticipantDevice)
@@ -466,7 +466,7 @@ Partial Public Class TTSession
         If Me.TTParticipantEvents.Count > 0 Then
             For Each objEvent As TTParticipantEvent In Me.TTParticipantEvents
                 If objEvent.DeviceID = newParticipantDevice Then
-                    Dim participant As TTParticipant = Me.Participants(originalParticipantDevice)
+                    Dim participant As TTParticipant = Me.Participant(originalParticipantDevice)
                     objEvent.DeviceID = participant.AssignedDeviceID
                     objEvent.FirstName = participant.FirstName
                     objEvent.LastName = participant.LastName
@@ -3048,10 +3048,10 @@ Partial Public Class TTSession
     Public Function RemoveResponder(ByVal removeId As String) As Boolean
         Dim deviceId As String = PublicMethods.LTrimZeros(removeId)
         If _responders.ContainsKey(deviceId) Then
-            Dim participant As TTParticipant = Participants(deviceId)
+            Dim participant As TTParticipant = Me.Participant(deviceId)
             If Not participant Is Nothing Then
                 ' this should return everything back to "unused device" state
-                Participants(deviceId).ClearResponses()
+                Me.Participant(deviceId).ClearResponses()
                 participant._responder = Nothing
                 participant.UnassignDeviceID()
             End If

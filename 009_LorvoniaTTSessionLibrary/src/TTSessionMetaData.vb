@@ -326,7 +326,7 @@ Public Class TTSessionMetaData
   Private _instructorSeatCount As Integer = 0
   Public WriteOnly Property InstructorSeatCount As Integer
     Set(value As Integer)
-      _instructorSeatCount = 0
+      _instructorSeatCount = value
     End Set
   End Property
 
@@ -392,7 +392,8 @@ Public Class TTSessionMetaData
       Dim ls = instructorSeatList.FirstOrDefault(Function(x) x.GradeEntry Is oGradeEntry)
       instructorSeatList.Remove(ls)
 
-      If instructorSeatList.Count > _instructorSeatCount Then instructorSeatList(_instructorSeatCount - 1).GradeEntry.UseInstructorLicense() = True
+      ' The removal moved the first waiting entry into the last seat.
+      If instructorSeatList.Count >= _instructorSeatCount Then instructorSeatList(_instructorSeatCount - 1).GradeEntry.UseInstructorLicense() = True
     End If
   End Sub
 

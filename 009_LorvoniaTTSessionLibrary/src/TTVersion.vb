@@ -181,7 +181,7 @@ Public Class TTVersion
     ''' </summary>
     Private ReadOnly Property Participant(ByVal deviceID As String) As TTParticipant Implements ITTQuestionList.Participant
         Get
-            Dim oParticipant As TTParticipant = _Session.Participants(deviceID)
+            Dim oParticipant As TTParticipant = _Session.ParticipantList.Participants(deviceID)
             If (Not IsNothing(oParticipant)) AndAlso (Not IsNothing(oParticipant._responder)) Then
                 If oParticipant._responder.Version Is Me Then
                     Return oParticipant
