@@ -329,6 +329,7 @@ Public Module LorvoniaAccount
         newAcInfo.encryptionKey = UCase(_originalKey)
         newAcInfo.initializationVector = UCase(_originalIV)
         newAcInfo.licenses = _licenses
+        newAcInfo.lmsInfo = _lmsInfo
         newAcInfo.marketType = _marketType
         newAcInfo.role = _role
         newAcInfo.organizationId = _organizationId

@@ -46,8 +46,9 @@ Module UserStore
     Friend Function GetOfflinePassword() As String
         Dim info As String
         info = Nothing
-        If _lookup.ContainsKey(LorvoniaAccount.Email) Then
-            info = GenerateLorvoniaEncryption(LorvoniaAccount.OriginalKey, LorvoniaAccount.OriginalIV).Decrypt(_lookup(LorvoniaAccount.Email).offlinePassword)
+        Dim accountName As String = LCase(LorvoniaAccount.Email)
+        If _lookup.ContainsKey(accountName) Then
+            info = GenerateLorvoniaEncryption(LorvoniaAccount.OriginalKey, LorvoniaAccount.OriginalIV).Decrypt(_lookup(accountName).offlinePassword)
         End If
         Return info
     End Function
@@ -74,8 +75,8 @@ Module UserStore
         If _filename IsNot Nothing Then
             Dim data As String = Json.JsonConvert.SerializeObject((_accounts).ToArray(), Json.Formatting.None, _jsonSettings)
             'Create the directory if it doesn't exist
-            If Not Directory.Exists(_filename.Substring(0, _filename.LastIndexOf("\"))) Then
-                Directory.CreateDirectory(_filename.Substring(0, _filename.LastIndexOf("\")))
+            If Not Directory.Exists(Path.GetDirectoryName(_filename)) Then
+                Directory.CreateDirectory(Path.GetDirectoryName(_filename))
             End If
             IO.File.WriteAllText(_filename, data)
         End If

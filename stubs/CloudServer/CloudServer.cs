@@ -27,7 +27,15 @@ namespace CloudServer
             public string lastName;
             public string organization;
             public string marketType;
+            public string role = "INSTRUCTOR";
+            public bool hasSSO;
             public string settings;
+            public JArray lmses = new JArray();
+            public Dictionary<string, JObject> lmsParticipants = new Dictionary<string, JObject>();
+            public List<JObject> participantLists = new List<JObject>();
+            public Dictionary<string, JObject> keySets = new Dictionary<string, JObject>();
+            public string originalKeySet;
+            public string defaultKeySet;
             public List<JObject> courses = new List<JObject>();
             public Dictionary<string, JObject> resultsSessions = new Dictionary<string, JObject>();
         }
@@ -65,8 +73,17 @@ namespace CloudServer
         public Account AddAccount(string email, string password, string firstName, string lastName, string organization, string marketType)
         {
             var account = new Account { email = email, password = password, firstName = firstName, lastName = lastName, organization = organization, marketType = marketType };
+            account.originalKeySet = AddKeySet(account);
+            account.defaultKeySet = AddKeySet(account);
             lock (sync) accounts.Add(account);
             return account;
+        }
+
+        public string AddKeySet(Account account)
+        {
+            var keySet = new JObject { ["id"] = Guid.NewGuid(), ["key"] = Guid.NewGuid(), ["vector"] = Guid.NewGuid() };
+            lock (sync) account.keySets[(string)keySet["id"]] = keySet;
+            return (string)keySet["id"];
         }
 
         public void AddResultQuestion(string resultsSessionId, JObject question)
@@ -207,12 +224,32 @@ namespace CloudServer
                     return Response.Json(new JObject
                     {
                         ["id"] = account.id, ["email"] = account.email, ["firstName"] = account.firstName, ["lastName"] = account.lastName,
-                        ["marketType"] = account.marketType, ["organization"] = new JObject { ["id"] = "org-1", ["name"] = account.organization },
+                        ["marketType"] = account.marketType, ["role"] = account.role, ["lmses"] = new JArray(),
+                        ["organization"] = new JObject { ["id"] = "org-1", ["name"] = account.organization, ["hasSSO"] = account.hasSSO },
                         ["licenses"] = new JArray()
                     }.ToString());
+                case "GET /account/organizations/org-1/lmses":
+                    return Response.Json(new JObject { ["lmses"] = account.lmses }.ToString());
+                case "GET /account/users/secret/":
+                    return Response.Json(account.keySets[request.Query.ContainsKey("requireOriginal") ? account.originalKeySet : account.defaultKeySet].ToString());
+                case "POST /account/participantListApi/list":
+                    return Response.Json(new JObject { ["participantLists"] = new JArray(account.participantLists.Select(l => new JObject { ["id"] = l["id"], ["name"] = l["name"] })) }.ToString());
+                case "POST /account/participantApi/list":
+                    JObject list = account.participantLists.FirstOrDefault(l => (string)l["id"] == (string)JObject.Parse(body)["participantListId"]);
+                    if (list == null) return Response.Error(404, "no such participant list");
+                    return Response.Json(request.Header("Api-Version") == "02" ? list.ToString() : new JObject { ["participants"] = list["participants"] }.ToString());
+                case "POST /account/userApi/getLms":
+                    var wanted = JObject.Parse(body)["ids"].Select(id => (string)id);
+                    return Response.Json(new JObject { ["participants"] = new JArray(wanted.Where(account.lmsParticipants.ContainsKey).Select(id => account.lmsParticipants[id])) }.ToString());
                 case "POST /account/authenticateApi/request":
                     string callback = (string)JObject.Parse(body)["callback"];
                     return Response.Json(new JObject { ["callback"] = BaseUrl + "/account/authenticateApi/redirect?token=" + Guid.NewGuid().ToString("N") + "&callback=" + Uri.EscapeDataString(callback) }.ToString());
+            }
+            Match keySet = Regex.Match(path, "^/account/users/secret/([0-9a-fA-F-]+)$");
+            if (request.Method == "GET" && keySet.Success)
+            {
+                string id = Guid.Parse(keySet.Groups[1].Value).ToString();
+                return account.keySets.ContainsKey(id) ? Response.Json(account.keySets[id].ToString()) : Response.Error(404, "no such key set");
             }
             return null;
         }
