@@ -16,7 +16,7 @@ using Newtonsoft.Json.Linq;
 
 namespace CloudServer
 {
-    public class CloudServer : HttpHost
+    public partial class CloudServer : HttpHost
     {
         public class Account
         {
@@ -30,6 +30,7 @@ namespace CloudServer
             public string role = "INSTRUCTOR";
             public bool hasSSO;
             public string settings;
+            public string defaultSession;
             public JArray lmses = new JArray();
             public Dictionary<string, JObject> lmsParticipants = new Dictionary<string, JObject>();
             public List<JObject> participantLists = new List<JObject>();
@@ -66,6 +67,30 @@ namespace CloudServer
                 server.AddAccount(args.Length > 2 ? args[1] : "teacher@example.org", args.Length > 2 ? args[2] : "password", "Terry", "Teacher", "Example College", "HIGHER_EDUCATION");
                 Console.WriteLine("CloudServer listening on " + server.BaseUrl);
                 Console.WriteLine("regions: " + server.BaseUrl + "   account: " + server.BaseUrl + "/account");
+                Console.WriteLine("participants: join|answer|point|clear|leave SESSION DEVICE [answers | x y], drop|end SESSION");
+                string line;
+                while ((line = Console.ReadLine()) != null)
+                {
+                    string[] words = line.Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries);
+                    try
+                    {
+                        switch (words.Length > 1 ? words[0] : "")
+                        {
+                            case "join": server.ParticipantJoins(words[1], words[2]); break;
+                            case "answer": server.ParticipantAnswers(words[1], words[2], words.Skip(3).ToArray()); break;
+                            case "point": server.ParticipantPoints(words[1], words[2], double.Parse(words[3]), double.Parse(words[4])); break;
+                            case "clear": server.ParticipantClears(words[1], words[2]); break;
+                            case "leave": server.ParticipantLeaves(words[1], words[2]); break;
+                            case "drop": server.DropConnection(words[1]); break;
+                            case "end": server.EndSession(words[1]); break;
+                            default: Console.WriteLine("?"); break;
+                        }
+                    }
+                    catch (Exception e)
+                    {
+                        Console.WriteLine(e.Message);
+                    }
+                }
                 Thread.Sleep(Timeout.Infinite);
             }
         }
@@ -121,7 +146,8 @@ namespace CloudServer
             byte[] raw = request.Body;
             if (string.Equals(request.Header("Content-Encoding"), "gzip", StringComparison.OrdinalIgnoreCase))
             {
-                if (request.Header("hash") != Sha256(raw))
+                // ResponseWare's client sends no hash of its bodies
+                if (!request.Path.StartsWith("/responseware/") && request.Header("hash") != Sha256(raw))
                 {
                     return Response.Error(400, "hash does not match the body");
                 }
@@ -158,6 +184,11 @@ namespace CloudServer
             {
                 return Login(JObject.Parse(Encoding.UTF8.GetString(request.Body)));
             }
+            Match presenter = Regex.Match(path, "^/responseware/legacy/pollingPresenter/([^/]+)$");
+            if (presenter.Success)
+            {
+                return UpgradePresenter(request, presenter.Groups[1].Value);
+            }
             if ((refused = CheckClient(request, out body)) != null)
             {
                 return refused;
@@ -179,7 +210,8 @@ namespace CloudServer
             }
             lock (sync)
             {
-                return HandleAccount(request, account, path, body) ?? HandleGateway(request, account, path, body) ?? Response.Error(404, "no such route: " + request.Method + " " + path);
+                return HandleAccount(request, account, path, body) ?? HandleGateway(request, account, path, body) ?? HandleResponseWare(request, account, path, body)
+                    ?? Response.Error(404, "no such route: " + request.Method + " " + path);
             }
         }
 

@@ -244,6 +244,8 @@ namespace ResponseWare
                             }
                         }
                     }
+                    // An unread answer keeps its connection until closed
+                    httpWebResponse?.Close();
                     if (failure == null)
                     {
                         message.Result = ResponseWareResult.CreateSuccess();
@@ -277,7 +279,7 @@ namespace ResponseWare
                 {
                     logger.Error(failure, "Error sending " + message.type);
 
-                    if (failure.FailureCode == ErrorCodes.TIME_OUT)
+                    if (failure.FailureCode == ErrorCodes.TIME_OUT || failure.FailureCode == ErrorCodes.BAD_GATEWAY)
                     {
                         message.RetryCount = message.RetryCount - 1;
                     }

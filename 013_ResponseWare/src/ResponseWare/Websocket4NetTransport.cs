@@ -4,7 +4,7 @@ using System.Net.NetworkInformation;
 using System.Net;
 using System.Threading;
 using NLog;
-using QualeNo.ResponseSource.ResponseWare.Atmosphere;
+using static QualeNo.ResponseSource.ResponseWare.Atmosphere;
 using WebSocket4Net;
 using SuperSocket.ClientEngine;
 

@@ -1,6 +1,6 @@
 using Newtonsoft.Json;
 using NLog;
-using QualeNo.ResponseSource.ResponseWare.Atmosphere;
+using static QualeNo.ResponseSource.ResponseWare.Atmosphere;
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;

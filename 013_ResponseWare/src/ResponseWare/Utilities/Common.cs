@@ -4,7 +4,7 @@ namespace ResponseWare.Utilities
 {
     static class Common
     {
-        public static T Clamp<T>(T value, T min, T max) where T : IComparable<T>
+        public static T Clamp<T>(this T value, T min, T max) where T : IComparable<T>
         {
             if (value.CompareTo(min) < 0 )
             {

@@ -98,7 +98,7 @@ namespace QualeNo.ResponseSource.ResponseWare
             }
             try
             {
-                if (Environment.OSVersion.Version.Major > 6 || Environment.OSVersion.Version.Minor > 1) // after Win 7
+                if (Environment.OSVersion.Platform == PlatformID.Win32NT && (Environment.OSVersion.Version.Major > 6 || Environment.OSVersion.Version.Minor > 1)) // after Win 7
                 {
                     _transport = new WebsocketTransport();
                 } else
