@@ -198,11 +198,16 @@ namespace ResponseWare
 
         public ResponseWareResult DestroySession(string sessionId)
         {
-            ResponseWareResult result = Call(MethodUris.DestorySession, "POST", new GenericSessionRequest { id = sessionId ?? SessionId }, out string body);
-            if (sessionId == null || sessionId == SessionId)
+            string ending = sessionId ?? SessionId;
+            if (ending == SessionId)
             {
+                // Forgotten first, so the socket the service closes is no lost connection
                 SessionId = null;
                 CurrentState = ResponseWareState.Not_Connected;
+            }
+            ResponseWareResult result = Call(MethodUris.DestorySession, "POST", new GenericSessionRequest { id = ending }, out string body);
+            if (SessionId == null)
+            {
                 _atmosphere.Disconnect();
             }
             return result;

@@ -107,8 +107,9 @@ namespace QualeNo.ResponseSource.ResponseWare
                 }
                 logger.Trace("Atmosphere using " + _transport.Name);
 
-                _isConnected = _transport.OpenConnection(url, cookies);
+                // Cleared before opening: the handshake may arrive before OpenConnection returns
                 firstMessage = null;
+                _isConnected = _transport.OpenConnection(url, cookies);
             }
             catch (Exception ex)
             {
