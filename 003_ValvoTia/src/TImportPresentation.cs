@@ -5,7 +5,6 @@ using System.Drawing;
 
 using TWQ = ValvoTia.TWQuestion;
 using ValvoTia.Results;
-using TSStoredState = Lorvonia.Presentation.ExportState.State;
 using ValvoTia.TWQuestion;
 using ValvoTia.Utilities;
 

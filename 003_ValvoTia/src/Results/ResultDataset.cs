@@ -1,4 +1,3 @@
-using Lorvonia.Presentation;
 using ValvoTia.Results.Models;
 using ValvoTia.TWQuestion.Models;
 using ValvoTia.TWQuestion;

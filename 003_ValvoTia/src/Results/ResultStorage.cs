@@ -1,5 +1,4 @@
 using System.Collections.Generic;
-using Lorvonia.Presentation;
 using ValvoTia.TWQuestion;
 using TWQ = ValvoTia.TWQuestion;
 using ValvoTia.TWQuestion.Models;

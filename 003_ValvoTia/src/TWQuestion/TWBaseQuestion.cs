@@ -1,6 +1,6 @@
 using System.Collections.Generic;
 using System.Linq;
-using Lorvonia.Presentation;
+using ValvoTia.Utilities;
 using ValvoTia.TWQuestion.Models;
 using System.Threading;
 using ValvoTia.Results.Models;
@@ -129,7 +129,7 @@ namespace ValvoTia.TWQuestion {
 					result.Values.Add(RWChartDataValue.MakeCount(option.count, color.R, color.G, color.B, val));
 				}
 				else {
-					result.Values.Add(RWChartDataValue.MakePercent((option.count / (double)_results.responseCount), color.R, color.G, color.B, val));
+					result.Values.Add(RWChartDataValue.MakePercent(_results.responseCount == 0 ? 0 : option.count / (double)_results.responseCount, color.R, color.G, color.B, val));
 				}
 				i++;
 			}

@@ -73,6 +73,21 @@ namespace ValvoTia.TWQuestion
         
         #region ResponseWare
 
+        public override RWBaseQuestion ResponseWareQuestion
+        {
+            get
+            {
+                RWHotSpotQuestion question = new RWHotSpotQuestion();
+                question.text = Text;
+                question.anonymous = Anonymous;
+                question.points = CanScore ? Points : 0;
+                question.html = GenerateQuestionHTML(false);
+                question.hotspotFileId = data.imageFileId;
+                question.correctAnswerRectangles = BuildCorrectAnswerRectangles();
+                return (question);
+            }
+        }
+
         public override RWCorrectAnswerInfo BuildResponseWareCorrectAnswerInfo()
         {
             return (new RWCorrectAnswerInfo(BuildCorrectAnswerRectangles()));

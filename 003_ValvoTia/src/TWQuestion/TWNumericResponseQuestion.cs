@@ -182,6 +182,10 @@ namespace ValvoTia.TWQuestion
                     output = new RWCorrectAnswerInfo(this.MinimumValue.ToString(), this.MinimumValue.ToString(), this.MaximumValue.ToString());
                 }
             }
+            else if (data.acceptablevalue.HasValue)
+            {
+                output = new RWCorrectAnswerInfo(data.acceptablevalue.Value.ToString());
+            }
             return (output);
         }
 

@@ -2,7 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Xml.Serialization;
-using Lorvonia.Presentation;
+using ValvoTia.Utilities;
 using ValvoTia.TWQuestion.Models;
 using ValvoTia;
 

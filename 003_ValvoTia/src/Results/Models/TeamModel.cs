@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using Lorvonia.Presentation;
 
 namespace ValvoTia.Results.Models {
     class TeamModel {

@@ -14,10 +14,10 @@ namespace ValvoTia.TWQuestion.Models {
             public TWResult() {
 
             }
-            public TWResult(string Name, string Bullet, int Count) {
+            public TWResult(string Name, string Bullet = null, int responseValue = 0) {
                 this.name = Name;
                 this.bullet = Bullet;
-                this.count = Count;
+                this.count = responseValue;
             }
 
             public int CompareTo(Object obj) {
