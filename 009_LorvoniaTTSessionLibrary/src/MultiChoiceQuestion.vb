@@ -239,7 +239,7 @@ Public Class MultiChoiceQuestion
 #Region "Answers"
     Protected _answers As New List(Of TTAnswer)
 
-    Public ReadOnly Property Answers As IEnumerable(Of TTAnswer)
+    Public ReadOnly Property Answers As IReadOnlyList(Of TTAnswer)
         Get
             Return _answers
         End Get

@@ -260,7 +260,7 @@ Public Class ShortAnswerQuestion
             End If
         End If
     End Function
-    Public ReadOnly Property Keywords As IEnumerable(Of String)
+    Public ReadOnly Property Keywords As IReadOnlyList(Of String)
         Get
             Return _keywords
         End Get

@@ -91,6 +91,8 @@ Public Enum TTSessionType
     Unknown = -500
     Manual = -1
     DraleZa = 0
+    ' The plain session format, as the tests and other programs name it
+    BaseFormat = DraleZa
     TPAW = 1
     RCAW = 2
     LorvoniaKey = 1000

@@ -1330,7 +1330,7 @@ Partial Public Class TTSession
     ''' <summary>
     ''' A missing field reads as ""; setting a field adds it or replaces it.
     ''' </summary>
-    Public Default Property QuestionListSource(ByVal field As String) As String
+    Public Property QuestionListSource(ByVal field As String) As String
         Get
             If _questionListSource.ContainsKey(field) Then
                 Return _questionListSource(field)
@@ -2083,10 +2083,10 @@ Partial Public Class TTSession
                                         srData.Read()
                                         While Not (srData.NodeType = XmlNodeType.EndElement AndAlso srData.Name = "questionlistsource")
                                             If srData.NodeType = XmlNodeType.Element Then
-                                                ' Uses the default property, so a repeated field
+                                                ' Set through the property, so a repeated field
                                                 ' name replaces the earlier value instead of
                                                 ' failing.
-                                                Me(srData.Name) = XMLMethods.ReadXMLString(srData)
+                                                Me.QuestionListSource(srData.Name) = XMLMethods.ReadXMLString(srData)
                                             Else
                                                 srData.Read()
                                             End If
@@ -2676,7 +2676,7 @@ Partial Public Class TTSession
         End Get
     End Property
 
-    Public ReadOnly Property Question(ByVal index As Integer) As TTQuestion
+    Default Public ReadOnly Property Question(ByVal index As Integer) As TTQuestion
         Get
             If index >= 0 AndAlso index < _questions.Count Then
                 Return _questions(index)
@@ -2685,7 +2685,7 @@ Partial Public Class TTSession
             End If
         End Get
     End Property
-    Public ReadOnly Property Question(ByVal questionKey As String) As TTQuestion
+    Default Public ReadOnly Property Question(ByVal questionKey As String) As TTQuestion
         Get
             If _questionsLookup.ContainsKey(questionKey) Then
                 Return _questionsLookup(questionKey)
