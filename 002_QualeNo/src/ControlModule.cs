@@ -138,17 +138,17 @@ namespace QualeNo
                     switch (e.Command)
                     {
                    
-                        case RemotePollServer.PresenterCardCommands.Next:
+                        case RemotePollServer.PresenterCardCommands.FORWARD:
                             {
                                 powerPointApp.SlideShowWindows[1].View.Next();
                                 break;
                             }
-                        case RemotePollServer.PresenterCardCommands.Previous:
+                        case RemotePollServer.PresenterCardCommands.BACKWARD:
                             {
                                 powerPointApp.SlideShowWindows[1].View.Previous();
                                 break;
                             }
-                        case RemotePollServer.PresenterCardCommands.Repoll:
+                        case RemotePollServer.PresenterCardCommands.START_STOP:
                             {
                                 if (pollingSlide != null)
                                 {
@@ -161,7 +161,7 @@ namespace QualeNo
                                 }
                                 break;
                             }
-                        case RemotePollServer.PresenterCardCommands.Blank:
+                        case RemotePollServer.PresenterCardCommands.SHOW_HIDE:
                             {
                                 if (powerPointApp.SlideShowWindows[1].View.State == PpSlideShowState.ppSlideShowBlackScreen)
                                 { powerPointApp.SlideShowWindows[1].View.State = PpSlideShowState.ppSlideShowRunning; }
@@ -250,7 +250,7 @@ namespace QualeNo
             if (terminating)
                 return;
 
-            if (pollingSlide != null && pollingSlide.ResultDisplay == TWResultDisplay.Live)
+            if (pollingSlide != null && pollingSlide.ResultDisplay == TWResultDisplay.DURING_POLLING)
             {
                 pollingSlide.ShowResults(pollingQuestion.LiveResults);
                 liveResultsTimer.Start();
@@ -977,8 +977,8 @@ namespace QualeNo
             {
                 switch (retVal.Failure)
                 {
-                    case ErrorCodes.InternalServerError:
-                    case ErrorCodes.NotAvailable:
+                    case ErrorCodes.INTERNAL_ERROR:
+                    case ErrorCodes.SESSION_NOT_AVAILABLE:
                         Common.ShowMessage(Translations.StartSessionError_NotAvailable);
                         break;
                     default:
@@ -1223,7 +1223,7 @@ namespace QualeNo
                 pollingSlideId = slide.LorvoniaQuestionID;
                 AnalyticsModule.PollingOpened(slide);
             }
-            if (pollingSlide.ResultDisplay == TWResultDisplay.Live)
+            if (pollingSlide.ResultDisplay == TWResultDisplay.DURING_POLLING)
             {
                 liveResultsTimer.Interval = pollingSlide.LivePollingInterval;
                 logger?.Trace("Starting Live Results Timer");
@@ -1241,7 +1241,7 @@ namespace QualeNo
             logger?.Trace("Ending polling on '" + question.Text + "'");
             if (ResponseWareServer.GetInstance().IsConnected)
             {
-                if (pollingQuestion.ResponderCount == 0 || (UserSettings.SendNonPollingSlides && pollingSlide is WordCloudSlide && pollingSlide.ResultDisplay != TWResultDisplay.OnClose) )
+                if (pollingQuestion.ResponderCount == 0 || (UserSettings.SendNonPollingSlides && pollingSlide is WordCloudSlide && pollingSlide.ResultDisplay != TWResultDisplay.AFTER_POLLING) )
                 {
                     ResponseWareServer.GetInstance().EndPolling(true);
                 }
@@ -1297,7 +1297,7 @@ namespace QualeNo
                         if (slide != null)
                         {
                             slide.ChartValue = userSettings.chartValueFormat;
-                            if (slide.PollingType == TWAPollingType.MultipleChoice)
+                            if (slide.PollingType == TWAPollingType.MULTIPLE_CHOICE)
                             {
                                 MultipleChoiceSlide multi = (MultipleChoiceSlide)slide;
                                 multi.UseBulletsOnChart = userSettings.useBulletsOnChart;

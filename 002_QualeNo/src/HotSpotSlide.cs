@@ -31,7 +31,7 @@ namespace QualeNo
         {
             get
             {
-                return TWAPollingType.HotSpot;
+                return TWAPollingType.HOTSPOT;
             }
         }
 
@@ -49,14 +49,14 @@ namespace QualeNo
             {
                 if (ResultDisplay != value)
                 {
-                    if (value == TWResultDisplay.Hidden)
+                    if (value == TWResultDisplay.HIDE)
                     {
                         Question.showresults = false.ToLorvoniaBoolean();
                     }
                     else
                     {
                         Question.showresults = true.ToLorvoniaBoolean();
-                        if (value == TWResultDisplay.Live)
+                        if (value == TWResultDisplay.DURING_POLLING)
                         {
                             liveCharting = true;
                         }

@@ -21,7 +21,7 @@ namespace QualeNo {
 
         public static String IsPictureSlide = "IsPictureSlide";
 
-        public override TWAPollingType PollingType => TWAPollingType.MultipleChoice;
+        public override TWAPollingType PollingType => TWAPollingType.MULTIPLE_CHOICE;
 
         public override string SlideTypeText => Translations.MultipleChoice;
 
@@ -187,15 +187,15 @@ namespace QualeNo {
 
         public bool UseBulletsOnChart {
             get {
-                return chart == null ? UserSettings.UseBulletsOnChart : chart.LabelFormat == TWLabelFormat.Bullet;
+                return chart == null ? UserSettings.UseBulletsOnChart : chart.LabelFormat == TWLabelFormat.BULLETS;
             }
             set {
                 if (chart == null) { return; }
-                if ((chart.LabelFormat == TWLabelFormat.Bullet) != value) {
+                if ((chart.LabelFormat == TWLabelFormat.BULLETS) != value) {
                     if (value) {
-                        chart.LabelFormat = TWLabelFormat.Bullet;
+                        chart.LabelFormat = TWLabelFormat.BULLETS;
                     } else {
-                        chart.LabelFormat = TWLabelFormat.Name;
+                        chart.LabelFormat = TWLabelFormat.TEXT;
                     }
                 }
                 RefreshResults();
@@ -215,7 +215,7 @@ namespace QualeNo {
             if (correctType != _question.answers.answer[index].valuetype) {
                 _question.answers.answer[index].valuetype = correctType;
                 SetCorrectAnswerIndicators();
-                if (ChartColorType == TWColorType.CorrectIncorrect) {
+                if (ChartColorType == TWColorType.CORRECTINCORRECT) {
                     ClearResults();
                     RefreshResults();
                 }

@@ -20,7 +20,7 @@ namespace QualeNo {
         /// <summary>
         /// Numeric Response polling
         /// </summary>
-        public override ValvoTia.TWAPollingType PollingType => ValvoTia.TWAPollingType.NUMERIC_WEB_BASIC;
+        public override ValvoTia.TWAPollingType PollingType => ValvoTia.TWAPollingType.NUMERIC_RESPONSE;
 
         /// <summary>
         /// Numeric Response

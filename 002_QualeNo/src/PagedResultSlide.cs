@@ -102,7 +102,7 @@ namespace QualeNo
             get
             {
                 var lastResults = LastResults;
-                if (ResultDisplay == TWResultDisplay.Hidden)
+                if (ResultDisplay == TWResultDisplay.HIDE)
                 {
                     return false;
                 }

@@ -93,7 +93,7 @@ namespace QualeNo
 
 		protected virtual void PostCreateSlide()
 		{
-			if (PelvoZo.UserSettings.ChartType != TWChartType.NoChart)
+			if (PelvoZo.UserSettings.ChartType != TWChartType.NONE)
 			{
 				chart = TWChart.AddChart(this, PelvoZo.UserSettings.ChartType);
 			}
@@ -196,7 +196,7 @@ namespace QualeNo
 				{
 					return chart.ChartType;
 				}
-				return TWChartType.NoChart;
+				return TWChartType.NONE;
 			}
 		}
 
@@ -339,17 +339,17 @@ namespace QualeNo
 			{
 				if (!Question.showresults.ToBoolean())
 				{
-					return TWResultDisplay.NoResults;
+					return TWResultDisplay.HIDE;
 				}
 				else
 				{
 					if (liveCharting)
 					{
-						return TWResultDisplay.LiveResults;
+						return TWResultDisplay.DURING_POLLING;
 					}
 					else
 					{
-						return TWResultDisplay.FinalResults;
+						return TWResultDisplay.AFTER_POLLING;
 					}
 				}
 			}
@@ -357,14 +357,14 @@ namespace QualeNo
 			{
 				if (ResultDisplay != value)
 				{
-					if (value == TWResultDisplay.NoResults)
+					if (value == TWResultDisplay.HIDE)
 					{
 						Question.showresults = false.ToLorvoniaBoolean();
 					}
 					else
 					{
 						Question.showresults = true.ToLorvoniaBoolean();
-						if (value == TWResultDisplay.LiveResults)
+						if (value == TWResultDisplay.DURING_POLLING)
 						{
 							liveCharting = true;
 						}
@@ -393,13 +393,13 @@ namespace QualeNo
 				}
 				else
 				{
-					if (chart.DataValueFormat == TWDataValueFormat.Percentage)
+					if (chart.DataValueFormat == TWDataValueFormat.PER_0_DEC)
 					{
-						return ChartValueFormat.Percentage;
+						return ChartValueFormat.PERCENT;
 					}
 					else
 					{
-						return ChartValueFormat.Count;
+						return ChartValueFormat.COUNT;
 					}
 				}
 			}
@@ -409,13 +409,13 @@ namespace QualeNo
 				{
 					if (ChartValue != value)
 					{
-						if (value == ChartValueFormat.Percentage)
+						if (value == ChartValueFormat.PERCENT)
 						{
-							chart.DataValueFormat = TWDataValueFormat.Percentage;
+							chart.DataValueFormat = TWDataValueFormat.PER_0_DEC;
 						}
 						else
 						{
-							chart.DataValueFormat = TWDataValueFormat.AbsoluteNumber;
+							chart.DataValueFormat = TWDataValueFormat.ABS_COUNT;
 						}
 
 						RefreshResults();
@@ -476,7 +476,7 @@ namespace QualeNo
 
 		internal virtual TWChartType ValidateChartType(TWChartType chartType)
 		{
-			return chartType == TWChartType.NoChart ? chartType : TWChartType.BarChart;
+			return chartType == TWChartType.NONE ? chartType : TWChartType.VERTICAL;
 		}
 
 		internal override void HandleNextSlide()

@@ -19,7 +19,7 @@ namespace QualeNo {
         /// <summary>
         /// Short Answer
         /// </summary>
-        public override ValvoTia.TWAPollingType PollingType => ValvoTia.TWAPollingType.SHORTANSW_WEB_BASIC;
+        public override ValvoTia.TWAPollingType PollingType => ValvoTia.TWAPollingType.SHORT_ANSWER;
 
         /// <summary>
         /// Short Answer
@@ -118,7 +118,7 @@ namespace QualeNo {
             set {
                 _question.casesensitive = value.ToLorvoniaBoolean();
 
-                if(ChartColorType == ValvoTia.TWColorType.TEXT) {
+                if(ChartColorType == ValvoTia.TWColorType.CORRECTINCORRECT) {
                     RefreshResults();
                 }
 

@@ -18,7 +18,7 @@ namespace QualeNo {
         /// <summary>
         /// This polling slide used polling
         /// </summary>
-        public override ValvoTia.TWAPollingType PollingType => ValvoTia.TWAPollingType.WORDCLOUD_BASIC;
+        public override ValvoTia.TWAPollingType PollingType => ValvoTia.TWAPollingType.WORDCLOUD;
 
         /// <summary>
         /// Words
@@ -72,7 +72,7 @@ namespace QualeNo {
 
         protected override void PostCreateSlide() {
             _slide.Tags.Add(SLIDE_TYPE_TAG, TPSlideType.WordCloudSlideV2.SaveValue());
-            chart = TWChart.AddChart(this, ValvoTia.TWChartType.CLOUD);
+            chart = TWChart.AddChart(this, ValvoTia.TWChartType.WORDCLOUD);
 
             if(UserSettings.ShowCountdownTimer) {
                 CircleCountDown.Create(this);
@@ -110,7 +110,7 @@ namespace QualeNo {
 
         public override bool CanTransitionResults => false;
 
-        internal override TWChartType ValidateChartType(TWChartType chartType) => TWChartType.CLOUD;
+        internal override TWChartType ValidateChartType(TWChartType chartType) => TWChartType.WORDCLOUD;
 
         /// <summary>
         /// Set of default values to display in the cloud when we have no data
@@ -180,7 +180,7 @@ namespace QualeNo {
         internal override void HandlePollingClosed() {
             base.HandlePollingClosed();
 
-            if(UserSettings.SendNonPollingSlides && ResultDisplay != ValvoTia.TWResultDisplay.FINALRESULT) {
+            if(UserSettings.SendNonPollingSlides && ResultDisplay != ValvoTia.TWResultDisplay.AFTER_POLLING) {
                 // Let's move to show the next slide
                 ControlModule.StartShowSlide(PPSlide, 200);
             }

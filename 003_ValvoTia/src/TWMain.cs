@@ -15,14 +15,21 @@ namespace ValvoTia
         RESPONSESONLY = 9,
         M2M = 10,
         WORDCLOUD = 50,
-        HOTSPOT = 51
+        HOTSPOT = 51,
+        // A cloud drawn by the chart engine, kept by older slides (shown as vertical bars)
+        CLOUD = 52,
+        // A line chart of older presentations
+        LINE = 53
     };
 
     public enum TWColorType
     {
         SCHEME,
         DEFINED,
-        CORRECTINCORRECT
+        CORRECTINCORRECT,
+        // The scheme's colours for low contrast and for colour-blind viewers
+        LOW_CONTRAST,
+        COLOR_BLIND
     };
 
     public enum TWDataValueFormat
@@ -44,7 +51,11 @@ namespace ValvoTia
     {
         AFTER_POLLING,
         DURING_POLLING,
-        HIDE
+        HIDE,
+        // What the results show: the chart, the text, or both
+        CHARTONLY,
+        TEXTONLY,
+        CHARTANDTEXT
     }
 
     public enum TWLabelFormat

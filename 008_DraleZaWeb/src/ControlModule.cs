@@ -227,7 +227,7 @@ namespace DraleZaWeb
 
             switch (e.Command)
             {
-                case RemotePollServer.PresenterCardCommands.Command3:
+                case RemotePollServer.PresenterCardCommands.START_STOP:
                     if (anywhereWindow != null)
                     {
                         if (pollingQuestion != null)
@@ -541,8 +541,8 @@ namespace DraleZaWeb
             {
                 switch (res.Failure)
                 {
-                    case ErrorCodes.CourseNotFound:
-                    case ErrorCodes.CourseNotActive:
+                    case ErrorCodes.COURSE_NOT_FOUND:
+                    case ErrorCodes.COURSE_NOT_ACTIVE:
                         Common.ShowMessage(BelriDex.Translations.StartSessionError_NotAvailable);
                         break;
                     default:
@@ -690,7 +690,7 @@ namespace DraleZaWeb
                 }
 
                 ResponseWareServer.GetInstance().StartPolling(pollingQuestion.ResponseWareQuestion);
-                TWAnalytics.PollingOpened(pollingQuestion.AnalyticType, Guid.NewGuid().ToString(), PelvoZo.UserSettings.ResultsDisplayAW.ToString(), GetChartType(pollingQuestion.AnalyticType), PelvoZo.UserSettings.ChartValueFormatAW.ToString(), anywhereWindow.pnlCountdown.Visibility == System.Windows.Visibility.Visible ? PelvoZo.UserSettings.CountdownTimeAW : 0, pollingQuestion.QuestionType == TWQuestionType.Clicker);
+                TWAnalytics.PollingOpened(pollingQuestion.AnalyticType, Guid.NewGuid().ToString(), PelvoZo.UserSettings.ResultsDisplayAW.ToString(), GetChartType(pollingQuestion.AnalyticType), PelvoZo.UserSettings.ChartValueFormatAW.ToString(), anywhereWindow.pnlCountdown.Visibility == System.Windows.Visibility.Visible ? PelvoZo.UserSettings.CountdownTimeAW : 0, pollingQuestion.QuestionType == TWQuestionType.MultipleChoice);
             }
             return pollingQuestion;
         }
@@ -751,7 +751,7 @@ namespace DraleZaWeb
                 string letter = r.bullet;
 
                 // check for text in question
-                if (PelvoZo.UserSettings.ChartValueFormatAW == ChartValueFormat.Count)
+                if (PelvoZo.UserSettings.ChartValueFormatAW == ChartValueFormat.COUNT)
                     rwResults.Values.Add(RWChartDataValue.MakeCount(r.count, c.R, c.G, c.B, letter));
                 else  // defaults to percent
                     rwResults.Values.Add(RWChartDataValue.MakePercent((double)r.count / (double)results.responseCount, c.R, c.G, c.B, letter));

@@ -25,22 +25,22 @@ namespace PelvoZo
             public bool suppressRememberMe = false;
             public bool rememberMe = false;
 
-            public TWChartType chartType = TWChartType.Bar;
+            public TWChartType chartType = TWChartType.VERTICAL;
             public bool useBulletsOnChart = true;
             public bool useBulletsOnChartAW = true;
-            public ChartValueFormat chartValueFormat = ValvoTia.ChartValueFormat.Percent;
-            public ChartValueFormat chartValueFormatAW = ValvoTia.ChartValueFormat.Percent;
-            public TWColorType chartColorType = ValvoTia.TWColorType.Standard;
-            public CAIType correctAnswerIndicator = CAIType.Box;
+            public ChartValueFormat chartValueFormat = ValvoTia.ChartValueFormat.PERCENT;
+            public ChartValueFormat chartValueFormatAW = ValvoTia.ChartValueFormat.PERCENT;
+            public TWColorType chartColorType = ValvoTia.TWColorType.SCHEME;
+            public CAIType correctAnswerIndicator = CAIType.CHECKMARK;
 
             public string defaultCourse = null;
 
             public string highestUsedVersion = null;
 
-            public TWResultDisplay resultsDisplay = TWResultDisplay.Percentage;
+            public TWResultDisplay resultsDisplay = TWResultDisplay.AFTER_POLLING;
             public bool sendChartsToParticipants = true;
 
-            public TWResultDisplay resultsDisplayAW = ValvoTia.TWResultDisplay.Percentage;
+            public TWResultDisplay resultsDisplayAW = ValvoTia.TWResultDisplay.AFTER_POLLING;
             public bool sendChartsToParticipantsAW = true;
             public bool sendScreenshotToParticipantsAW = true;
 
@@ -141,7 +141,7 @@ namespace PelvoZo
 
                 switch (pollingType)
                 {
-                    case TWAPollingType.MultipleChoice:
+                    case TWAPollingType.MULTIPLE_CHOICE:
                         var mq = new TWMultipleChoiceQuestionModel();
                         foreach (string answer in answers)
                         {
@@ -149,12 +149,12 @@ namespace PelvoZo
                         }
                         qm = mq;
                         break;
-                    case TWAPollingType.ShortAnswer:
-                    case TWAPollingType.WordCloud:
+                    case TWAPollingType.SHORT_ANSWER:
+                    case TWAPollingType.WORDCLOUD:
                         var saq = new TWShortAnswerQuestionModel();
                         qm = saq;
                         break;
-                    case TWAPollingType.NumericResponse:
+                    case TWAPollingType.NUMERIC_RESPONSE:
                         var nq = new TWNumericResponseQuestionModel();
                         qm = nq;
                         break;
@@ -367,7 +367,7 @@ namespace PelvoZo
             {
                 if (Override != null)
                 {
-                    return Override.ChartLabelFormat == TWLabelFormat.Bullet;
+                    return Override.ChartLabelFormat == TWLabelFormat.BULLETS;
                 }
                 return Instance.useBulletsOnChart;
             }
@@ -742,7 +742,7 @@ namespace PelvoZo
             {
                 if (Override != null)
                 {
-                    return Override.ChartLabelFormat == TWLabelFormat.Bullet;
+                    return Override.ChartLabelFormat == TWLabelFormat.BULLETS;
                 }
                 return Instance.useBulletsOnChartAW;
             }

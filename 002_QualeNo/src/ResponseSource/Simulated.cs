@@ -61,7 +61,7 @@ namespace QualeNo.ResponseSource
             {
                 switch (ControlModule.pollingQuestion.QuestionType)
                 {
-                    case TWQuestion.TWQuestionType.MULTIPLECHOICE:
+                    case TWQuestion.TWQuestionType.MultipleChoice:
                         {
                             TWMultipleChoiceQuestion localQuestion = (TWMultipleChoiceQuestion)ControlModule.pollingQuestion;
                             foreach (DeviceResponse device in devices)
@@ -83,7 +83,7 @@ namespace QualeNo.ResponseSource
                             }
                             break;
                         }
-                    case TWQuestion.TWQuestionType.SHORTANSWER:
+                    case TWQuestion.TWQuestionType.ShortAnswer:
                         {
                             TWShortAnswerQuestion localQuestion = (TWShortAnswerQuestion)ControlModule.pollingQuestion;
                             foreach (DeviceResponse device in devices)
@@ -96,7 +96,7 @@ namespace QualeNo.ResponseSource
                             }
                             break;
                         }
-                    case TWQuestion.TWQuestionType.NUMERIC:
+                    case TWQuestion.TWQuestionType.NumericResponse:
                         {
                             TWNumericResponseQuestion localQuestion = (TWNumericResponseQuestion)ControlModule.pollingQuestion;
                             foreach (DeviceResponse device in devices)
@@ -109,7 +109,7 @@ namespace QualeNo.ResponseSource
                             }
                             break;
                         }
-                    case TWQuestion.TWQuestionType.HOTSPOT:
+                    case TWQuestion.TWQuestionType.HotSpot:
                         {
                             TWHotSpotQuestion localQuestion = (TWHotSpotQuestion)ControlModule.pollingQuestion;
                             foreach (DeviceResponse device in devices)

@@ -87,7 +87,7 @@ namespace QualeNo.SlideObjects
         {
             PP.Sequence seq = parent.PPSlide.TimeLine.MainSequence;
             PP.Effect resultFx = null;
-            if (((HotSpotSlide)parent).ResultDisplay == TWResultDisplay.Subdued)
+            if (((HotSpotSlide)parent).ResultDisplay == TWResultDisplay.DURING_POLLING)
             {
                 resultFx = seq.AddEffect(resultShape, PP.MsoAnimEffect.msoAnimEffectTransparency,
                     PP.MsoAnimateByLevel.msoAnimateLevelNone, PP.MsoAnimTriggerType.msoAnimTriggerOnPageClick, -1);
@@ -134,7 +134,7 @@ namespace QualeNo.SlideObjects
                 myEffect.MoveTo(1);
             else
             {
-                if (hspSlide.ResultDisplay == TWResultDisplay.Standard)
+                if (hspSlide.ResultDisplay == TWResultDisplay.AFTER_POLLING)
                     match = FindEffect("TPPolling", Microsoft.Office.Core.MsoTriState.msoTrue, false);
                 else
                 {

@@ -73,8 +73,8 @@ namespace QualeNo.Slides
         }
 
         public override string SlideTypeText { get { return Translations.ResultSlide; } }
-        public override TWAPollingType PollingType { get { return TWAPollingType.Standard; } }
-        public override ChartValueFormat ChartValue { get { return ChartValueFormat.Percent; } }
+        public override TWAPollingType PollingType { get { return TWAPollingType.MULTIPLE_CHOICE; } }
+        public override ChartValueFormat ChartValue { get { return ChartValueFormat.PERCENT; } }
         public override void ShowResults(TWResults results)
         {
             if (chart != null)

@@ -19,10 +19,10 @@ namespace QualeNo.TWCharts
 		public static HorizontalChart CreateChart(PollingSlide myParent, Shape chartShape)
 		{
 			chartShape.Fill.Solid();
-			chartShape.Tags.Add(TWChart.TWChartTypeTag, ValvoTia.TWChartType.HorizontalBarChart.ToString());
+			chartShape.Tags.Add(TWChart.TWChartTypeTag, ValvoTia.TWChartType.HORIZONTAL.ToString());
 			HorizontalChart chart = new HorizontalChart(myParent, chartShape);
-			chart._labelFormat = UserSettings.UseBulletsOnChart ? ValvoTia.TWLabelFormat.bullet : ValvoTia.TWLabelFormat.letter;
-			chart._dataValueFormat = UserSettings.ChartValueFormat == ValvoTia.ChartValueFormat.Percentage ? ValvoTia.TWDataValueFormat.Percent : ValvoTia.TWDataValueFormat.Counts;
+			chart._labelFormat = UserSettings.UseBulletsOnChart ? ValvoTia.TWLabelFormat.BULLETS : ValvoTia.TWLabelFormat.TEXT;
+			chart._dataValueFormat = UserSettings.ChartValueFormat == ValvoTia.ChartValueFormat.PERCENT ? ValvoTia.TWDataValueFormat.PER_0_DEC : ValvoTia.TWDataValueFormat.ABS_COUNT;
 			chart._colorType = UserSettings.ChartColorType;
 			string format = chartShape.Tags[TWChart.LabelFormatTag];
 			string numFormat = chartShape.Tags[TWChart.NumberFormatTag];
@@ -62,7 +62,7 @@ namespace QualeNo.TWCharts
 
 		public override ValvoTia.TWChartType ChartType
 		{
-			get { return ValvoTia.TWChartType.HorizontalBarChart; }
+			get { return ValvoTia.TWChartType.HORIZONTAL; }
 		}
 
 		private void RealignShape()

@@ -27,7 +27,7 @@ namespace QualeNo.TWCharts
 
         public static ResponsesOnlyChart CreateChart(PollingSlide pollingSlide, Shape chartShape)
         {
-            chartShape.Tags.Add(TWChartTypeTag, ValvoTia.TWChartType.Responses.ToString());
+            chartShape.Tags.Add(TWChartTypeTag, ValvoTia.TWChartType.RESPONSESONLY.ToString());
 
             var answers = pollingSlide.FindShape("TPAnswers");
             chartShape.Top = answers.Top;
@@ -35,8 +35,8 @@ namespace QualeNo.TWCharts
             chartShape.Width = 136;
 
             ResponsesOnlyChart chart = new ResponsesOnlyChart(pollingSlide, chartShape);
-            chart._labelFormat = PelvoZo.UserSettings.UseBulletsOnChart ? ValvoTia.TWLabelFormat.Bullets : ValvoTia.TWLabelFormat.Numbered;
-            chart._dataValueFormat = PelvoZo.UserSettings.ChartValueFormat == ValvoTia.ChartValueFormat.Count ? ValvoTia.TWDataValueFormat.Value : ValvoTia.TWDataValueFormat.Percentage;
+            chart._labelFormat = PelvoZo.UserSettings.UseBulletsOnChart ? ValvoTia.TWLabelFormat.BULLETS : ValvoTia.TWLabelFormat.TEXT;
+            chart._dataValueFormat = PelvoZo.UserSettings.ChartValueFormat == ValvoTia.ChartValueFormat.COUNT ? ValvoTia.TWDataValueFormat.ABS_COUNT : ValvoTia.TWDataValueFormat.PER_0_DEC;
 
             string strLabelFormat = chartShape.Tags[LabelFormatTag];
             string strNumberFormat = chartShape.Tags[NumberFormatTag];
@@ -67,7 +67,7 @@ namespace QualeNo.TWCharts
 
         public override ValvoTia.TWChartType ChartType
         {
-            get { return ValvoTia.TWChartType.Responses; }
+            get { return ValvoTia.TWChartType.RESPONSESONLY; }
         }
 
         /// <summary>
@@ -117,7 +117,7 @@ namespace QualeNo.TWCharts
             string countText = null;
             for (z = 1; z <= answersShape.TextFrame.TextRange.Paragraphs().Count; z++)
             {
-                if (parent.ChartSlide.ChartValue == ValvoTia.ChartValueFormat.Count)
+                if (parent.ChartSlide.ChartValue == ValvoTia.ChartValueFormat.COUNT)
                 {
                     countText = results.results[z - 1].count.ToString();
                 }

@@ -60,8 +60,8 @@ namespace QualeNo.TWCharts
         /// </summary>
         public static string TWChartTypeTag = "Type";
 
-        protected ValvoTia.TWLabelFormat _labelFormat = ValvoTia.TWLabelFormat.Bullets;
-        protected ValvoTia.TWDataValueFormat _dataValueFormat = ValvoTia.TWDataValueFormat.Value;
+        protected ValvoTia.TWLabelFormat _labelFormat = ValvoTia.TWLabelFormat.BULLETS;
+        protected ValvoTia.TWDataValueFormat _dataValueFormat = ValvoTia.TWDataValueFormat.ABS_COUNT;
         protected ValvoTia.TWColorType _colorType;
         protected List<Color> _definedColors = new List<Color>(PelvoZo.UserSettings.DefaultChartColors);
 
@@ -191,8 +191,8 @@ namespace QualeNo.TWCharts
             }
             if (slide is Slides.MultipleChoiceResultSlide)
             {
-                ValvoTia.TWLabelFormat.Numbered.SaveValue();
-                (source.ChartValue == ValvoTia.ChartValueFormat.Count ? ValvoTia.TWDataValueFormat.Value : ValvoTia.TWDataValueFormat.Percentage).SaveValue();
+                ValvoTia.TWLabelFormat.TEXT.SaveValue();
+                (source.ChartValue == ValvoTia.ChartValueFormat.COUNT ? ValvoTia.TWDataValueFormat.ABS_COUNT : ValvoTia.TWDataValueFormat.PER_0_DEC).SaveValue();
             }
             if (chartShape == null)
             {
@@ -207,26 +207,26 @@ namespace QualeNo.TWCharts
             }
             switch (newChartType)
             {
-                case ValvoTia.TWChartType.Responses:
+                case ValvoTia.TWChartType.RESPONSESONLY:
                     chart = ResponsesOnlyChart.CreateChart(source, chartShape);
                     break;
-                case ValvoTia.TWChartType.HorizontalBar:
+                case ValvoTia.TWChartType.HORIZONTAL:
                     chart = HorizontalChart.CreateChart(source, chartShape);
                     break;
-                case ValvoTia.TWChartType.Bar:
-                    chart = VariableChart.CreateChart(source, chartShape, ValvoTia.TWChartType.Bar);
+                case ValvoTia.TWChartType.VERTICAL:
+                    chart = VariableChart.CreateChart(source, chartShape, ValvoTia.TWChartType.VERTICAL);
                     break;
-                case ValvoTia.TWChartType.Pie:
-                    chart = VariableChart.CreateChart(source, chartShape, ValvoTia.TWChartType.Pie);
+                case ValvoTia.TWChartType.PIE:
+                    chart = VariableChart.CreateChart(source, chartShape, ValvoTia.TWChartType.PIE);
                     break;
-                case ValvoTia.TWChartType.VerticalBar:
-                    chart = VariableChart.CreateChart(source, chartShape, ValvoTia.TWChartType.VerticalBar);
+                case ValvoTia.TWChartType.OFFSET:
+                    chart = VariableChart.CreateChart(source, chartShape, ValvoTia.TWChartType.OFFSET);
                     break;
-                case ValvoTia.TWChartType.WordCloud:
+                case ValvoTia.TWChartType.WORDCLOUD:
                     chart = WordCloudChart.CreateChart(source, chartShape);
                     break;
-                case ValvoTia.TWChartType.None:
-                case ValvoTia.TWChartType.Cloud:
+                case ValvoTia.TWChartType.NONE:
+                case ValvoTia.TWChartType.CLOUD:
                     break;
             }
             return chart;
@@ -263,17 +263,17 @@ namespace QualeNo.TWCharts
                 {
                     switch (chartType)
                     {
-                        case ValvoTia.TWChartType.Bar:
+                        case ValvoTia.TWChartType.VERTICAL:
                             chart = VariableChart.LoadChart(pollingSlide, chartShape);
                             break;
-                        case ValvoTia.TWChartType.HorizontalBar:
+                        case ValvoTia.TWChartType.HORIZONTAL:
                             chart = HorizontalChart.LoadChart(pollingSlide, chartShape);
                             break;
-                        case ValvoTia.TWChartType.Responses:
-                        case ValvoTia.TWChartType.None:
+                        case ValvoTia.TWChartType.RESPONSESONLY:
+                        case ValvoTia.TWChartType.NONE:
                             chart = ResponsesOnlyChart.LoadChart(pollingSlide, chartShape);
                             break;
-                        case ValvoTia.TWChartType.WordCloud:
+                        case ValvoTia.TWChartType.WORDCLOUD:
                             chart = WordCloudChart.LoadChart(pollingSlide, chartShape);
                             break;
                         default:
@@ -385,7 +385,7 @@ namespace QualeNo.TWCharts
         public override void SetAnimations()
         {
             ClearAnimations();
-            if (((PollingSlide)parent).ResultDisplay != TWResultDisplay.Hide)
+            if (((PollingSlide)parent).ResultDisplay != TWResultDisplay.HIDE)
             {
                 AddAppearAnimation(MsoAnimEffect.msoAnimEffectAppear, false);
             }
@@ -402,11 +402,11 @@ namespace QualeNo.TWCharts
         public override void PositionAnimationEffect(Microsoft.Office.Interop.PowerPoint.Effect myEffect)
         {
             PollingSlide myPollingSlide = (PollingSlide)this.parent;
-            if (myPollingSlide.ResultDisplay == TWResultDisplay.Hide)
+            if (myPollingSlide.ResultDisplay == TWResultDisplay.HIDE)
             {
                 myEffect.MoveTo(1);
             }
-            else if (myPollingSlide.ResultDisplay == TWResultDisplay.WhenPublished)
+            else if (myPollingSlide.ResultDisplay == TWResultDisplay.AFTER_POLLING)
             {
                 var delayEffect = FindEffect("TPPolling", Microsoft.Office.Core.MsoTriState.msoFalse, false);
                 myEffect.Timing.TriggerDelayTime = 0.5f;
@@ -421,7 +421,7 @@ namespace QualeNo.TWCharts
             if (ranking != null && ranking.IsAnimated)
             {
                 ranking.ClearAnimations();
-                if (myPollingSlide.ResultDisplay == TWResultDisplay.Hide)
+                if (myPollingSlide.ResultDisplay == TWResultDisplay.HIDE)
                 {
                     ranking.AddHideAnimation();
                 }
@@ -435,7 +435,7 @@ namespace QualeNo.TWCharts
         internal System.Collections.Generic.List<Color> ChartColors(ValvoTia.TWQuestion.Models.TWResults results)
         {
             List<Color> colors = new List<Color>();
-            if (this._colorType == ValvoTia.TWColorType.TrueFalse)
+            if (this._colorType == ValvoTia.TWColorType.CORRECTINCORRECT)
             {
                 foreach (ValvoTia.TWQuestion.Models.TWResults.TWResult result in results.results)
                 {
@@ -453,7 +453,7 @@ namespace QualeNo.TWCharts
                     }
                 }
             }
-            else if (this._colorType == ValvoTia.TWColorType.Defined)
+            else if (this._colorType == ValvoTia.TWColorType.DEFINED)
             {
                 colors = _definedColors;
             }

@@ -40,8 +40,8 @@ namespace QualeNo.TWCharts
             chartShape.Tags.Add(TWChartTypeTag, chartType.ToString());
 
             VariableChart vc = new VariableChart(myParent, chartShape);
-            vc._labelFormat = PelvoZo.UserSettings.UseBulletsOnChart ? ValvoTia.TWLabelFormat.Bullets : ValvoTia.TWLabelFormat.Numbered;
-            vc._dataValueFormat = PelvoZo.UserSettings.ChartValueFormat == ValvoTia.ChartValueFormat.Count ? ValvoTia.TWDataValueFormat.Value : ValvoTia.TWDataValueFormat.Percentage;
+            vc._labelFormat = PelvoZo.UserSettings.UseBulletsOnChart ? ValvoTia.TWLabelFormat.BULLETS : ValvoTia.TWLabelFormat.TEXT;
+            vc._dataValueFormat = PelvoZo.UserSettings.ChartValueFormat == ValvoTia.ChartValueFormat.COUNT ? ValvoTia.TWDataValueFormat.ABS_COUNT : ValvoTia.TWDataValueFormat.PER_0_DEC;
             vc._colorType = PelvoZo.UserSettings.ChartColorType;
 
             string strLabelFormat = chartShape.Tags[LabelFormatTag];
@@ -74,9 +74,9 @@ namespace QualeNo.TWCharts
             get
             {
                 // Don't allow Cloud return
-                if (_chartType == ValvoTia.TWChartType.Cloud)
+                if (_chartType == ValvoTia.TWChartType.CLOUD)
                 {
-                    return ValvoTia.TWChartType.VerticalBar;
+                    return ValvoTia.TWChartType.OFFSET;
                 }
                 return _chartType;
             }
@@ -92,16 +92,16 @@ namespace QualeNo.TWCharts
             try
             {
                 chartGenerator.ForeColor = Color.FromArgb(PPConvience.FixColor(parent.PPSlide.ColorScheme[PpColorSchemeIndex.ppForeground].RGB));
-                if (parent.ChartSlide.PollingType == ValvoTia.TWAPollingType.MultipleChoice)
+                if (parent.ChartSlide.PollingType == ValvoTia.TWAPollingType.MULTIPLE_CHOICE)
                 {
-                    chartGenerator.UseBullets = _labelFormat == ValvoTia.TWLabelFormat.Bullets;
+                    chartGenerator.UseBullets = _labelFormat == ValvoTia.TWLabelFormat.BULLETS;
                 }
                 else
                 {
                     chartGenerator.UseBullets = true;
                 }
                 chartGenerator.ValueFormat = ConvertChartValueFormat(_dataValueFormat);
-                if (_colorType == ValvoTia.TWColorType.Defined)
+                if (_colorType == ValvoTia.TWColorType.DEFINED)
                 {
                     chartGenerator.ForeColor = _definedColors[10];
                 }
@@ -141,19 +141,19 @@ namespace QualeNo.TWCharts
                 TTChartGenerator.TTChartEngineType engineType = TTChartGenerator.TTChartEngineType.Bar;
                 switch (_chartType)
                 {
-                    case ValvoTia.TWChartType.Bar:
+                    case ValvoTia.TWChartType.VERTICAL:
                         engineType = TTChartGenerator.TTChartEngineType.Bar;
                         break;
-                    case ValvoTia.TWChartType.HorizontalBar:
+                    case ValvoTia.TWChartType.HORIZONTAL:
                         engineType = TTChartGenerator.TTChartEngineType.HorizontalBar;
                         break;
-                    case ValvoTia.TWChartType.Pie:
+                    case ValvoTia.TWChartType.PIE:
                         engineType = TTChartGenerator.TTChartEngineType.Pie;
                         break;
-                    case ValvoTia.TWChartType.VerticalBar:
+                    case ValvoTia.TWChartType.OFFSET:
                         engineType = TTChartGenerator.TTChartEngineType.VerticalBar;
                         break;
-                    case ValvoTia.TWChartType.Cloud:
+                    case ValvoTia.TWChartType.CLOUD:
                         engineType = TTChartGenerator.TTChartEngineType.Cloud;
                         break;
                     default:
@@ -165,7 +165,7 @@ namespace QualeNo.TWCharts
 
         private static TTChartEngine.ChartValueFormat ConvertChartValueFormat(ValvoTia.TWDataValueFormat format)
         {
-            if (format == ValvoTia.TWDataValueFormat.Value)
+            if (format == ValvoTia.TWDataValueFormat.ABS_COUNT)
             {
                 return TTChartEngine.ChartValueFormat.COUNT;
             }

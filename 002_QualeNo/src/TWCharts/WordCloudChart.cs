@@ -64,7 +64,7 @@ namespace QualeNo.TWCharts
 
     public override TWChartType ChartType
     {
-      get { return TWChartType.XMLWordCloudChart; }
+      get { return TWChartType.WORDCLOUD; }
     }
 
     private List<Color> _colors = new List<System.Drawing.Color>(new Color[] { Color.Blue, Color.Red, Color.Green });
@@ -87,7 +87,7 @@ namespace QualeNo.TWCharts
 
     public static WordCloudChart CreateChart(PollingSlide pollingSlide, Shape chartShape) 
     {
-      chartShape.Tags.Add(TWChart.TWChartTypeTag, TWChartType.XMLWordCloudChart.ToString());
+      chartShape.Tags.Add(TWChart.TWChartTypeTag, TWChartType.WORDCLOUD.ToString());
       float newLeft = ControlModule.powerPointApp.ActivePresentation.PageSetup.SlideWidth * 0.10f;
       float newWidth = ControlModule.powerPointApp.ActivePresentation.PageSetup.SlideWidth * 0.80f;
       float newHeight = ControlModule.powerPointApp.ActivePresentation.PageSetup.SlideHeight * 0.75f;
@@ -417,7 +417,7 @@ namespace QualeNo.TWCharts
         length = 0;
         for (; length <= placedWords.Count - 1; length++)
         {
-          if (this._colorType == TWColorType.ColorAnswer)
+          if (this._colorType == TWColorType.CORRECTINCORRECT)
           {
             if (words[length].IsCorrect)
               fillerColor = Color.Green;
@@ -449,13 +449,13 @@ namespace QualeNo.TWCharts
     {
       switch (_colorType)
       {
-        case TWColorType.Scheme:
+        case TWColorType.SCHEME:
           _colors = GetSchemeColors();
           break;
-        case TWColorType.Defined:
+        case TWColorType.DEFINED:
           _colors = _definedColors.GetRange(0, 10);
           break;
-        case TWColorType.ColorAnswer:
+        case TWColorType.CORRECTINCORRECT:
           hasCorrect = results.hasCorrect;
           _colors = GetSchemeColors();
           break;

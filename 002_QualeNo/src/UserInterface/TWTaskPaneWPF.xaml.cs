@@ -245,16 +245,16 @@ namespace QualeNo.UserInterface
         {
           switch (currentSlides.ChartType)
           {
-            case TWChartType.COLUMN_CLUSTERED_2D:
+            case TWChartType.VERTICAL:
               cboChartType.SelectedIndex = 0;
               break;
-            case TWChartType.BLANK_GRAPH:
+            case TWChartType.RESPONSESONLY:
               cboChartType.SelectedIndex = 1;
               break;
             case TWChartType.DOUGHNUT:
               cboChartType.SelectedIndex = 2;
               break;
-            case TWChartType.BAR_CLUSTERED:
+            case TWChartType.HORIZONTAL:
               cboChartType.SelectedIndex = 3;
               break;
             case TWChartType.PIE:
@@ -513,10 +513,10 @@ namespace QualeNo.UserInterface
     {
       switch (cboChartType.SelectedIndex)
       {
-        case 0: currentSlides.ChartType = TWChartType.COLUMN_CLUSTERED_2D; break;
-        case 1: currentSlides.ChartType = TWChartType.BLANK_GRAPH; break;
+        case 0: currentSlides.ChartType = TWChartType.VERTICAL; break;
+        case 1: currentSlides.ChartType = TWChartType.RESPONSESONLY; break;
         case 2: currentSlides.ChartType = TWChartType.DOUGHNUT; break;
-        case 3: currentSlides.ChartType = TWChartType.BAR_CLUSTERED; break;
+        case 3: currentSlides.ChartType = TWChartType.HORIZONTAL; break;
         case 4: currentSlides.ChartType = TWChartType.PIE; break;
       }
       if (cboChartType.SelectedIndex != -1)
@@ -562,7 +562,7 @@ namespace QualeNo.UserInterface
     {
       switch (cboChartColors.SelectedIndex)
       {
-        case 0: currentSlides.ChartColors = TWColorType.NORMAL; break;
+        case 0: currentSlides.ChartColors = TWColorType.SCHEME; break;
         case 1: currentSlides.ChartColors = TWColorType.LOW_CONTRAST; break;
         case 2: currentSlides.ChartColors = TWColorType.COLOR_BLIND; break;
       }

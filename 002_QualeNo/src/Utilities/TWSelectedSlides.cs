@@ -466,9 +466,9 @@ namespace QualeNo.Utilities
                 {
                     // Use default chart type
                     if (slide.SlideType == TPSlideType.WordCloudSlideV2)
-                        TWChart.AddChart(slide, TWChartType.WordCloud);
+                        TWChart.AddChart(slide, TWChartType.WORDCLOUD);
                     else
-                        TWChart.AddChart(slide, TWChartType.Default);
+                        TWChart.AddChart(slide, TWChartType.VERTICAL);
                 }
             }
             ReleaseUpdate();
@@ -517,7 +517,7 @@ namespace QualeNo.Utilities
                 ChartValueFormat? result = null;
                 foreach (PollingSlide slide in this.pollingSlides)
                 {
-                    if (slide.chart != null && slide.PollingType != TWAPollingType.WordCloud)
+                    if (slide.chart != null && slide.PollingType != TWAPollingType.WORDCLOUD)
                     {
                         if (result == null)
                             result = slide.ChartValue;
@@ -585,7 +585,7 @@ namespace QualeNo.Utilities
             get
             {
                 foreach (PollingSlide slide in this.pollingSlides)
-                    if (slide.ChartColorType == TWColorType.Defined)
+                    if (slide.ChartColorType == TWColorType.DEFINED)
                         return true;
                 return false;
             }
@@ -713,19 +713,19 @@ namespace QualeNo.Utilities
                 {
                     switch (pollingSlide.PollingType)
                     {
-                        case TWAPollingType.MultipleChoice:
+                        case TWAPollingType.MULTIPLE_CHOICE:
                             this.multipleChoiceSlides.Add((MultipleChoiceSlide)pollingSlide);
                             break;
-                        case TWAPollingType.ShortAnswer:
+                        case TWAPollingType.SHORT_ANSWER:
                             this.shortAnswerSlides.Add((ShortAnswerSlide)pollingSlide);
                             break;
-                        case TWAPollingType.WordCloud:
+                        case TWAPollingType.WORDCLOUD:
                             this.wordCloudSlides.Add((WordCloudSlide)pollingSlide);
                             break;
-                        case TWAPollingType.NumericResponse:
+                        case TWAPollingType.NUMERIC_RESPONSE:
                             this.numericResponseSlides.Add((NumericResponseSlide)pollingSlide);
                             break;
-                        case TWAPollingType.HotSpot:
+                        case TWAPollingType.HOTSPOT:
                             this.hotSpotSlides.Add((HotSpotSlide)pollingSlide);
                             break;
                     }

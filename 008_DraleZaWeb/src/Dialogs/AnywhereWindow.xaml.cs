@@ -378,7 +378,7 @@ namespace DraleZaWeb.Dialogs
                             correctText = BelriDex.Translations.CorrectKeywordsX + " " + string.Join(";", saq.Keywords);
                         break;
                     }
-                case ValvoTia.TWQuestion.TWQuestionType.NumericalResponse:
+                case ValvoTia.TWQuestion.TWQuestionType.NumericResponse:
                     {
                         btnToggleValue.Visibility = Visibility.Visible;
                         nextChartUpdate = DateTime.Now.AddMilliseconds(DEFAULT_LIVE_POLLING_DELAY);
@@ -448,7 +448,7 @@ namespace DraleZaWeb.Dialogs
                         txtKeyword.Text = String.Empty;
 
                     break;
-                case ValvoTia.TWQuestion.TWQuestionType.NumericalResponse:
+                case ValvoTia.TWQuestion.TWQuestionType.NumericResponse:
                     pnlCorrectData.Visibility = Visibility.Visible;
                     pnlNumeric.Visibility = Visibility.Visible;
 
@@ -495,11 +495,11 @@ namespace DraleZaWeb.Dialogs
             if (pnlCountdown.Visibility == Visibility.Visible)
                 StartCountdown();
 
-            if (UserSettings.ResultsDisplayAW == TWResultDisplay.ShowResultsOnClose)
+            if (UserSettings.ResultsDisplayAW == TWResultDisplay.AFTER_POLLING)
             {
                 btnChart.IsChecked = false;
             }
-            else if (UserSettings.ResultsDisplayAW == TWResultDisplay.ShowResults)
+            else if (UserSettings.ResultsDisplayAW == TWResultDisplay.DURING_POLLING)
             {
                 btnChart.IsChecked = true;
             }
@@ -522,7 +522,7 @@ namespace DraleZaWeb.Dialogs
             {
                 ShowResults(displayQuestion);
             }
-            else if (UserSettings.ResultsDisplayAW == TWResultDisplay.ShowResultsOnClose)
+            else if (UserSettings.ResultsDisplayAW == TWResultDisplay.AFTER_POLLING)
             {
                 btnChart.IsChecked = true;
                 ShowResults(displayQuestion);
@@ -1069,7 +1069,7 @@ namespace DraleZaWeb.Dialogs
                             saq.Keywords = null;
                         }
                         break;
-                    case TWQuestionType.NumericalResponse:
+                    case TWQuestionType.NumericResponse:
                         ValvoTia.TWQuestion.TWNumericResponseQuestion nrq = (ValvoTia.TWQuestion.TWNumericResponseQuestion)question;
                         
                         if ((resultQuestion).Numeric.correctValue == null)
@@ -1114,7 +1114,7 @@ namespace DraleZaWeb.Dialogs
                     case TWQuestionType.ShortAnswer:
                         ResultsServer.Instance.EditShortAnswerQuestion(ControlModule.resultsSessionId, resultQuestion.ShortAnswer);
                         break;
-                    case TWQuestionType.NumericalResponse:
+                    case TWQuestionType.NumericResponse:
                         ResultsServer.Instance.EditNumericResponseQuestion(ControlModule.resultsSessionId, resultQuestion.Numeric);
                         break;
                     case TWQuestionType.HotSpot:
@@ -1239,13 +1239,13 @@ namespace DraleZaWeb.Dialogs
 
         private void btnToggleValue_Click(object sender, RoutedEventArgs e)
         {
-            if (ChartModule.chartValueFormat == ChartValueFormat.Percent)
+            if (ChartModule.chartValueFormat == ChartValueFormat.PERCENT)
             {
-                ChartModule.chartValueFormat = ChartValueFormat.Number;
+                ChartModule.chartValueFormat = ChartValueFormat.COUNT;
             }
             else
             {
-                ChartModule.chartValueFormat = ChartValueFormat.Percent;
+                ChartModule.chartValueFormat = ChartValueFormat.PERCENT;
             }
 
             ShowResults(this.displayQuestion);

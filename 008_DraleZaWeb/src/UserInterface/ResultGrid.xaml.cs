@@ -31,7 +31,7 @@ namespace DraleZaWeb.UserInterface
         {
             tblResults.RowDefinitions.Clear();
             tblResults.Children.Clear();
-            txtRate.Text = ChartModule.chartValueFormat == ValvoTia.ChartValueFormat.Count ? Translations.Count : Translations.Value_0Percent;
+            txtRate.Text = ChartModule.chartValueFormat == ValvoTia.ChartValueFormat.COUNT ? Translations.Count : Translations.Value_0Percent;
             if (results != null && results.results != null)
             {
                 // calulate font size based on pages and size of result grid
@@ -49,7 +49,7 @@ namespace DraleZaWeb.UserInterface
                     tblResults.RowDefinitions.Add(new RowDefinition());
                     AddTextBlock((tblResults.RowDefinitions.Count + currentPage * PAGE_SIZE).ToString(), tblResults.RowDefinitions.Count - 1, 0, fontsize, HorizontalAlignment.Center);
                     AddTextBlock(result.name, tblResults.RowDefinitions.Count - 1, 1, fontsize, HorizontalAlignment.Left);
-                    if (ChartModule.chartValueFormat == ValvoTia.ChartValueFormat.Count)
+                    if (ChartModule.chartValueFormat == ValvoTia.ChartValueFormat.COUNT)
                     {
                         AddTextBlock(result.count.ToString(), tblResults.RowDefinitions.Count - 1, 2, fontsize, HorizontalAlignment.Center);
                     }

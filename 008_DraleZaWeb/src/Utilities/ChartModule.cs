@@ -89,7 +89,7 @@ namespace DraleZaWeb.Utilities
                 chartGenerator.ForeColor = System.Drawing.Color.Black;
                 chartGenerator.ShowCorrectIndicators = true;
 
-                if ((question.QuestionType == TWQuestionType.QuestionAnswer) && (PelvoZo.UserSettings.UseBulletsOnChartAW == true))
+                if ((question.QuestionType == TWQuestionType.MultipleChoice) && (PelvoZo.UserSettings.UseBulletsOnChartAW == true))
                 {
                     chartGenerator.UseBullets = true;
                 }
@@ -98,7 +98,7 @@ namespace DraleZaWeb.Utilities
                     chartGenerator.UseBullets = true;
                 }
                 chartGenerator.ThreeDimensional = true;
-                chartGenerator.ValueFormat = chartValueFormat == ValvoTia.ChartValueFormat.Count ? TTChartEngine.ChartValueFormat.COUNT : TTChartEngine.ChartValueFormat.PERCENT_0;
+                chartGenerator.ValueFormat = chartValueFormat == ValvoTia.ChartValueFormat.COUNT ? TTChartEngine.ChartValueFormat.COUNT : TTChartEngine.ChartValueFormat.PERCENT_0;
                 if (results.hasCorrect || correctMode)
                 {
                     List<Color> colors = new List<Color>();
@@ -158,7 +158,7 @@ namespace DraleZaWeb.Utilities
             try
             {
                 chartGenerator.ForeColor = System.Drawing.Color.Black;
-                chartGenerator.ValueFormat = UserSettings.ChartValueFormatAW == ValvoTia.ChartValueFormat.Count ? TTChartEngine.ChartValueFormat.COUNT : TTChartEngine.ChartValueFormat.PERCENT_0;
+                chartGenerator.ValueFormat = UserSettings.ChartValueFormatAW == ValvoTia.ChartValueFormat.COUNT ? TTChartEngine.ChartValueFormat.COUNT : TTChartEngine.ChartValueFormat.PERCENT_0;
 
                 chartGenerator.Colors = PelvoZo.UserSettings.DefaultWordcloudColors;
             }

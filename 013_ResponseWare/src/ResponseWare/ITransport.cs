@@ -41,7 +41,10 @@ namespace ResponseWare
         POLLING_IS_OPEN = 610,
 
         MESSAGE_TOO_LONG = 701,
-        PARTICIPANT_NOT_IN_SESSION = 702
+        PARTICIPANT_NOT_IN_SESSION = 702,
+
+        COURSE_NOT_FOUND = 801,
+        COURSE_NOT_ACTIVE = 802
     }
 
     interface ITransport

@@ -25,7 +25,7 @@ namespace QualeNo.SlideObjects.CorrectAnswerIndicator
                 CAIType indicatorType = UserSettings.CorrectAnswerIndicator;
                 switch (indicatorType)
                 {
-                    case CAIType.Highlight:
+                    case CAIType.BLINKING_RECTANGLE:
                         retVal = BlinkingRectangleIndicator.Create(myParent, position);
                         break;
 

@@ -318,22 +318,22 @@ namespace QualeNo.Utilities.Conversion
             switch (TPChartType)
             {
                 case "0":
-                    chart = TWChartType.Bar;
+                    chart = TWChartType.VERTICAL;
                     break;
                 case "1":
-                    chart = TWChartType.Pie;
+                    chart = TWChartType.PIE;
                     break;
                 case "2":
-                    chart = TWChartType.Donut;
+                    chart = TWChartType.DOUGHNUT;
                     break;
                 case "3":
-                    chart = TWChartType.Horizontal;
+                    chart = TWChartType.HORIZONTAL;
                     break;
                 case "4":
-                    chart = TWChartType.Line;
+                    chart = TWChartType.LINE;
                     break;
                 case "9":
-                    chart = TWChartType.List;
+                    chart = TWChartType.RESPONSESONLY;
                     break;
                 default:
                     break;

@@ -99,15 +99,15 @@ namespace QualeNo.Utilities.Conversion
             
             if (!question.showresults.ToBoolean())
             {
-                newSlide.ResultDisplay = TWResultDisplay.Hidden;
+                newSlide.ResultDisplay = TWResultDisplay.HIDE;
             }
             else if (!string.IsNullOrEmpty(slide.Tags[TPConverter.TPTags.LiveChartingTag]) && bool.Parse(slide.Tags[TPConverter.TPTags.LiveChartingTag]))
             {
-                newSlide.ResultDisplay = TWResultDisplay.Live;
+                newSlide.ResultDisplay = TWResultDisplay.DURING_POLLING;
             }
             else
             {
-                newSlide.ResultDisplay = TWResultDisplay.Auto;
+                newSlide.ResultDisplay = TWResultDisplay.AFTER_POLLING;
             }
 
             

@@ -143,7 +143,7 @@ namespace QualeNo.Utilities.Conversion
                 {
                     TWChartType chartType = (TWChartType)(-1);
                     chartType = TPConverter.TPChartTypeConverter(s.Tags[TPConverter.TPTags.TypeTag]);
-                    if (chartType == TWChartType.Pie || chartType == TWChartType.Donut)
+                    if (chartType == TWChartType.PIE || chartType == TWChartType.DOUGHNUT)
                     {
                         issue = new TPConverter.ConversionIssue(TPConverter.Severity.LOW, ConversionText.Charts);
                     }

@@ -365,28 +365,28 @@ namespace BelriDex.Dialogs
             {
                 switch (result.Failure)
                 {
-                    case ResponseWare.ErrorCodes.InvalidResultCode:
-                    case ResponseWare.ErrorCodes.UnknownError:
-                    case ResponseWare.ErrorCodes.origServiceError:
+                    case ResponseWare.ErrorCodes.INVALID_RESPONSE:
+                    case ResponseWare.ErrorCodes.UNKNOWN_ERROR:
+                    case ResponseWare.ErrorCodes.INTERNAL_ERROR:
                         MessageBoxWindow.ShowMessage(Translations.ServerErrorMessage, Translations.ServerErrorTitle);
                         break;
-                    case ResponseWare.ErrorCodes.ConfigurationError:
-                    case ResponseWare.ErrorCodes.InitializationError:
-                    case ResponseWare.ErrorCodes.NotAuthenticated:
-                    case ResponseWare.ErrorCodes.NotConnected:
-                    case ResponseWare.ErrorCodes.ConnectionFailed:
+                    case ResponseWare.ErrorCodes.PROXY_RESOLUTION_FAILED:
+                    case ResponseWare.ErrorCodes.PROXY_AUTHENTICATION_FAILED:
+                    case ResponseWare.ErrorCodes.UNAUTHORIZED:
+                    case ResponseWare.ErrorCodes.TIME_OUT:
+                    case ResponseWare.ErrorCodes.NAME_RESOLUTION_FAILED:
                         MessageBoxWindow.ShowMessage(Translations.ConnectionErrorMessage, Translations.ConnectionErrorTitle);
                         break;
-                    case ResponseWare.ErrorCodes.InvalidReservedSessionId:
+                    case ResponseWare.ErrorCodes.VALIDATION_ERROR:
                         MessageBoxWindow.ShowMessage(Translations.InvalidIdMessage, Translations.InvalidIdTitle);
                         break;
-                    case ResponseWare.ErrorCodes.ReservedSessionLimitReached:
+                    case ResponseWare.ErrorCodes.RESERVED_LIMIT_EXCEEDED:
                         MessageBoxWindow.ShowMessage(Translations.ReservationLimitMessage, Translations.ReservationLimitTitle);
                         break;
-                    case ResponseWare.ErrorCodes.BrainShareAlreadyStarted:
+                    case ResponseWare.ErrorCodes.SESSION_IN_USE:
                         MessageBoxWindow.ShowMessage(Translations.InUseIdMessage, Translations.InUseIdTitle);
                         break;
-                    case ResponseWare.ErrorCodes.SessionExists:
+                    case ResponseWare.ErrorCodes.SESSION_NOT_AVAILABLE:
                         MessageBoxWindow.ShowMessage(Translations.ReservedIdMessage, Translations.ReservedIdTitle);
                         break;
                     default:

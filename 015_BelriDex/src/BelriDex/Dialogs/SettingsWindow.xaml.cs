@@ -204,9 +204,9 @@ namespace BelriDex.Dialogs
 			else
 				optInteractiveSlides.IsChecked = true;
 
-			if (userSettings.resultsDisplay == TWResultDisplay.resultsClosed)
+			if (userSettings.resultsDisplay == TWResultDisplay.AFTER_POLLING)
 				optClosePolling.IsChecked = true;
-			else if (userSettings.resultsDisplay == TWResultDisplay.resultsOpen)
+			else if (userSettings.resultsDisplay == TWResultDisplay.DURING_POLLING)
 				optOpenPolling.IsChecked = true;
 			else
 				optHide.IsChecked = true;
@@ -214,26 +214,26 @@ namespace BelriDex.Dialogs
 			optSendResults.IsChecked = userSettings.sendChartsToParticipants;
 			optDontSendResults.IsChecked = !userSettings.sendChartsToParticipants;
 
-			if (userSettings.chartValueFormat == ChartValueFormat.ChartValueFormat_Count)
+			if (userSettings.chartValueFormat == ChartValueFormat.COUNT)
 				optCount.IsChecked = true;
 			else
 				optPercent.IsChecked = true;
 
 			switch (userSettings.chartType)
 			{
-				case TWChartType.TWChartType_Vertical:
+				case TWChartType.VERTICAL:
 					chartVertical.IsSelected = true;
 					break;
-				case TWChartType.TWChartType_Horizontal:
+				case TWChartType.HORIZONTAL:
 					chartHorizontal.IsSelected = true;
 					break;
-				case TWChartType.TWChartType_Donut:
+				case TWChartType.DOUGHNUT:
 					chartDoughnut.IsSelected = true;
 					break;
-				case TWChartType.TWChartType_Pie:
+				case TWChartType.PIE:
 					chartPie.IsSelected = true;
 					break;
-                case TWChartType.TWChartType_ResponsesOnly:
+                case TWChartType.RESPONSESONLY:
                     chartResponsesOnly.IsSelected = true;
                     break;
                 default:
@@ -274,20 +274,20 @@ namespace BelriDex.Dialogs
 		public void SetPowerPointSettings()
 		{
 			userSettings.sendNonPollingSlides = optAllSlides.IsChecked.GetValueOrDefault();
-			userSettings.resultsDisplay = (optOpenPolling.IsChecked.GetValueOrDefault()) ? TWResultDisplay.resultsOpen : (optClosePolling.IsChecked.GetValueOrDefault()) ? TWResultDisplay.resultsClosed : TWResultDisplay.none;
+			userSettings.resultsDisplay = (optOpenPolling.IsChecked.GetValueOrDefault()) ? TWResultDisplay.DURING_POLLING : (optClosePolling.IsChecked.GetValueOrDefault()) ? TWResultDisplay.AFTER_POLLING : TWResultDisplay.HIDE;
 			userSettings.sendChartsToParticipants = optSendResults.IsChecked.GetValueOrDefault();
-			userSettings.chartValueFormat = (optPercent.IsChecked.GetValueOrDefault()) ? ChartValueFormat.ChartValueFormat_Percent : ChartValueFormat.ChartValueFormat_Count;
+			userSettings.chartValueFormat = (optPercent.IsChecked.GetValueOrDefault()) ? ChartValueFormat.PERCENT : ChartValueFormat.COUNT;
 
 			if (chartResponsesOnly.IsSelected)
-				userSettings.chartType = TWChartType.TWChartType_ResponsesOnly;
+				userSettings.chartType = TWChartType.RESPONSESONLY;
 			else if (chartHorizontal.IsSelected)
-				userSettings.chartType = TWChartType.TWChartType_Horizontal;
+				userSettings.chartType = TWChartType.HORIZONTAL;
 			else if (chartDoughnut.IsSelected)
-				userSettings.chartType = TWChartType.TWChartType_Donut;
+				userSettings.chartType = TWChartType.DOUGHNUT;
 			else if (chartPie.IsSelected)
-				userSettings.chartType = TWChartType.TWChartType_Pie;
+				userSettings.chartType = TWChartType.PIE;
 			else
-				userSettings.chartType = TWChartType.TWChartType_Vertical;
+				userSettings.chartType = TWChartType.VERTICAL;
 
 			userSettings.useBulletsOnChart = optUseBulletsYes.IsChecked.GetValueOrDefault();
 
@@ -302,9 +302,9 @@ namespace BelriDex.Dialogs
 
 		public void DisplayAnywhereSettings()
 		{
-			if (userSettings.resultsDisplayAW == TWResultDisplay.resultsClosed)
+			if (userSettings.resultsDisplayAW == TWResultDisplay.AFTER_POLLING)
 				optClosePollingAW.IsChecked = true;
-			else if (userSettings.resultsDisplayAW == TWResultDisplay.resultsOpen)
+			else if (userSettings.resultsDisplayAW == TWResultDisplay.DURING_POLLING)
 				optOpenPollingAW.IsChecked = true;
 			else
 				optOnClickAW.IsChecked = true;
@@ -312,7 +312,7 @@ namespace BelriDex.Dialogs
 			optSendResultsAW.IsChecked = userSettings.sendChartsToParticipantsAW;
 			optDontSendResultsAW.IsChecked = !userSettings.sendChartsToParticipantsAW;
 
-			if (userSettings.chartValueFormatAW == ChartValueFormat.ChartValueFormat_Count)
+			if (userSettings.chartValueFormatAW == ChartValueFormat.COUNT)
 				optCountAW.IsChecked = true;
 			else
 				optPercentAW.IsChecked = true;
@@ -327,9 +327,9 @@ namespace BelriDex.Dialogs
 
 		public void SetAnywhereSettings()
 		{
-			userSettings.resultsDisplayAW = (optOpenPollingAW.IsChecked.GetValueOrDefault()) ? TWResultDisplay.resultsOpen : (optClosePollingAW.IsChecked.GetValueOrDefault()) ? TWResultDisplay.resultsClosed : TWResultDisplay.none;
+			userSettings.resultsDisplayAW = (optOpenPollingAW.IsChecked.GetValueOrDefault()) ? TWResultDisplay.DURING_POLLING : (optClosePollingAW.IsChecked.GetValueOrDefault()) ? TWResultDisplay.AFTER_POLLING : TWResultDisplay.HIDE;
             userSettings.sendChartsToParticipantsAW = optSendResultsAW.IsChecked.GetValueOrDefault();
-			userSettings.chartValueFormatAW = (optPercentAW.IsChecked.GetValueOrDefault()) ? ChartValueFormat.ChartValueFormat_Percent : ChartValueFormat.ChartValueFormat_Count;
+			userSettings.chartValueFormatAW = (optPercentAW.IsChecked.GetValueOrDefault()) ? ChartValueFormat.PERCENT : ChartValueFormat.COUNT;
 			userSettings.sendScreenshotToParticipantsAW = optSendScreenshotAW.IsChecked.GetValueOrDefault();
 
 			userSettings.defaultAnswerChoicesAW = int.Parse(txtAnswerCount.Text);

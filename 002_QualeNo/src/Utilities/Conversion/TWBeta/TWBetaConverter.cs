@@ -12,7 +12,7 @@ namespace QualeNo.Utilities.Conversion.TWBeta
     class TWBetaConverter : ITPSlideConverter
     {
         public Presentation presentation;
-        private ChartValueFormat _valueFormat = ChartValueFormat.Percentage;
+        private ChartValueFormat _valueFormat = ChartValueFormat.PERCENT;
         private int _countdownTime = UserSettings.CountdownTime;
         private TwLabelFormat _labelFormat;
         private ValvoTia.TWChartType _chartType;
@@ -71,7 +71,7 @@ namespace QualeNo.Utilities.Conversion.TWBeta
             string rawType = null;
             BetaQuestionData questionData = null;
             BetaQuestionOptions questionOptions = null;
-            _chartType = TWChartType.Percentage;
+            _chartType = TWChartType.VERTICAL;
             _showCountdownTimer = false;
 
             List<string> tags = new List<string>();
@@ -118,7 +118,7 @@ namespace QualeNo.Utilities.Conversion.TWBeta
                     {
                         if(slide.Shapes[i].Tags["TWTYPE"] == "RESULTS_ONLY")
                         {
-                            _chartType = TWChartType.CountResult;
+                            _chartType = TWChartType.RESPONSESONLY;
                         }
                     }
                     else if(tag == "TWCountdownShape")
@@ -138,26 +138,26 @@ namespace QualeNo.Utilities.Conversion.TWBeta
                 ITPSlideConverter.ActiveConverter = this;
                 slide.Tags.Add(PollingSlide.LIVE_CHARTING_TAG, (questionOptions.showResults == BetaQuestionOptions.ShowResults.DURING_POLLING).ToString());
                 _valueFormat = questionOptions.chartValueFormat;
-                _labelFormat = TwLabelFormat.List;
+                _labelFormat = TwLabelFormat.BULLETS;
                 _countdownTime = questionOptions.countdownTime;
 
                 switch (rawType)
                 {
                     case "MULTIPLE_CHOICE":
                         if (!questionOptions.useBulletsOnChart)
-                            _labelFormat = TwLabelFormat.None;
+                            _labelFormat = TwLabelFormat.TEXT;
                         MultipleChoiceSlide.PopulateSlide(slide, CreateMCQuestion(questionData, questionOptions));
                         break;
                     case "SHORT_ANSWER":
-                        _chartType = TWChartType.Percentage;
+                        _chartType = TWChartType.VERTICAL;
                         ShortAnswerSlide.PopulateSlide(slide, CreateShortAnswerQuestion(questionData, questionOptions));
                         break;
                     case "NUMERIC_RESPONSE":
-                        _chartType = TWChartType.Percentage;
+                        _chartType = TWChartType.VERTICAL;
                         NumericResponseSlide.PopulateSlide(slide, CreateNumericResponseQuestion(questionData, questionOptions));
                         break;
                     case "WORDCLOUD":
-                        _chartType = TWChartType.WordCloud;
+                        _chartType = TWChartType.WORDCLOUD;
                         WordCloudSlide.PopulateSlide(slide, CreateShortAnswerQuestion(questionData, questionOptions));
                         break;
                 }
