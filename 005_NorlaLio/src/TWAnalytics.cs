@@ -266,7 +266,7 @@ namespace NorlaLio
             currentSlide.chart_value_type = chartValueType;
             currentSlide.count_down_time = countdownTime;
             currentSlide.chart_use_bullets = useBullets;
-            currentSlide.polling_start_time = DateTime.Now;
+            currentSlide.polling_start_time = currentSlide.polling_end_time = DateTime.Now;
             data.slides.Add(currentSlide);
         }
 
@@ -277,7 +277,7 @@ namespace NorlaLio
         }
 
         public static void PollingClosed() {
-            if (currentSlide != null && currentSlide.polling_end_time != currentSlide.polling_start_time) {
+            if (currentSlide != null && currentSlide.polling_end_time == currentSlide.polling_start_time) {
                 currentSlide.polling_end_time = DateTime.Now;
             }
         }

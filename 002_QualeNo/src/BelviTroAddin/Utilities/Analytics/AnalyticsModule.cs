@@ -35,7 +35,7 @@ namespace BelviTroAddin.Utilities.Analytics
                     TWAnalytics.InsertedNumeric();
                     break;
                 case TPSlideType.ShortAnswerSlide:
-                    TWAnalytics.InsertedMultipleChoice();
+                    TWAnalytics.InsertedShortAnswer();
                     break;
                 case TPSlideType.WordCloudSlideV2:
                     TWAnalytics.InsertedWordCloud();

@@ -1,0 +1,216 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Net;
+using System.Text;
+using System.Reflection;
+using System.Threading;
+using BelviTroApi;
+using BelviTroApi.Account;
+using BelviTroApi.Servers;
+using Microsoft.VisualStudio.TestTools.UnitTesting;
+using Newtonsoft.Json.Linq;
+using PelvoZo;
+using ValvoTia;
+using ValvoTia.TWQuestion.Models;
+
+namespace UnitTest.Settings
+{
+	[TestClass]
+	public class UserSettingsTests
+	{
+		private const string SettingsFile = @"appdata\BelviTroAddin\settings.json";
+
+		// The settings files in memory, through the file-access seam the settings read and write by
+		internal class MemoryFiles : iFileAccess
+		{
+			public readonly Dictionary<string, string> Files = new Dictionary<string, string>();
+			public int Writes;
+			public override string GetFolderPath(Environment.SpecialFolder folder) { return "appdata"; }
+			public override void CreateDirectory(string path) { }
+			public override bool FileExists(string path) { lock (Files) return Files.ContainsKey(path); }
+			public override string FileReadAllText(string path) { lock (Files) return Files[path]; }
+			public override void FileWriteAllText(string path, string content) { lock (Files) { Files[path] = content; Writes++; } }
+		}
+
+		private class ConversionOverride : ISettingsOverride
+		{
+			public TWChartType ChartType { get { return TWChartType.PIE; } }
+			public TWLabelFormat ChartLabelFormat { get { return TWLabelFormat.TEXT; } }
+			public ChartValueFormat ChartValueFormat { get { return ChartValueFormat.COUNT; } }
+			public TWColorType ChartColorType { get { return TWColorType.SCHEME; } }
+			public bool ShowCountdownTimer { get { return true; } }
+			public int CountdownTime { get { return 15; } }
+		}
+
+		private MemoryFiles files;
+
+		[TestInitialize]
+		public void FreshSettings()
+		{
+			files = new MemoryFiles();
+			iFileAccess.SetActive(files);
+			typeof(UserSettings).GetField("settings", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, null);
+			SettingsServer.Terminate();
+			UserSettings.Override = null;
+		}
+
+		// Saving runs in the background and drops a request while one still runs: wait until it has written
+		private JObject SavedFile(int writes = 1)
+		{
+			for (int i = 0; i < 500 && files.Writes < writes; i++)
+				Thread.Sleep(10);
+			Thread.Sleep(50);
+			lock (files.Files) return JObject.Parse(files.Files[SettingsFile]);
+		}
+
+		[TestMethod]
+		public void SettingsFile_IsRead_WithDefaults_AndAChangeIsSavedKeepingUnknownKeys()
+		{
+			files.Files[SettingsFile] = "{\"countdownTime\": 30, \"chartType\": \"HORIZONTAL\", \"laterVersionKey\": 7}";
+
+			Assert.AreEqual(30, UserSettings.CountdownTime);
+			Assert.AreEqual(TWChartType.HORIZONTAL, UserSettings.ChartType);
+			Assert.IsTrue(UserSettings.UseBulletsOnChart);
+			Assert.AreEqual(ChartValueFormat.PERCENT, UserSettings.ChartValueFormat);
+			Assert.IsTrue(UserSettings.SupportsClickers);
+
+			UserSettings.SupportsClickers = false;
+			JObject saved = SavedFile();
+			Assert.IsFalse((bool)saved["supportsClickers"]);
+			Assert.AreEqual("HORIZONTAL", (string)saved["chartType"]);
+			Assert.AreEqual(7, (int)saved["laterVersionKey"]);
+		}
+
+		[TestMethod]
+		public void UnreadableSettingsFile_GivesTheDefaults()
+		{
+			files.Files[SettingsFile] = "{ not json";
+			Assert.AreEqual(60, UserSettings.CountdownTime);
+			Assert.AreEqual(CAIType.CHECKMARK, UserSettings.CorrectAnswerIndicator);
+		}
+
+		[TestMethod]
+		public void SignedIn_SavingCopiesToTheCloud_AndReloadReadsItBack()
+		{
+			using (var server = new CloudServer.CloudServer())
+			{
+				var account = server.AddAccount("settings@example.org", "pw", "Sam", "Settings", "Example College", "HIGHER_EDUCATION");
+				RegionsServer.Initialize(server.BaseUrl, JalraTix.CleanInstance);
+				Assert.IsTrue(RegionsServer.Instance.LoadRegions());
+				RegionsServer.SelectedRegion = RegionsServer.Instance.GetRegion("local");
+				try
+				{
+					Assert.IsTrue(AuthenticationModule.AffirmCredentials(SignInData(server.BaseUrl, "settings@example.org", "pw")));
+					JalraTix.Initialize(BelviTroAccount.AuthCookie, BelviTroAccount.IdentCookie, BelviTroAccount.GatewayServer);
+					SettingsServer.Initialize(BelviTroAccount.GatewayServer, JalraTix.Instance);
+
+					Assert.IsFalse(UserSettings.ReloadSettings(), "nothing in the cloud yet");
+					UserSettings.DefaultCourse = "course-7";
+					UserSettings.SaveSettings();
+					SavedFile();
+					Assert.AreEqual("course-7", (string)JObject.Parse(account.settings)["defaultCourse"]);
+
+					FreshSettings();
+					SettingsServer.Initialize(BelviTroAccount.GatewayServer, JalraTix.Instance);
+					Assert.IsNull(UserSettings.DefaultCourse);
+					Assert.IsTrue(UserSettings.ReloadSettings());
+					Assert.AreEqual("course-7", UserSettings.DefaultCourse);
+				}
+				finally
+				{
+					AuthenticationModule.Logout();
+					SettingsServer.Terminate();
+					RegionsServer.SelectedRegion = null;
+				}
+			}
+		}
+
+		// The login data the sign-in program hands over: the account service's session cookies
+		internal static string SignInData(string baseUrl, string email, string password)
+		{
+			var login = (HttpWebRequest)WebRequest.Create(baseUrl + "/account/authenticateApi/login");
+			login.Method = "POST";
+			login.CookieContainer = new CookieContainer();
+			byte[] body = Encoding.UTF8.GetBytes("{\"email\":\"" + email + "\",\"password\":\"" + password + "\"}");
+			using (var stream = login.GetRequestStream()) stream.Write(body, 0, body.Length);
+			using (var response = (HttpWebResponse)login.GetResponse())
+				return string.Join("; ", response.Cookies.Cast<Cookie>().Select(c => c.Name + "=" + c.Value));
+		}
+
+		[TestMethod]
+		public void SettingsDialogCopy_ResetsItsAddinSettingsOnly_AndApplyingItSaves()
+		{
+			UserSettings.CountdownTime = 20;
+			UserSettings.CountdownTimeAW = 25;
+			UserSettings.InternalUserSettings edit = UserSettings.Copy();
+			edit.chartType = TWChartType.PIE;
+			Assert.AreEqual(TWChartType.VERTICAL, UserSettings.ChartType, "the copy is not the live settings");
+
+			edit.ResetAddinSettings();
+			Assert.AreEqual(TWChartType.VERTICAL, edit.chartType);
+			Assert.AreEqual(60, edit.countdownTime);
+			Assert.AreEqual(25, edit.countdownTimeAW);
+			edit.ResetAWSettings();
+			Assert.AreEqual(60, edit.countdownTimeAW);
+
+			edit.sendNonPollingSlides = false;
+			UserSettings.ApplyUserSettings(edit);
+			Assert.IsFalse(UserSettings.SendNonPollingSlides);
+			Assert.IsFalse((bool)SavedFile()["sendNonPollingSlides"]);
+		}
+
+		[TestMethod]
+		public void CustomQuestions_KeepTheFiveNewest_AndBuildTheirQuestion()
+		{
+			for (int i = 1; i <= 6; i++)
+			{
+				UserSettings.AddCustomQuestion(new UserSettings.CustomQuestion { name = "q" + i, questionText = "Question " + i, answers = new List<string> { "Yes", "No" } });
+				SavedFile(i);
+			}
+			CollectionAssert.AreEqual(new[] { "q6", "q5", "q4", "q3", "q2" }, UserSettings.CustomQuestions.Select(q => q.name).ToArray());
+
+			var choice = (TWMultipleChoiceQuestionModel)UserSettings.CustomQuestions[0].BuildQuestion(TWAPollingType.MULTIPLE_CHOICE);
+			Assert.AreEqual("Question 6", choice.questiontext);
+			Assert.AreEqual(2, choice.answers.answer.Count);
+			Assert.IsInstanceOfType(UserSettings.CustomQuestions[0].BuildQuestion(TWAPollingType.WORDCLOUD), typeof(TWShortAnswerQuestionModel));
+			Assert.IsInstanceOfType(UserSettings.CustomQuestions[0].BuildQuestion(TWAPollingType.NUMERIC_RESPONSE), typeof(TWNumericResponseQuestionModel));
+		}
+
+		[TestMethod]
+		public void ShapeSizePosition_IsSavedReplacedAndCleared()
+		{
+			UserSettings.SaveCustomSizePosition(new UserSettings.SizePosition("chart", 10, 20, 300, 200));
+			SavedFile();
+			UserSettings.SaveCustomSizePosition(new UserSettings.SizePosition("chart", 15, 25, 320, 210));
+			Assert.AreEqual(15, (float)SavedFile(2)["customSizePositions"].Single()["left"]);
+			Assert.AreEqual(320f, UserSettings.GetCustomSizePosition("chart").width);
+
+			UserSettings.ClearCustomSizePosition("chart");
+			Assert.IsNull(UserSettings.GetCustomSizePosition("chart"));
+		}
+
+		[TestMethod]
+		public void Override_StandsForTheChartSettings_WhileSet()
+		{
+			UserSettings.Override = new ConversionOverride();
+			Assert.AreEqual(TWChartType.PIE, UserSettings.ChartType);
+			Assert.AreEqual(ChartValueFormat.COUNT, UserSettings.ChartValueFormatAW);
+			Assert.AreEqual(15, UserSettings.CountdownTime);
+			UserSettings.Override = null;
+			Assert.AreEqual(TWChartType.VERTICAL, UserSettings.ChartType);
+			Assert.AreEqual(60, UserSettings.CountdownTime);
+		}
+
+		[TestMethod]
+		public void DefaultAnswerChoices_OutsideTwoToTen_AreFour()
+		{
+			files.Files[SettingsFile] = "{\"defaultAnswerChoicesAW\": 11}";
+			Assert.AreEqual(4, UserSettings.DefaultAnswerChoicesAW);
+			UserSettings.DefaultAnswerChoicesAW = 10;
+			Assert.AreEqual(10, UserSettings.DefaultAnswerChoicesAW);
+			UserSettings.DefaultAnswerChoicesAW = 1;
+			Assert.AreEqual(4, UserSettings.DefaultAnswerChoicesAW);
+		}
+	}
+}
