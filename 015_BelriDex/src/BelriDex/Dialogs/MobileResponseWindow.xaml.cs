@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Windows;
 using ValvoTia.Dialogs;
-using ValvoTia.Models;
 using PelvoZo;
 using BelviTroApi.Account;
 using BelviTroApi.Models;

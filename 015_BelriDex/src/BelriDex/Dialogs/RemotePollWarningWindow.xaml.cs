@@ -1,6 +1,5 @@
 using System.Windows;
 using System.Windows.Controls;
-using ValvoTia.Models;
 using BelviTroApi.Servers;
 
 namespace BelriDex.Dialogs

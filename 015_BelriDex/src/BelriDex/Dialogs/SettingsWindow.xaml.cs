@@ -4,7 +4,6 @@ using System;
 using System.ComponentModel;
 using System.Windows;
 using System.Windows.Controls;
-using System.Windows.Interactivity;
 using ValvoTia;
 using PelvoZo;
 using BelviTroApi;
@@ -165,7 +164,7 @@ namespace BelriDex.Dialogs
 			lblWarning.Visibility = cboRegion.IsEnabled ? Visibility.Visible : Visibility.Collapsed; ;
 			lblRegionWarning.Visibility = !cboRegion.IsEnabled ? Visibility.Visible : Visibility.Collapsed;
 
-			if (RegionsServer.Instance.Regions == null || RegionsServer.Instance.Regions.Count == 0)
+			if (RegionsServer.Instance?.Regions == null || RegionsServer.Instance.Regions.Count == 0)
 			{
 				cboRegion.IsEnabled = false;
 				lblRegionWarning.Visibility = Visibility.Visible;
@@ -297,7 +296,9 @@ namespace BelriDex.Dialogs
 
 			userSettings.showCountdownTimer = optEnableCountdownYes.IsChecked.GetValueOrDefault();
 			userSettings.autoStartCountdown = optStartCountdownYes.IsChecked.GetValueOrDefault();
-			userSettings.countdownTime = int.Parse(txtSeconds.Text);
+			int seconds;
+			if (int.TryParse(txtSeconds.Text, out seconds))
+				userSettings.countdownTime = seconds;
 		}
 
 		public void DisplayAnywhereSettings()
@@ -332,9 +333,14 @@ namespace BelriDex.Dialogs
 			userSettings.chartValueFormatAW = (optPercentAW.IsChecked.GetValueOrDefault()) ? ChartValueFormat.PERCENT : ChartValueFormat.COUNT;
 			userSettings.sendScreenshotToParticipantsAW = optSendScreenshotAW.IsChecked.GetValueOrDefault();
 
-			userSettings.defaultAnswerChoicesAW = int.Parse(txtAnswerCount.Text);
-			userSettings.correctPointsAW = double.Parse(txtCorrectPointsAW.Text);
-			userSettings.countdownTimeAW = int.Parse(txtSecondsAW.Text);
+			int number;
+			double points;
+			if (int.TryParse(txtAnswerCount.Text, out number))
+				userSettings.defaultAnswerChoicesAW = number;
+			if (double.TryParse(txtCorrectPointsAW.Text, out points))
+				userSettings.correctPointsAW = points;
+			if (int.TryParse(txtSecondsAW.Text, out number))
+				userSettings.countdownTimeAW = number;
 		}
 
 
@@ -380,8 +386,18 @@ namespace BelriDex.Dialogs
 			}
 		}
 
+        private void cboChannel_Loaded(object sender, RoutedEventArgs e)
+        {
+            ComboBox channels = (ComboBox)sender;
+            channels.ItemsSource = ChannelChoices.PossibleChoices();
+            channels.SelectedItem = ((ReceiverModel)channels.DataContext).channel;
+        }
+
         private void cboChannel_SelectionChanged(object sender, SelectionChangedEventArgs e)
         {
+            ComboBox channels = (ComboBox)sender;
+            if (channels.SelectedItem != null)
+                ((ReceiverModel)channels.DataContext).channel = (int)channels.SelectedItem;
         }
 
         private void optEnableClickers_Checked(object sender, RoutedEventArgs e)

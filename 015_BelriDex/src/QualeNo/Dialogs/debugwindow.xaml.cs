@@ -4,12 +4,7 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Threading;
 using QualeNo.Utilities.Logging;
-using BelviTroApi.Collections;
-using BelviTroApi.Models.Lorvonia;
-using BelviTroApi.BelviTroApi;
-using BelviTroApi.WebApiTypes.Lorvonia;
 using Microsoft.Win32;
-using BelviTroApi.WebApiTypes.v2;
 
 namespace QualeNo.Dialogs
 {
@@ -75,6 +70,11 @@ namespace QualeNo.Dialogs
 
         private void btnSave_Click(object sender, RoutedEventArgs e)
         {
+            SaveFileDialog dialog = new SaveFileDialog { FileName = "debug.log", Filter = "Log files (*.log)|*.log|All files (*.*)|*.*" };
+            if (dialog.ShowDialog(this) == true)
+            {
+                System.IO.File.WriteAllText(dialog.FileName, txtLog.Text);
+            }
         }
 
         private void Window_Closed(object sender, EventArgs e)
