@@ -1,7 +1,6 @@
 using System.Windows;
 using PelvoZo;
 using DraleZaWeb;
-using DraleZaWeb.AlertWindows;
 
 namespace DraleZaWeb
 {

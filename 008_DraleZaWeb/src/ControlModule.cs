@@ -165,6 +165,7 @@ namespace DraleZaWeb
             RemotePollServer.CommandReceived += RemotePollServer_CommandReceived;
             RemotePollServer.ReceiversChanged += RemotePollServer_ReceiversChanged;
             RemotePollServer.StatusChanged += RemotePollServer_StatusChanged;
+            RemotePollServer.Disconnected += RemotePollServer_Disconnected;
 
             JsonConvert.DefaultSettings = () => { return new JsonSerializerSettings
             {
@@ -210,10 +211,21 @@ namespace DraleZaWeb
 
         private static void RemotePollServer_StatusChanged(object sender, EventArgs e)
         {
+            if (RemotePollServer.IsJoined)
+                RemotePollWarningWindow.Reconnected();
             // join us to the RP2 server if needed
             if (RemotePollServer.IsConnected && !RemotePollServer.IsJoined &&
                 ResponseWareServer.GetInstance().IsConnected && RemotePollServer.IsConnected)
                 RemotePollServer.JoinSession(BelviTroAccount.RemotePollServer, ResponseWareServer.GetInstance().SessionId);
+        }
+
+        // The receivers' bridge lost its link to the session (retry joins it again) or ended
+        private static void RemotePollServer_Disconnected(object sender, EventArgs e)
+        {
+            if (RemotePollServer.IsConnected)
+                RemotePollWarningWindow.ShowWebDisconnected();
+            else
+                RemotePollWarningWindow.ShowDisconnected();
         }
 
         private static void RemotePollServer_ReceiversChanged(object sender, EventArgs e)
@@ -697,7 +709,7 @@ namespace DraleZaWeb
 
         private static string GetChartType(string analyticType)
         {
-            if (analyticType == "MulipleChoiceSlide")
+            if (analyticType == "MultipleChoiceSlide")
                 return "VERTICAL";
             if (analyticType == "WordCloudSlideV2")
                 return "WORD_CLOUD";

@@ -11,7 +11,7 @@ using System.Windows.Controls.Primitives;
 using System.Windows.Input;
 using System.Windows.Threading;
 using ResponseWare;
-using TTChartEngine.TTChartResults;
+using static TTChartEngine.TTChartResults;
 using NorlaLio;
 using RenriBex;
 using ValvoTia;
@@ -32,7 +32,6 @@ using BelriDex.Dialogs;
 using RemotePollLib;
 using System.Windows.Media;
 using Shape = System.Windows.Shapes.Shape;
-using TTChartEngine.TTChartObjects;
 using static DraleZaWeb.Utilities.ChartModule;
 using System.Windows.Forms;
 using NLog;
@@ -1051,7 +1050,7 @@ namespace DraleZaWeb.Dialogs
                         ValvoTia.TWQuestion.TWMultipleChoiceQuestion mcq = (ValvoTia.TWQuestion.TWMultipleChoiceQuestion)question;
                         for (int i = 0; i < mcq.answers.Count; i++)
                         {
-                            mcq.answers[i].valuetype = ((resultQuestion).MultipleChoice.answers[i].isCorrect) ? ValvoTia.TWQuestion.Models.TWQuestionModel.TTValueType.correct : ValvoTia.TWQuestion.Models.TWQuestionModel.TTValueType.incorrect;
+                            mcq.answers[i].valuetype = ((resultQuestion).MultipleChoice.answers[i].isCorrect) ? ValvoTia.TWQuestion.Models.TWQuestionModel.TTValueType.Correct : ValvoTia.TWQuestion.Models.TWQuestionModel.TTValueType.Incorrect;
                         }
                         break;
                     case TWQuestionType.ShortAnswer:
@@ -1167,16 +1166,16 @@ namespace DraleZaWeb.Dialogs
                 int i = 0;
                 foreach (var ans in mcq.answers)
                 {
-                    if (ans.valuetype == ValvoTia.TWQuestion.Models.TWQuestionModel.TTValueType.neutral)
+                    if (ans.valuetype == ValvoTia.TWQuestion.Models.TWQuestionModel.TTValueType.NoValue)
                     {
-                        ans.valuetype = ValvoTia.TWQuestion.Models.TWQuestionModel.TTValueType.incorrect;
+                        ans.valuetype = ValvoTia.TWQuestion.Models.TWQuestionModel.TTValueType.Incorrect;
                     }
                     if (ans.guid == _hoverAnswer.guid)
                     {
-                        ans.valuetype = _hoverAnswer.isCorrect ? ValvoTia.TWQuestion.Models.TWQuestionModel.TTValueType.incorrect : ValvoTia.TWQuestion.Models.TWQuestionModel.TTValueType.correct;
+                        ans.valuetype = _hoverAnswer.isCorrect ? ValvoTia.TWQuestion.Models.TWQuestionModel.TTValueType.Incorrect : ValvoTia.TWQuestion.Models.TWQuestionModel.TTValueType.Correct;
                     }
 
-                    resultQuestion.MultipleChoice.answers[i].isCorrect = (ans.valuetype == TWQuestionModel.TTValueType.correct);
+                    resultQuestion.MultipleChoice.answers[i].isCorrect = (ans.valuetype == TWQuestionModel.TTValueType.Correct);
                     i++;
                 }
                 displayQuestion.RecalculateResults();

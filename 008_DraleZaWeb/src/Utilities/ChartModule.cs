@@ -42,7 +42,7 @@ namespace DraleZaWeb.Utilities
             {
                 // Don't show correct areas until final results.
                 chartGenerator.correctAreas = null;
-                chartGenerator.otherPoints = results.otherPoints;
+                chartGenerator.otherPoints = new List<PointF>(results.otherPoints);
                 if (results.correctPoints != null)
                     chartGenerator.otherPoints.AddRange(results.correctPoints);
                 if (results.incorrectPoints != null)
@@ -62,7 +62,7 @@ namespace DraleZaWeb.Utilities
                         chartGenerator.correctAreas.Add(rectangle.RawRectangle);
                     }
                 }
-                chartGenerator.otherPoints = results.otherPoints;
+                chartGenerator.otherPoints = new List<PointF>(results.otherPoints);
                 if (results.correctPoints != null)
                     chartGenerator.otherPoints.AddRange(results.correctPoints);
                 if (results.incorrectPoints != null)

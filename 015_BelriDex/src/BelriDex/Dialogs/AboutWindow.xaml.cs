@@ -1,3 +1,4 @@
+using System;
 using System.Windows;
 using BelriDex.UserInterface.Behaviors;
 
@@ -11,11 +12,11 @@ namespace BelriDex.Dialogs
     {
         public static bool ShutdownRequest { get; private set; }
 
-        private string version;
+        private Version version;
         private string appDirectory;
         private bool desktop;
 
-        public AboutWindow(string version, string appDirectory, bool desktop)
+        public AboutWindow(Version version, string appDirectory, bool desktop)
         {
             InitializeComponent();
             WindowBehavior.TrySetOwner(this);

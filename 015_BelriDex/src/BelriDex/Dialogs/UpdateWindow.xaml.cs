@@ -25,7 +25,7 @@ namespace BelriDex.Dialogs
         private string versionText;
 
         /// <summary> Offers a newer version unless the user chose to ignore it. </summary>
-        public static void AutoCheckUpdate(string version, string appDirectory, bool desktop)
+        public static void AutoCheckUpdate(Version version, string appDirectory, bool desktop)
         {
             try
             {
@@ -43,7 +43,7 @@ namespace BelriDex.Dialogs
         }
 
         /// <summary> Checks on request; true when an update was downloaded to be installed at the end. </summary>
-        public static bool CheckUpdate(string version, string appDirectory, bool desktop)
+        public static bool CheckUpdate(Version version, string appDirectory, bool desktop)
         {
             try
             {
@@ -79,12 +79,12 @@ namespace BelriDex.Dialogs
             return RegionsServer.SelectedRegion.GetUrl("CDN_CONTENT") + "updates/" + (desktop ? "desktop" : "addin") + "/";
         }
 
-        private static UpdateVersion FindUpdate(string url, string version)
+        private static UpdateVersion FindUpdate(string url, Version version)
         {
             using (WebClient client = new WebClient())
             {
                 UpdateVersion available = JsonConvert.DeserializeObject<UpdateVersion>(client.DownloadString(url + "version.json"));
-                return available.ShouldUpdate(new Version(version)) ? available : null;
+                return available.ShouldUpdate(version) ? available : null;
             }
         }
 

@@ -1,0 +1,61 @@
+using System.Drawing;
+using DraleZaWeb;
+using DraleZaWeb.Utilities;
+using Microsoft.VisualStudio.TestTools.UnitTesting;
+using Microsoft.Win32;
+using ResponseWare;
+using ValvoTia.TWQuestion;
+using ValvoTia.TWQuestion.Models;
+
+namespace UnitTest.DesktopApp
+{
+	[TestClass]
+	public class DraleZaWebTests
+	{
+		private const string Spot = "<questionlist><questions><hotspot><questiontext>Where?</questiontext><areas><group><name>left</name><valuetype>1</valuetype>"
+			+ "<shapes><rectangle left=\"0\" top=\"0\" right=\"0.5\" bottom=\"0.5\" /></shapes></group></areas></hotspot></questions></questionlist>";
+
+		// The Anywhere window redraws the final hot-spot results on each refresh
+		[TestMethod]
+		public void HotSpotChart_KeepsTheResultsPoints_AcrossRefreshes()
+		{
+			var spot = (TWHotSpotQuestion)TWBaseQuestion.CreateQuestion(TWQuestionModel.LoadQuestionXML(Spot));
+			spot.AddPointResponse("d1", new RWPoint(0.25f, 0.25f));
+			spot.AddPointResponse("d2", new RWPoint(0.75f, 0.75f));
+			ChartModule.hotspotImage = new Bitmap(320, 180);
+			TWResults results = spot.FinalResults;
+			int points = results.otherPoints.Count;
+
+			using (Image first = ChartModule.CreateHotspotImage(results, (TWHotSpotQuestionModel)spot.baseModel))
+			using (Image second = ChartModule.CreateHotspotImage(results, (TWHotSpotQuestionModel)spot.baseModel))
+			{
+				Assert.AreEqual(new Size(320, 180), second.Size);
+			}
+			Assert.AreEqual(points, spot.FinalResults.otherPoints.Count);
+		}
+
+		// Launching PowerPoint sets the older add-in aside and restores it after (Mono's registry stands in for Windows')
+		[TestMethod]
+		public void OlderAddIn_IsBlockedWhilePowerPointStarts_AndRestoredAfter()
+		{
+			const string older = @"Software\Microsoft\Office\PowerPoint\Addins\" + RegisterAddIn.DRALEZA6_PROGID;
+			using (RegistryKey key = Registry.CurrentUser.CreateSubKey(older))
+				key.SetValue("LoadBehavior", 3, RegistryValueKind.DWord);
+			var register = new RegisterAddIn();
+			try
+			{
+				register.BlockDraleZa6();
+				register.BlockDraleZa6();
+				using (RegistryKey key = Registry.CurrentUser.OpenSubKey(older))
+					Assert.AreEqual(0, (int)key.GetValue("LoadBehavior"));
+				register.RestoreDraleZa6();
+				using (RegistryKey key = Registry.CurrentUser.OpenSubKey(older))
+					Assert.AreEqual(3, (int)key.GetValue("LoadBehavior"), "blocking twice keeps the first setting");
+			}
+			finally
+			{
+				Registry.CurrentUser.DeleteSubKeyTree(older, false);
+			}
+		}
+	}
+}

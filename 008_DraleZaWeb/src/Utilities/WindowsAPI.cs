@@ -1,0 +1,14 @@
+using System;
+using System.Runtime.InteropServices;
+
+namespace DraleZaWeb.Utilities
+{
+    /// <summary> The Windows calls the app makes directly. </summary>
+    internal static class WindowsAPI
+    {
+        /// <summary> Frees a GDI object, such as the HBITMAP that Bitmap.GetHbitmap returns. </summary>
+        [DllImport("gdi32.dll")]
+        [return: MarshalAs(UnmanagedType.Bool)]
+        internal static extern bool DeleteObject(IntPtr hObject);
+    }
+}
