@@ -17,7 +17,6 @@ using RemotePollLib;
 using RenriBex;
 using PelvoZo;
 using QualeNo.TaskPane;
-using QualeNo.Instrumentation;
 using QualeNo.Utilities;
 using QualeNo.UserInterface;
 using BelviTroApi;

@@ -1,7 +1,6 @@
 using Microsoft.Office.Core;
 using Microsoft.Office.Interop.PowerPoint;
 using ResponseWare;
-using ResponseWare.Settings;
 using RemotePollLib;
 using System;
 using System.Collections.Generic;
@@ -13,7 +12,6 @@ using QualeNo.Dialogs;
 using NorlaLio;
 using ValvoTia;
 using ValvoTia.TWQuestion.Models;
-using QualeNo.Misc;
 using QualeNo.TaskPane;
 using LanbeRo;
 using BelviTroApi;
@@ -23,7 +21,6 @@ using BelriDex;
 using NLog;
 using Microsoft.Office.Interop.PowerPoint;
 using System.Windows;
-using BelviTroApi.Errors;
 using BelriDex.Dialogs;
 using PelvoZo;
 using System.Runtime.InteropServices;
@@ -32,7 +29,6 @@ using QualeNo.Utilities.Conversion;
 using QualeNo.Utilities.Conversion.TWBeta;
 using ValvoTia.TWQuestion;
 using ValvoTia.Results;
-using BelviTroApi.Types.RosterServer;
 using QualeNo.Utilities;
 using Newtonsoft.Json;
 using System.Drawing;
@@ -275,7 +271,62 @@ namespace QualeNo
         }
         
         static public Microsoft.Office.Interop.PowerPoint.Application powerPointApp
-        { get { return _powerpoint; } }
+        {
+            get { return _powerpoint; }
+            set
+            {
+                if (_powerpoint != null)
+                {
+                    HookEvents(_powerpoint, false);
+                }
+                _powerpoint = value;
+                if (_powerpoint != null)
+                {
+                    HookEvents(_powerpoint, true);
+                }
+            }
+        }
+
+        // PowerPoint's events that the add-in follows
+        static private void HookEvents(Microsoft.Office.Interop.PowerPoint.Application app, bool hook)
+        {
+            if (hook)
+            {
+                app.NewPresentation += powerpoint_NewPresentation;
+                app.AfterPresentationOpen += powerpoint_AfterPresentationOpen;
+                app.PresentationBeforeSave += powerpoint_PresentationBeforeSave;
+                app.PresentationBeforeClose += powerpoint_PresentationBeforeClose;
+                app.SlideSelectionChanged += powerpoint_SlideSelectionChanged;
+                app.PresentationNewSlide += powerpoint_PresentationNewSlide;
+                app.SlideShowOnNext += powerpoint_SlideShowOnNext;
+                app.SlideShowOnPrevious += powerpoint_SlideShowOnPrevious;
+                app.SlideShowNextBuild += powerpoint_SlideShowNextBuild;
+                app.SlideShowNextClick += powerpoint_SlideShowNextClick;
+                app.SlideShowEnd += powerpoint_SlideShowEnd;
+                app.SlideShowBegin += powerpoint_SlideShowBegin;
+                app.SlideShowNextSlide += powerpoint_SlideShowNextSlide;
+                app.WindowSelectionChange += powerpoint_WindowSelectionChange;
+                app.ColorSchemeChanged += powerpoint_ColorSchemeChanged;
+            }
+            else
+            {
+                app.NewPresentation -= powerpoint_NewPresentation;
+                app.AfterPresentationOpen -= powerpoint_AfterPresentationOpen;
+                app.PresentationBeforeSave -= powerpoint_PresentationBeforeSave;
+                app.PresentationBeforeClose -= powerpoint_PresentationBeforeClose;
+                app.SlideSelectionChanged -= powerpoint_SlideSelectionChanged;
+                app.PresentationNewSlide -= powerpoint_PresentationNewSlide;
+                app.SlideShowOnNext -= powerpoint_SlideShowOnNext;
+                app.SlideShowOnPrevious -= powerpoint_SlideShowOnPrevious;
+                app.SlideShowNextBuild -= powerpoint_SlideShowNextBuild;
+                app.SlideShowNextClick -= powerpoint_SlideShowNextClick;
+                app.SlideShowEnd -= powerpoint_SlideShowEnd;
+                app.SlideShowBegin -= powerpoint_SlideShowBegin;
+                app.SlideShowNextSlide -= powerpoint_SlideShowNextSlide;
+                app.WindowSelectionChange -= powerpoint_WindowSelectionChange;
+                app.ColorSchemeChanged -= powerpoint_ColorSchemeChanged;
+            }
+        }
 
         static public string AppDirectory
         {
@@ -1075,7 +1126,7 @@ namespace QualeNo
             }
         }
 
-        internal static void ControlModule_ParticipantConnected(ResponseWare.ParticipantConnectedMessage message)
+        internal static void ControlModule_ParticipantConnected(ParticipantConnectedMessage message)
         {
 
         }

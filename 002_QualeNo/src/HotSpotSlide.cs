@@ -1,17 +1,15 @@
 using System;
 using ValvoTia;
+using ValvoTia.Utilities;
 using QualeNo.Slides;
 using System.Drawing;
 using Microsoft.Office.Interop.PowerPoint;
-using Excel = Microsoft.Office.Interop.Excel;
 using Microsoft.Win32;
 using System.IO;
-using ResponseWare.Logging;
 using QualeNo.SlideObjects;
 using BelviTroAddin.Utilities.Analytics;
 using QualeNo.SlideObjects.CountdownTimer;
 
-using QualeNo.SlideObjects.ResponseGrids;
 using QualeNo.Utilities;
 using ValvoTia.TWQuestion;
 using ValvoTia.TWQuestion.Models;

@@ -4,13 +4,13 @@ using System.Collections.Generic;
 using System.Drawing;
 using System.Linq;
 using System.Windows;
-using QualeNo.Forms;
 using QualeNo.SlideObjects.CorrectAnswerIndicator;
-using QualeNo.SlideObjects.TWPolling;
+using QualeNo.SlideObjects;
 using QualeNo.Slides;
 using QualeNo.Utilities;
 using NorlaLio;
 using ValvoTia;
+using ValvoTia.Utilities;
 using ValvoTia.TWQuestion;
 using ValvoTia.TWQuestion.Models;
 using PelvoZo;
@@ -204,14 +204,14 @@ namespace QualeNo {
 
         public bool IsCorrect(int index) {
             if (_question.answers.answer.Count <= index) { return false; }
-            return _question.answers.answer[index].valuetype == TWQuestionModel.TTValueType.TP_TEXT_TYPE_CORRECT;
+            return _question.answers.answer[index].valuetype == TWQuestionModel.TTValueType.Correct;
         }
 
         public void SetCorrect(int index, bool value) {
             for (int i = _question.answers.answer.Count; i < index + 1; i++) {
                 _question.answers.answer.Add(new TWMultipleChoiceQuestionModel.TPAnswer());
             }
-            var correctType = value ? TWQuestionModel.TTValueType.TP_TEXT_TYPE_CORRECT : TWQuestionModel.TTValueType.TP_TEXT_TYPE_UNDEFINED;
+            var correctType = value ? TWQuestionModel.TTValueType.Correct : TWQuestionModel.TTValueType.NoValue;
             if (correctType != _question.answers.answer[index].valuetype) {
                 _question.answers.answer[index].valuetype = correctType;
                 SetCorrectAnswerIndicators();
@@ -234,7 +234,7 @@ namespace QualeNo {
                 foreach (TWMultipleChoiceQuestionModel.TPAnswer answer in _question.answers.answer) {
                     var result = new TWResults.TWResult(answer.answertext, TWMultipleChoiceQuestion.BULLETS[i + 1], 1);
                     results.results.Add(result);
-                    if (answer.valuetype == TWQuestionModel.TTValueType.TP_TEXT_TYPE_CORRECT) {
+                    if (answer.valuetype == TWQuestionModel.TTValueType.Correct) {
                         result.isCorrect = true;
                         results.hasCorrect = true;
                     }
@@ -363,7 +363,7 @@ namespace QualeNo {
             // Set the correct answer indicator for each answer choice
             for (int i = 0; i < 10; i++) {
                 if (MCQuestion.answers.answer.Count > i) {
-                    MCQuestion.answers.answer[i].valuetype = IsCorrect(i) ? TWQuestionModel.TTValueType.TP_TEXT_TYPE_CORRECT : TWQuestionModel.TTValueType.TP_TEXT_TYPE_UNDEFINED;
+                    MCQuestion.answers.answer[i].valuetype = IsCorrect(i) ? TWQuestionModel.TTValueType.Correct : TWQuestionModel.TTValueType.NoValue;
                 }
             }
             if (!UseCorrectAnswerIndicators) {
@@ -374,7 +374,7 @@ namespace QualeNo {
                 // Now add the correct answer indicators
                 bool hasCorrect = false;
                 for (int i = 0; i < MCQuestion.answers.answer.Count; i++) {
-                    if (MCQuestion.answers.answer[i].valuetype == TWQuestionModel.TTValueType.TP_TEXT_TYPE_CORRECT) {
+                    if (MCQuestion.answers.answer[i].valuetype == TWQuestionModel.TTValueType.Correct) {
                         if (FindShape("CAI_" + (i + 1)) == null)
                             CorrectAnswerIndicator.Create(this, i);
                         hasCorrect = true;
@@ -414,7 +414,7 @@ namespace QualeNo {
         private void RepositionCorrectAnswerIndicators() {
             CorrectAnswerIndicator.RemoveLegacy(this);
             for (int i = 0; i < MCQuestion.answers.answer.Count; i++) {
-                if (MCQuestion.answers.answer[i].valuetype == TWQuestionModel.TTValueType.TP_TEXT_TYPE_CORRECT) {
+                if (MCQuestion.answers.answer[i].valuetype == TWQuestionModel.TTValueType.Correct) {
                     CorrectAnswerIndicator.RePosition(this, i);
                 } else {
                     CorrectAnswerIndicator.Delete(this, i);

@@ -3,26 +3,16 @@ using System.Windows.Controls;
 using System.Windows.Forms;
 using PowerPoint = Microsoft.Office.Interop.PowerPoint;
 using Microsoft.Office.Interop.PowerPoint;
-using Excel = Microsoft.Office.Interop.Excel;
 using ValvoTia;
 using QualeNo;
-using QualeNo.Pages;
 using NLog;
 using Microsoft.Office.Core;
-using QualeNo.TPAddin.SlideObjects;
 
 
 using QualeNo.SlideObjects.CountdownTimer;
-using QualeNo.SlideObjects.Attachments;
-using QualeNo.SlideObjects.ResponseGrids;
 using BelviTroAddin.Utilities.Analytics;
-using WhiteboardConstants = ValvoTia.Whiteboarding.Rev2.WhiteboardConstants;
-using ResponseWare.Logging;
-using QualeNo.Antelope;
 using QualeNo.SlideObjects.RankingTables;
-using ResponseWare.Objects;
 using ResponseWare;
-using QualeNo.SlideObjects.Whiteboard;
 using QualeNo.Utilities;
 
 namespace QualeNo

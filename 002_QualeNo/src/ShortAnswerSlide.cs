@@ -11,6 +11,7 @@ namespace QualeNo {
     using QualeNo.TWCharts;
     using QualeNo.Utilities;
     using ValvoTia.TWQuestion.Models;
+    using ValvoTia.Utilities;
     using PelvoZo;
 
     internal class ShortAnswerSlide : PagedResultSlide {

@@ -6,8 +6,8 @@ namespace QualeNo {
     using QualeNo.Slides;
     using QualeNo.TWCharts;
     using QualeNo.Utilities;
-    using NorlaLio.Utilities;
     using ValvoTia;
+    using ValvoTia.Utilities;
     using ValvoTia.TWQuestion.Models;
     using PelvoZo;
 

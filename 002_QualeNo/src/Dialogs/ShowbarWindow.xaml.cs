@@ -8,17 +8,14 @@ using System.Windows.Media.Imaging;
 using System.Windows.Threading;
 using System.Threading;
 using System.ComponentModel;
-using QualeNo.Reports;
 using Microsoft.Office.Core;
 using System.Xml.Xsl;
 using System.Resources;
 using ValvoTia;
 using RemotePollLib;
 using ResponseWare;
-using QualeNo.ViewModel;
 using QualeNo.Utilities;
 using System.Windows.Interop;
-using QualeNo.ShapeLibrary;
 using RenriBex;
 
 namespace QualeNo.Dialogs
@@ -99,7 +96,7 @@ namespace QualeNo.Dialogs
         private void Timer_Tick(object sender, EventArgs e)
         {
             Utilities.SynchronizedTimer.SyncContext = SynchronizationContext.Current;
-            PollingQuestion pq = ControlModule.pollingQuestion;
+            ValvoTia.TWQuestion.TWBaseQuestion pq = ControlModule.pollingQuestion;
             if (pq != null)
             {
                 lblResponses.Content = pq.ResponderCount;

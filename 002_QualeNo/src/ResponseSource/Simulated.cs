@@ -4,8 +4,7 @@ using System;
 using PelvoZo;
 using ValvoTia;
 using ValvoTia.TWQuestion;
-using QualeNo.Globals;
-using ControlModule = QualeNo.Globals.ControlModule;
+using ControlModule = QualeNo.ControlModule;
 
 namespace QualeNo.ResponseSource
 {
@@ -61,7 +60,7 @@ namespace QualeNo.ResponseSource
             {
                 switch (ControlModule.pollingQuestion.QuestionType)
                 {
-                    case TWQuestion.TWQuestionType.MultipleChoice:
+                    case ValvoTia.TWQuestion.TWQuestionType.MultipleChoice:
                         {
                             TWMultipleChoiceQuestion localQuestion = (TWMultipleChoiceQuestion)ControlModule.pollingQuestion;
                             foreach (DeviceResponse device in devices)
@@ -83,7 +82,7 @@ namespace QualeNo.ResponseSource
                             }
                             break;
                         }
-                    case TWQuestion.TWQuestionType.ShortAnswer:
+                    case ValvoTia.TWQuestion.TWQuestionType.ShortAnswer:
                         {
                             TWShortAnswerQuestion localQuestion = (TWShortAnswerQuestion)ControlModule.pollingQuestion;
                             foreach (DeviceResponse device in devices)
@@ -96,7 +95,7 @@ namespace QualeNo.ResponseSource
                             }
                             break;
                         }
-                    case TWQuestion.TWQuestionType.NumericResponse:
+                    case ValvoTia.TWQuestion.TWQuestionType.NumericResponse:
                         {
                             TWNumericResponseQuestion localQuestion = (TWNumericResponseQuestion)ControlModule.pollingQuestion;
                             foreach (DeviceResponse device in devices)
@@ -109,7 +108,7 @@ namespace QualeNo.ResponseSource
                             }
                             break;
                         }
-                    case TWQuestion.TWQuestionType.HotSpot:
+                    case ValvoTia.TWQuestion.TWQuestionType.HotSpot:
                         {
                             TWHotSpotQuestion localQuestion = (TWHotSpotQuestion)ControlModule.pollingQuestion;
                             foreach (DeviceResponse device in devices)

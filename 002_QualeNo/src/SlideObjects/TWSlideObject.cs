@@ -7,7 +7,6 @@ using System.Drawing.Text;
 using System.Linq;
 using System.Timers;
 using QualeNo.Utilities;
-using ValvoTia.TWQuestion.TWCharts;
 using Microsoft.Office.Core;
 using Tasks = System.Threading.Tasks;
 using System.Windows.Forms;
@@ -21,7 +20,7 @@ namespace QualeNo.SlideObjects
     /// </summary>
     abstract class TWSlideObject
     {
-        protected Utilities.TWASlide parent;
+        protected TWASlide parent;
         protected Shape myShape;
 
         #region abstract methods
@@ -46,7 +45,7 @@ namespace QualeNo.SlideObjects
         /*
          * Class Methods
          */
-        public static void Delete(Utilities.TWASlide myParent, string ShapeName)
+        public static void Delete(TWASlide myParent, string ShapeName)
         {
             Shape shape = null;
             shape = myParent.FindShape(ShapeName);

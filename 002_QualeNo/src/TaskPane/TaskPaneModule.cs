@@ -64,7 +64,7 @@ namespace QualeNo.TaskPane
                     if (settingsPane.ContainsKey(ControlModule.powerPointApp.ActiveWindow.HWND))
                         return settingsPane[ControlModule.powerPointApp.ActiveWindow.HWND];
                     else
-                        return currentCTP.ContentControl;
+                        return (TWATaskPane)currentCTP.ContentControl;
                 }
             }
             set

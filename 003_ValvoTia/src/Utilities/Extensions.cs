@@ -1,6 +1,6 @@
 namespace ValvoTia.Utilities
 {
-    internal static class Extensions
+    public static class Extensions
     {
         public static bool ToBoolean(this string value)
         {

@@ -4,7 +4,7 @@ using System;
 using QualeNo.Utilities;
 using PelvoZo;
 using ValvoTia;
-using ControlModule = QualeNo.Globals.ControlModule;
+using ControlModule = QualeNo.ControlModule;
 
 namespace QualeNo.SlideObjects.CorrectAnswerIndicator
 {

@@ -4,7 +4,7 @@ using Microsoft.Office.Interop.PowerPoint;
 using PelvoZo;
 using ValvoTia;
 using QualeNo.Utilities;
-using ControlModule = QualeNo.Globals.ControlModule;
+using ControlModule = QualeNo.ControlModule;
 
 namespace QualeNo.SlideObjects.CorrectAnswerIndicator
 {

@@ -2,7 +2,7 @@ using Microsoft.Office.Interop.PowerPoint;
 using PelvoZo;
 using Microsoft.Office.Core;
 using QualeNo.Utilities;
-using ControlModule = QualeNo.Globals.ControlModule;
+using ControlModule = QualeNo.ControlModule;
 
 namespace QualeNo.SlideObjects.CountdownTimer
 {
@@ -35,7 +35,7 @@ namespace QualeNo.SlideObjects.CountdownTimer
             return null;
         }
 
-        public static CircleCountDown Create(TWASlide myParent, Shape baseShape)
+        public static CircleCountDown Create(TWASlide myParent, Shape baseShape = null)
         {
             TWSlideObject.Delete(myParent, COUNTDOWN_SHAPE);
             Shape circleShape = myParent.PPSlide.Shapes.AddShape(Microsoft.Office.Core.MsoAutoShapeType.msoShapeOval, -1000, -1000, 66, 66);

@@ -4,7 +4,7 @@ using Microsoft.Office.Interop.PowerPoint;
 using Microsoft.Office.Core;
 using PelvoZo;
 using ValvoTia;
-using ControlModule = QualeNo.Globals.ControlModule;
+using ControlModule = QualeNo.ControlModule;
 
 namespace QualeNo.SlideObjects.CountdownTimer
 {
@@ -132,7 +132,7 @@ namespace QualeNo.SlideObjects.CountdownTimer
                 endTime = DateTime.Now.AddSeconds(countdownTime);
                 countdownTimer.Start();
                 WriteCountdownTime(countdownTime);
-                QualeNo.Globals.ControlModule.showbar.UpdateCountdownTime(countdownTime);
+                QualeNo.ControlModule.showbar.UpdateCountdownTime(countdownTime);
             }
         }
 
@@ -149,7 +149,7 @@ namespace QualeNo.SlideObjects.CountdownTimer
         internal virtual void EndTimer()
         {
             StopTimer();
-            QualeNo.Globals.ControlModule.showbar.UpdateCountdownTime(0);
+            QualeNo.ControlModule.showbar.UpdateCountdownTime(0);
         }
 
         private void CountdownTimer_Tick(object sender, EventArgs e)
@@ -163,7 +163,7 @@ namespace QualeNo.SlideObjects.CountdownTimer
                 countdownTimer.Stop();
                 parent.AdvanceSlide();
                 EndTimer();
-                QualeNo.Globals.ControlModule.showbar.UpdateCountdownTime(count);
+                QualeNo.ControlModule.showbar.UpdateCountdownTime(count);
             }
             else
             {
@@ -171,7 +171,7 @@ namespace QualeNo.SlideObjects.CountdownTimer
                 {
                     lastTime = count;
                     WriteCountdownTime(count);
-                    QualeNo.Globals.ControlModule.showbar.UpdateCountdownTime(count);
+                    QualeNo.ControlModule.showbar.UpdateCountdownTime(count);
                 }
             }
         }

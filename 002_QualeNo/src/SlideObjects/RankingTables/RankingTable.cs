@@ -3,7 +3,7 @@ using Microsoft.Office.Interop.PowerPoint;
 using System;
 using QualeNo.TWCharts;
 using ValvoTia.TWQuestion.Models;
-using TWClasses = QualeNo.Utilities;
+using TWClasses = QualeNo;
 
 
 namespace QualeNo.SlideObjects.RankingTables
@@ -29,7 +29,7 @@ namespace QualeNo.SlideObjects.RankingTables
         /*
          * Class Methods
          */
-        public static RankingTable Create(TWClasses.TWASlide pollingSlide, Shape baseShape)
+        public static RankingTable Create(TWClasses.TWASlide pollingSlide, Shape baseShape = null)
         {
             Shape shape;
             if (baseShape == null)

@@ -1,4 +1,4 @@
-using BelriDex.Dialogs.MessageBoxWindow;
+using static BelriDex.Dialogs.MessageBoxWindow;
 using Microsoft.Office.Interop.PowerPoint;
 using System.Collections.Generic;
 using System.Collections;

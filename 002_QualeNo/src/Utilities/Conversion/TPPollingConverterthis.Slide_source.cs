@@ -2,6 +2,7 @@ using Microsoft.Office.Interop.PowerPoint;
 using System.Collections.Generic;
 using QualeNo.SlideObjects;
 using ValvoTia;
+using ValvoTia.Utilities;
 using ValvoTia.TWQuestion.Models;
 
 namespace QualeNo.Utilities.Conversion

@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using Microsoft.Office.Interop.PowerPoint;
 using Newtonsoft.Json;
 using PelvoZo;
+using ValvoTia.Utilities;
 using TWChartType = ValvoTia.TWChartType;
 using ChartValueFormat = ValvoTia.ChartValueFormat;
 using TwLabelFormat = ValvoTia.TWLabelFormat;
@@ -178,11 +179,11 @@ namespace QualeNo.Utilities.Conversion.TWBeta
 
                 if (options.answerOptions[i].isCorrect)
                 {
-                    answer.valuetype = ValvoTia.TWQuestion.Models.TWQuestionModel.TTValueType.Positive;
+                    answer.valuetype = ValvoTia.TWQuestion.Models.TWQuestionModel.TTValueType.Correct;
                 }
                 else
                 {
-                    answer.valuetype = ValvoTia.TWQuestion.Models.TWQuestionModel.TTValueType.Negative;
+                    answer.valuetype = ValvoTia.TWQuestion.Models.TWQuestionModel.TTValueType.Incorrect;
                 }
 
                 model.answers.answer.Add(answer);

@@ -1,0 +1,27 @@
+using System.Linq;
+using System.Windows;
+using QualeNo.Utilities.Conversion;
+
+namespace QualeNo.Dialogs
+{
+    /// <summary>
+    /// Interaction logic for ConversionWindow.xaml: what converting an older presentation found, slide by slide.
+    /// </summary>
+    public partial class ConversionWindow : Window
+    {
+        internal static void DisplayPrompt(TPConverter converter)
+        {
+            new ConversionWindow(converter).ShowDialog();
+        }
+
+        private ConversionWindow(TPConverter converter)
+        {
+            InitializeComponent();
+            lblSummary.Text = converter.FullyConvertibleSlides.Count + " slides were converted fully, " +
+                (converter.ConvertableWithMinor.Count + converter.ConvertableWithMajor.Count) + " with changes and " +
+                converter.NonconvertableSlides.Count + " could not be converted.";
+            lstMajor.ItemsSource = converter.MajorIssues.Select(issue => issue + " (" + converter.Issues[issue] + ")").ToList();
+            lstMinor.ItemsSource = converter.MinorIssues.Select(issue => issue + " (" + converter.Issues[issue] + ")").ToList();
+        }
+    }
+}
