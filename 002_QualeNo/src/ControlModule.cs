@@ -97,6 +97,7 @@ namespace QualeNo
             RemotePollServer.CommandReceived += RemotePollServer_CommandReceived;
             RemotePollServer.ReceiversChanged += RemotePollServer_ReceiversChanged;
             RemotePollServer.StatusChanged += RemotePollServer_StatusChanged;
+            RemotePollServer.Disconnected += RemotePollServer_Disconnected;
 
             if (UserSettings.SupportsClickers)
             {
@@ -119,10 +120,21 @@ namespace QualeNo
 
         static private void RemotePollServer_StatusChanged(object sender, EventArgs e)
         {
+            if (RemotePollServer.IsJoined)
+                RemotePollWarningWindow.Reconnected();
             if (RemotePollServer.IsConnected && !RemotePollServer.IsJoined && ResponseWareServer.GetInstance().IsConnected && RemotePollServer.IsConnected)
             {
                 RemotePollServer.JoinSession(BelviTroAccount.RemotePollServer, ResponseWareServer.GetInstance().SessionId);
             }
+        }
+
+        // The receivers' bridge lost its link to the session (retry joins it again) or ended
+        static private void RemotePollServer_Disconnected(object sender, EventArgs e)
+        {
+            if (RemotePollServer.IsConnected)
+                RemotePollWarningWindow.ShowWebDisconnected();
+            else
+                RemotePollWarningWindow.ShowDisconnected();
         }
 
         static private void RemotePollServer_CommandReceived(object sender, RemotePollServer.CommandArgs e)

@@ -99,7 +99,7 @@ namespace QualeNo {
         internal void SetQuestion(TWNumericResponseQuestionModel newQuestion) {
             _question = newQuestion;
 
-            _slide.Tags.Add(PollingSlide.QUESTION_DATA_TAG, JsonConvert.SerializeObject(_question));
+            _slide.Tags.Add(PollingSlide.QUESTION_DATA_TAG, _question.SaveQuestionXML());
         }
 
         public enum NumericScoringMethod {

@@ -109,7 +109,7 @@ namespace QualeNo {
         internal void SetQuestion(TWShortAnswerQuestionModel newQuestion) {
             _question = newQuestion;
 
-            _slide.Tags.Add(PollingSlide.QUESTION_DATA_TAG, JsonConvert.SerializeObject(_question));
+            _slide.Tags.Add(PollingSlide.QUESTION_DATA_TAG, _question.SaveQuestionXML());
         }
 
         public bool CaseSensitive {

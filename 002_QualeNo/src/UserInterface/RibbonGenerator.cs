@@ -96,6 +96,8 @@ namespace QualeNo.UserInterface
             createButton(softGroup, "Settings.Button", Translations.Preferences, Translations.PreferencesTip);
             createButton(softGroup, "Feedback.Button", BelriDex.Translations.Feedback, null);
             createButton(softGroup, "About.Button", Translations.About, Translations.AboutTip);
+            createButton(softGroup, "Help.Button", Translations.QuickStartGuide, null);
+            createButton(softGroup, "Debug.Button", "Debug", null);
 
             // Add Context Menus
             var contextMenus = ribbonXml.CreateElement("contextMenus");
@@ -175,7 +177,7 @@ namespace QualeNo.UserInterface
             }
             if (tip == null)
             {
-                button.SetAttribute("getScreentip", "callbackGetScreenTip");
+                button.SetAttribute("getScreentip", "callbackGetScreentip");
             }
             else
             {
@@ -259,7 +261,7 @@ namespace QualeNo.UserInterface
             }
             else
             {
-                menu.SetAttribute("getScreentip", "callbackGetScreenTip");
+                menu.SetAttribute("getScreentip", "callbackGetScreentip");
             }
             menu.SetAttribute("getVisible", "callbackGetVisible");
             menu.SetAttribute("getEnabled", "callbackGetEnabled");
