@@ -97,7 +97,7 @@ namespace QualeNo
             RemotePollServer.CommandReceived += RemotePollServer_CommandReceived;
             RemotePollServer.ReceiversChanged += RemotePollServer_ReceiversChanged;
             RemotePollServer.StatusChanged += RemotePollServer_StatusChanged;
-            RemotePollServer.Disconnected += RemotePollServer_Disconnected;
+            RemotePollServer.Disconnected += RemotePollWarningWindow.RemotePollServer_Disconnected;
 
             if (UserSettings.SupportsClickers)
             {
@@ -126,15 +126,6 @@ namespace QualeNo
             {
                 RemotePollServer.JoinSession(BelviTroAccount.RemotePollServer, ResponseWareServer.GetInstance().SessionId);
             }
-        }
-
-        // The receivers' bridge lost its link to the session (retry joins it again) or ended
-        static private void RemotePollServer_Disconnected(object sender, EventArgs e)
-        {
-            if (RemotePollServer.IsConnected)
-                RemotePollWarningWindow.ShowWebDisconnected();
-            else
-                RemotePollWarningWindow.ShowDisconnected();
         }
 
         static private void RemotePollServer_CommandReceived(object sender, RemotePollServer.CommandArgs e)

@@ -165,7 +165,7 @@ namespace DraleZaWeb
             RemotePollServer.CommandReceived += RemotePollServer_CommandReceived;
             RemotePollServer.ReceiversChanged += RemotePollServer_ReceiversChanged;
             RemotePollServer.StatusChanged += RemotePollServer_StatusChanged;
-            RemotePollServer.Disconnected += RemotePollServer_Disconnected;
+            RemotePollServer.Disconnected += RemotePollWarningWindow.RemotePollServer_Disconnected;
 
             JsonConvert.DefaultSettings = () => { return new JsonSerializerSettings
             {
@@ -217,15 +217,6 @@ namespace DraleZaWeb
             if (RemotePollServer.IsConnected && !RemotePollServer.IsJoined &&
                 ResponseWareServer.GetInstance().IsConnected && RemotePollServer.IsConnected)
                 RemotePollServer.JoinSession(BelviTroAccount.RemotePollServer, ResponseWareServer.GetInstance().SessionId);
-        }
-
-        // The receivers' bridge lost its link to the session (retry joins it again) or ended
-        private static void RemotePollServer_Disconnected(object sender, EventArgs e)
-        {
-            if (RemotePollServer.IsConnected)
-                RemotePollWarningWindow.ShowWebDisconnected();
-            else
-                RemotePollWarningWindow.ShowDisconnected();
         }
 
         private static void RemotePollServer_ReceiversChanged(object sender, EventArgs e)

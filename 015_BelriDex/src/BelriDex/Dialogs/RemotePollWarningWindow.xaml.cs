@@ -1,3 +1,4 @@
+using System;
 using System.Windows;
 using System.Windows.Controls;
 using BelviTroApi.Servers;
@@ -35,6 +36,15 @@ namespace BelriDex.Dialogs
             }
             else
                 instance.DisplayReconnect(Translations.RemotePollWebReconnectFailedPrompt);
+        }
+
+        /// <summary> For RemotePollServer.Disconnected: the receivers' bridge lost its link to the session (Retry joins it again) or ended. </summary>
+        public static void RemotePollServer_Disconnected(object sender, EventArgs e)
+        {
+            if (RemotePollLib.RemotePollServer.IsConnected)
+                ShowWebDisconnected();
+            else
+                ShowDisconnected();
         }
 
         public static void Reconnected()
