@@ -112,7 +112,8 @@ namespace Microsoft.Office.Core
             return pane;
         }
 
-        private static IEnumerable<Type> TypesOf(System.Reflection.Assembly assembly)
+        /// <summary> The assembly's types that load (the host finds the add-in's Connect this way too). </summary>
+        public static IEnumerable<Type> TypesOf(System.Reflection.Assembly assembly)
         {
             try
             {

@@ -31,12 +31,13 @@ namespace UnitTest.ResponseWare
 			server.Dispose();
 		}
 
-		private static List<Cookie> SignInCookies()
+		// Signs in at the stand-in's account service; its session cookies are the login data
+		internal static List<Cookie> SignInCookies(string baseUrl, string email, string password)
 		{
-			var login = (HttpWebRequest)WebRequest.Create(server.BaseUrl + "/account/authenticateApi/login");
+			var login = (HttpWebRequest)WebRequest.Create(baseUrl + "/account/authenticateApi/login");
 			login.Method = "POST";
 			login.CookieContainer = new CookieContainer();
-			byte[] body = Encoding.UTF8.GetBytes("{\"email\":\"live@example.org\",\"password\":\"pw\"}");
+			byte[] body = Encoding.UTF8.GetBytes("{\"email\":\"" + email + "\",\"password\":\"" + password + "\"}");
 			using (var stream = login.GetRequestStream()) stream.Write(body, 0, body.Length);
 			using (var response = (HttpWebResponse)login.GetResponse()) return response.Cookies.Cast<Cookie>().ToList();
 		}
@@ -53,7 +54,7 @@ namespace UnitTest.ResponseWare
 		public void StartSession()
 		{
 			rw.SetURL(server.BaseUrl + "/responseware", null);
-			rw.Authenticate(SignInCookies());
+			rw.Authenticate(SignInCookies(server.BaseUrl, "live@example.org", "pw"));
 			rw.ResponseReceived += OnResponse;
 			rw.PointResponseReceived += OnPoint;
 			rw.ClearResponseReceived += OnClear;

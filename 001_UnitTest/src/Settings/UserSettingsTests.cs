@@ -1,8 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using System.Net;
-using System.Text;
 using System.Reflection;
 using System.Threading;
 using BelviTroApi;
@@ -129,13 +127,7 @@ namespace UnitTest.Settings
 		// The login data the sign-in program hands over: the account service's session cookies
 		internal static string SignInData(string baseUrl, string email, string password)
 		{
-			var login = (HttpWebRequest)WebRequest.Create(baseUrl + "/account/authenticateApi/login");
-			login.Method = "POST";
-			login.CookieContainer = new CookieContainer();
-			byte[] body = Encoding.UTF8.GetBytes("{\"email\":\"" + email + "\",\"password\":\"" + password + "\"}");
-			using (var stream = login.GetRequestStream()) stream.Write(body, 0, body.Length);
-			using (var response = (HttpWebResponse)login.GetResponse())
-				return string.Join("; ", response.Cookies.Cast<Cookie>().Select(c => c.Name + "=" + c.Value));
+			return string.Join("; ", UnitTest.ResponseWare.LiveSessionTests.SignInCookies(baseUrl, email, password).Select(c => c.Name + "=" + c.Value));
 		}
 
 		[TestMethod]

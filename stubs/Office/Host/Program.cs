@@ -63,7 +63,7 @@ namespace PowerPointHost
         /// <summary> Creates the add-in by its ProgId and takes it through its life in the application. </summary>
         public static object Run(Assembly addin, PowerPoint.Application application, params string[] controls)
         {
-            Type connectType = TypesOf(addin).Single(t => t.GetCustomAttributes(typeof(ProgIdAttribute), false).Cast<ProgIdAttribute>().Any(p => p.Value == PROG_ID));
+            Type connectType = CTPFactory.TypesOf(addin).Single(t => t.GetCustomAttributes(typeof(ProgIdAttribute), false).Cast<ProgIdAttribute>().Any(p => p.Value == PROG_ID));
             object connect = Activator.CreateInstance(connectType);
             Console.WriteLine("created " + connectType.FullName);
             Array custom = new object[0];
@@ -93,19 +93,6 @@ namespace PowerPointHost
             ((IDTExtensibility2)connect).OnDisconnection(ext_DisconnectMode.ext_dm_HostShutdown, ref custom);
             Console.WriteLine("OnDisconnection done; the ribbon was invalidated " + ribbon.Invalidated.Count + " times");
             return connect;
-        }
-
-        // The add-in's types that load here (those built on WPF don't under Mono)
-        private static IEnumerable<Type> TypesOf(Assembly assembly)
-        {
-            try
-            {
-                return assembly.GetTypes();
-            }
-            catch (ReflectionTypeLoadException ex)
-            {
-                return ex.Types.Where(t => t != null);
-            }
         }
 
         private static void Invoke(object connect, string callback, params object[] args)
