@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Drawing;
 using System.Drawing.Drawing2D;
 using System.Drawing.Imaging;
+using System.Drawing.Text;
 using TTChartEngine.ChartEngines;
 
 namespace TTChartEngine
@@ -39,27 +40,65 @@ namespace TTChartEngine
         public List<PointF> correctPoints;
         public List<PointF> incorrectPoints;
 
-        // The vertical bar engine is the only one there is: every chart type but HotSpot is drawn with it
         private readonly iTTChartEngine barEngine = new TTVerticalChartEngine();
+        private readonly iTTChartEngine horizontalEngine = new TTHorizontalChartEngine();
+        private readonly iTTChartEngine pieEngine = new TTPieChartEngine();
+        private readonly iTTChartEngine cloudEngine = new TTWordcloudChartEngine();
 
         public Image GenerateImage(TTChartResults data, Size size, TTChartEngineType type)
         {
             DesiredSize = size;
             mainDataSet = data;
-            if (type == TTChartEngineType.HotSpot)
+            switch (type)
             {
-                return GenerateHotSpotImage();
+                case TTChartEngineType.HotSpot:
+                    return GenerateHotSpotImage();
+                case TTChartEngineType.HorizontalBar:
+                    return horizontalEngine.GenerateImage(this);
+                case TTChartEngineType.Pie:
+                    return pieEngine.GenerateImage(this);
+                case TTChartEngineType.Cloud:
+                case TTChartEngineType.Wordcloud:
+                    return cloudEngine.GenerateImage(this);
+                default:
+                    return barEngine.GenerateImage(this);
             }
-            return barEngine.GenerateImage(this);
+        }
+
+        // A new picture of the desired size, cleared to the background color, with its graphic to draw on
+        internal Bitmap NewImage(out Graphics graphic)
+        {
+            Bitmap image = new Bitmap(DesiredSize.Width, DesiredSize.Height, PixelFormat.Format32bppArgb);
+            graphic = Graphics.FromImage(image);
+            graphic.SmoothingMode = SmoothingMode.AntiAlias;
+            graphic.TextRenderingHint = TextRenderingHint.AntiAlias;
+            graphic.Clear(BackgroundColor);
+            return image;
+        }
+
+        // The colors an engine draws with: the caller's, else the defaults, at least ten of them
+        internal Color[] ChartColors()
+        {
+            Color[] colors = Colors == null || Colors.Length == 0 ? TTVerticalChartEngine.defaultColors : Colors;
+            return colors.Length < 10 ? GenerateColors(colors, 10) : colors;
+        }
+
+        // A result's value as the value format says: its count, or its share of the responses
+        internal string ValueLabel(TTChartResults.TTChartResult result)
+        {
+            if (ValueFormat == ChartValueFormat.COUNT)
+            {
+                return result.count.ToString();
+            }
+            return TTVerticalChartEngine.FormatChartValue(ValueFormat, (double)result.count / Math.Max(1, mainDataSet.responseCount));
         }
 
         private Image GenerateHotSpotImage()
         {
-            Bitmap image = new Bitmap(DesiredSize.Width, DesiredSize.Height, PixelFormat.Format32bppArgb);
-            using (Graphics graphic = Graphics.FromImage(image))
+            Graphics graphic;
+            Bitmap image = NewImage(out graphic);
+            using (graphic)
             {
-                graphic.SmoothingMode = SmoothingMode.AntiAlias;
-                graphic.Clear(BackgroundColor);
                 if (correctAreas != null)
                 {
                     using (Brush areaBrush = new SolidBrush(Color.FromArgb(96, Color.Green)))

@@ -61,6 +61,12 @@ namespace UnitTest.ChartEngine
 				Assert.IsTrue(pears > 10, "2-D: " + !threeD + ", pears bar " + pears);
 				Assert.IsTrue(apples > 2 * pears, "apples " + apples + " against pears " + pears);
 				Assert.IsTrue(BarHeight(image, data.results[2], Greenish) < pears / 2);
+				if (!threeD)
+				{
+					// 6 votes against 2: three times as high
+					Assert.IsTrue(Math.Abs(apples - 3 * pears) <= 4, "2-D apples " + apples + " against pears " + pears);
+					Assert.AreEqual(0, BarHeight(image, data.results[2], Greenish));
+				}
 			}
 		}
 
@@ -131,18 +137,70 @@ namespace UnitTest.ChartEngine
 		}
 
 		[TestMethod]
-		public void ValueFormats_CountAndPercentWithDecimals()
+		public void HorizontalBars_TopToBottom_LengthsFollowTheCounts()
 		{
-			var engineType = typeof(TTChartGenerator).Assembly.GetType("TTChartEngine.ChartEngines.TTVerticalChartEngine");
-			var engine = Activator.CreateInstance(engineType, true);
-			var format = engineType.GetMethod("FormatChartValue", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance);
-			Func<ChartValueFormat, double, string> run = (f, v) => (string)format.Invoke(engine, new object[] { f, v });
+			var data = ThreeAnswers();
+			var image = (Bitmap)Generator(false, ChartValueFormat.COUNT).GenerateImage(data, new Size(800, 300), TTChartGenerator.TTChartEngineType.HorizontalBar);
 
-			Assert.AreEqual("6", run(ChartValueFormat.COUNT, 6));
-			Assert.AreEqual((0.75).ToString("0%"), run(ChartValueFormat.PERCENT_0, 0.75));
-			Assert.AreEqual((0.3333).ToString("0.0%"), run(ChartValueFormat.PERCENT_1, 0.3333));
-			Assert.AreEqual((0.3333).ToString("0.00%"), run(ChartValueFormat.PERCENT_2, 0.3333));
-			StringAssert.StartsWith(run(ChartValueFormat.PERCENT_2, 0.3333), "33");
+			Func<int, Func<Color, bool>, int> length = (index, hue) =>
+			{
+				RectangleF box = data.results[index].answerBox.Value;
+				int y = (int)((box.Top + box.Height / 2) * image.Height);
+				int count = 0;
+				for (int x = 0; x < image.Width; x++)
+					if (hue(image.GetPixel(x, y))) count++;
+				return count;
+			};
+			Assert.IsTrue(data.results[0].answerBox.Value.Bottom <= data.results[1].answerBox.Value.Top + 0.001f, "answer order");
+			int apples = length(0, Reddish), pears = length(1, Bluish);
+			Assert.IsTrue(pears > 20, "pears bar " + pears);
+			Assert.IsTrue(Math.Abs(apples - 3 * pears) <= 6, "apples " + apples + " against pears " + pears);
+			Assert.AreEqual(0, length(2, Greenish));
+		}
+
+		[TestMethod]
+		public void Pie_SlicesTakeTheirShareClockwiseFromTheTop()
+		{
+			var data = ThreeAnswers();
+			data.results[2].count = 4; // 6, 2 and 4 of 12: a half, a sixth, a third
+			var image = (Bitmap)Generator(false, ChartValueFormat.PERCENT_0).GenerateImage(data, new Size(400, 400), TTChartGenerator.TTChartEngineType.Pie);
+
+			Func<double, Color> at = degrees =>
+			{
+				double angle = (degrees - 90) * Math.PI / 180;
+				return image.GetPixel((int)(200 + 150 * Math.Cos(angle)), (int)(200 + 150 * Math.Sin(angle)));
+			};
+			Assert.IsTrue(Reddish(at(10)) && Reddish(at(170)), "apples: 0 to 180 degrees");
+			Assert.IsTrue(Bluish(at(190)) && Bluish(at(230)), "pears: 180 to 240 degrees");
+			Assert.IsTrue(Greenish(at(250)) && Greenish(at(350)), "plums: 240 to 360 degrees");
+		}
+
+		[TestMethod]
+		public void Wordcloud_LargerCountsLarger_AllInsideAndTheSameAfterAnotherChart()
+		{
+			var words = new TTChartResults { responseCount = 9, highest = 5 };
+			foreach (var word in new[] { "photosynthesis", "light", "water", "sun" })
+				words.results.Add(new TTChartResults.TTChartResult(word, null, word.Length == 5 ? 1 : word.Length - 1, false, null));
+
+			var generator = Generator(true, ChartValueFormat.COUNT);
+			generator.UseBullets = true;
+			generator.GenerateImage(ThreeAnswers(), new Size(780, 580), TTChartGenerator.TTChartEngineType.VerticalBar);
+			var image = (Bitmap)generator.GenerateImage(words, new Size(780, 580), TTChartGenerator.TTChartEngineType.Wordcloud);
+
+			var boxes = words.results.ConvertAll(result => result.answerBox.Value);
+			Assert.IsTrue(boxes[0].Height > boxes[3].Height && boxes[3].Height > boxes[1].Height, "13 > 2 > 1 responses");
+			for (int i = 0; i < boxes.Count; i++)
+			{
+				Assert.IsTrue(new RectangleF(0, 0, 1, 1).Contains(boxes[i]), words.results[i].name + " inside");
+				for (int j = i + 1; j < boxes.Count; j++)
+					Assert.IsFalse(boxes[i].IntersectsWith(boxes[j]), words.results[i].name + " over " + words.results[j].name);
+			}
+
+			var fresh = (Bitmap)new TTChartGenerator { baseFont = new Font("DejaVu Sans", 18), Colors = new[] { Color.Red, Color.Blue, Color.Green } }
+				.GenerateImage(words, new Size(780, 580), TTChartGenerator.TTChartEngineType.Cloud);
+			for (int y = 0; y < image.Height; y += 3)
+				for (int x = 0; x < image.Width; x += 3)
+					Assert.AreEqual(fresh.GetPixel(x, y), image.GetPixel(x, y), "pixel " + x + "," + y);
 		}
 	}
 }

@@ -47,7 +47,7 @@ namespace TTChartEngine.ChartEngines
 
         private Color[] _colors;
 
-        private Color[] defaultColors ={
+        internal static Color[] defaultColors ={
             Color.Blue,
             Color.Red,
             Color.Yellow,
@@ -393,7 +393,7 @@ namespace TTChartEngine.ChartEngines
                     barResult = (double)result.count / (double)this._data.responseCount;
                 }
 
-                currentBarY = this._marginTop + (int)(this._barThickness / 3) + this._chartHeight - (int)(this._chartHeight * (barResult / this._maxResult));
+                currentBarY = this._marginTop + (this._using3D ? (int)(this._barThickness / 3) : 0) + this._chartHeight - (int)(this._chartHeight * (barResult / this._maxResult));
 
                 int barWidth = (int)this._barThickness;
                 int barHeight = this._marginTop + this._chartHeight - currentBarY;
@@ -663,7 +663,7 @@ namespace TTChartEngine.ChartEngines
             }
         }
 
-        private string FormatChartValue(ChartValueFormat format, double value)
+        internal static string FormatChartValue(ChartValueFormat format, double value)
         {
             string returnValue = string.Empty;
 
