@@ -50,16 +50,16 @@ namespace QualeNo
 
 			switch (slideType)
 			{
-				case Slides.TPSlideType.MultipleChoice:
+				case Slides.TPSlideType.MultiChoiceSlide:
 					slide = MultipleChoiceSlide.CreateSlide((TWMultipleChoiceQuestionModel)question);
 					break;
-				case Slides.TPSlideType.ShortAnswer:
+				case Slides.TPSlideType.ShortAnswerSlide:
 					slide = ShortAnswerSlide.CreateSlide((TWShortAnswerQuestionModel)question);
 					break;
 				case Slides.TPSlideType.WordCloudSlideV2:
 					slide = WordCloudSlide.CreateSlide((TWShortAnswerQuestionModel)question);
 					break;
-				case Slides.TPSlideType.Numeric:
+				case Slides.TPSlideType.NumericSlide:
 					slide = NumericResponseSlide.CreateSlide((TWNumericResponseQuestionModel)question);
 					break;
 				case Slides.TPSlideType.HotSpot:
@@ -114,18 +114,18 @@ namespace QualeNo
 			{
 				switch (slideType)
 				{
-					case Slides.TPSlideType.MultipleChoice:
+					case Slides.TPSlideType.MultiChoiceSlide:
 					case Slides.TPSlideType.TrueFalse:
 					case Slides.TPSlideType.YesNo:
 						pollingSlide = MultipleChoiceSlide.LoadSlide(slide);
 						break;
-					case Slides.TPSlideType.ShortAnswer:
+					case Slides.TPSlideType.ShortAnswerSlide:
 						pollingSlide = ShortAnswerSlide.LoadSlide(slide);
 						break;
 					case Slides.TPSlideType.WordCloudSlideV2:
 						pollingSlide = WordCloudSlide.LoadSlide(slide);
 						break;
-					case Slides.TPSlideType.Numeric:
+					case Slides.TPSlideType.NumericSlide:
 						pollingSlide = NumericResponseSlide.LoadSlide(slide);
 						break;
 					case Slides.TPSlideType.HotSpot:

@@ -73,21 +73,28 @@ namespace UnitTest.AddIn
 			Assert.IsNotNull(slide.chart);
 
 			var question = ValvoTia.TWQuestion.TWBaseQuestion.CreateQuestion(slide.Question);
-			question.AddResponse("d1", "A");
-			question.AddResponse("d2", "A");
-			question.AddResponse("d3", "B");
-			slide.ShowResults(question.FinalResults);
+			question.AddResponse("d1", "1");
+			question.AddResponse("d2", "1");
+			question.AddResponse("d3", "2");
+			question.AddResponse("d4", "C");
+			var results = question.FinalResults;
+			Assert.AreEqual(3, results.responseCount);
+			CollectionAssert.AreEqual(new[] { 2, 1 }, results.results.ConvertAll(r => r.count));
+			slide.ShowResults(results);
 
 			Assert.IsNotNull(chartShape.Fill.Picture, "the chart image fills the shape");
 			using (var image = System.Drawing.Image.FromStream(new System.IO.MemoryStream(chartShape.Fill.Picture)))
 				Assert.IsTrue(image.Width > 0 && image.Height > 0);
 		}
 
-		// An older deck is analysed slide by slide, each issue counted once per kind
+		// An older deck is analysed slide by slide, each issue counted once per kind; its polling slides become
+		// slides of the current kinds
 		[TestMethod]
-		public void OldDeck_IsAnalysed()
+		public void OldDeck_IsAnalysedAndItsPollingSlidesConverted()
 		{
 			Presentation deck = new Application().CreatePresentation("Old deck");
+			Slide number = NewSlide(deck, "NumberSlide", Choice);
+			Slide range = NewSlide(deck, "RangeSlide", Legs);
 			NewSlide(deck, "EssaySlide", null);
 			NewSlide(deck, "EssaySlide", null);
 			NewSlide(deck, "BestTeamSlide", null);
@@ -97,6 +104,11 @@ namespace UnitTest.AddIn
 			Assert.AreEqual(2, converter.Issues[ConversionText.Essay]);
 			CollectionAssert.Contains(converter.MinorIssues, ConversionText.Essay);
 			CollectionAssert.Contains(converter.MajorIssues, ConversionText.TeamMVP);
+
+			Assert.AreEqual("MultiChoiceSlide", number.Tags[TWASlide.SLIDE_TYPE_TAG]);
+			Assert.AreEqual("Colour?", ((MultipleChoiceSlide)TWASlide.LoadSlide(number)).Question.questiontext);
+			Assert.AreEqual("NumericSlide", range.Tags[TWASlide.SLIDE_TYPE_TAG]);
+			Assert.AreEqual("Legs?", ((NumericResponseSlide)TWASlide.LoadSlide(range)).Question.questiontext);
 		}
 	}
 }

@@ -17,9 +17,8 @@ namespace QualeNo.Dialogs
         private ConversionWindow(TPConverter converter)
         {
             InitializeComponent();
-            lblSummary.Text = converter.FullyConvertibleSlides.Count + " slides were converted fully, " +
-                (converter.ConvertableWithMinor.Count + converter.ConvertableWithMajor.Count) + " with changes and " +
-                converter.NonconvertableSlides.Count + " could not be converted.";
+            lblSummary.Text = string.Format(Translations.PresentationAnalysisMessage, null, converter.FullyConvertibleSlides.Count,
+                converter.ConvertableWithMinor.Count + converter.ConvertableWithMajor.Count, converter.NonconvertableSlides.Count);
             lstMajor.ItemsSource = converter.MajorIssues.Select(issue => issue + " (" + converter.Issues[issue] + ")").ToList();
             lstMinor.ItemsSource = converter.MinorIssues.Select(issue => issue + " (" + converter.Issues[issue] + ")").ToList();
         }

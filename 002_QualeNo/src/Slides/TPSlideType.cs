@@ -11,10 +11,6 @@ namespace QualeNo.Slides
         HotSpot,
         TrueFalse,
         YesNo,
-        // The names the polling slides use for the same kinds
-        MultipleChoice = MultiChoiceSlide,
-        ShortAnswer = ShortAnswerSlide,
-        Numeric = NumericSlide,
         // Kinds of the older add-in
         NumberSlide = 100,
         DemographicSlide,

@@ -12,6 +12,7 @@ namespace QualeNo.Utilities.Conversion
         public TPMultichoiceConverter(Slide source)
         {
             slide = source;
+            currentType = Slides.TPSlideType.MultiChoiceSlide;
         }
 
         internal override TWQuestionModel question {

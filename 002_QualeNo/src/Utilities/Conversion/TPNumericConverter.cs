@@ -12,6 +12,7 @@ namespace QualeNo.Utilities.Conversion
         public TPNumericConverter(Slide source)
         {
             slide = source;
+            currentType = Slides.TPSlideType.NumericSlide;
             
         }
 

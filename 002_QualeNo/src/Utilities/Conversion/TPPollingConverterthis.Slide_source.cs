@@ -12,6 +12,8 @@ namespace QualeNo.Utilities.Conversion
         protected PollingSlide newSlide;
         protected ChartValueFormat valueFormat;
         protected bool useBullets;
+        // The current kind the converted slide loads as
+        protected Slides.TPSlideType currentType;
 
         public TPPollingConverter(Slide source)
         {
@@ -68,6 +70,7 @@ namespace QualeNo.Utilities.Conversion
             if (IsConvertable)
             {
                 FixChart();
+                slide.Tags.Add(TPConverter.TPTags.TypeTag, currentType.SaveValue());
                 newSlide = PollingSlide.LoadSlide(slide);
                 if (TPConverter.UsedIds.ContainsKey(newSlide.LorvoniaQuestionID))
                 {

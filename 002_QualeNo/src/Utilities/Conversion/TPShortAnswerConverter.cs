@@ -12,6 +12,7 @@ namespace QualeNo.Utilities.Conversion
         public TPShortAnswerConverter(Slide source)
         {
             slide = source;
+            currentType = Slides.TPSlideType.ShortAnswerSlide;
         }
 
         internal override TWQuestionModel question {

@@ -9,7 +9,7 @@ namespace BelviTroAddin.Utilities.Analytics
         public static void SlideShown(TWASlide slide)
         {
             bool isUnsupportedSlide = (slide != null && slide is UnsupportedSlide);
-            TWAnalytics.DisplayedSlide(isUnsupportedSlide);
+            TWAnalytics.DisplayedSlide(!isUnsupportedSlide);
         }
 
         public static void PollingOpened(PollingSlide slide)
