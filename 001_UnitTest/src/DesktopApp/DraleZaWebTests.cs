@@ -15,21 +15,31 @@ namespace UnitTest.DesktopApp
 		private const string Spot = "<questionlist><questions><hotspot><questiontext>Where?</questiontext><areas><group><name>left</name><valuetype>1</valuetype>"
 			+ "<shapes><rectangle left=\"0\" top=\"0\" right=\"0.5\" bottom=\"0.5\" /></shapes></group></areas></hotspot></questions></questionlist>";
 
-		// The Anywhere window redraws the final hot-spot results on each refresh
+		// The Anywhere window redraws the final hot-spot results on each refresh: the points and the correct area
 		[TestMethod]
-		public void HotSpotChart_KeepsTheResultsPoints_AcrossRefreshes()
+		public void HotSpotChart_DrawsThePointsAndCorrectArea_AcrossRefreshes()
 		{
 			var spot = (TWHotSpotQuestion)TWBaseQuestion.CreateQuestion(TWQuestionModel.LoadQuestionXML(Spot));
 			spot.AddPointResponse("d1", new RWPoint(0.25f, 0.25f));
 			spot.AddPointResponse("d2", new RWPoint(0.75f, 0.75f));
-			ChartModule.hotspotImage = new Bitmap(320, 180);
+			var picture = new Bitmap(320, 180);
+			using (Graphics g = Graphics.FromImage(picture)) g.Clear(Color.White);
+			ChartModule.hotspotImage = picture;
 			TWResults results = spot.FinalResults;
 			int points = results.otherPoints.Count;
 
 			using (Image first = ChartModule.CreateHotspotImage(results, (TWHotSpotQuestionModel)spot.baseModel))
-			using (Image second = ChartModule.CreateHotspotImage(results, (TWHotSpotQuestionModel)spot.baseModel))
+			using (Bitmap second = (Bitmap)ChartModule.CreateHotspotImage(results, (TWHotSpotQuestionModel)spot.baseModel))
 			{
 				Assert.AreEqual(new Size(320, 180), second.Size);
+				foreach (Point mark in new[] { new Point(80, 45), new Point(240, 135) })
+				{
+					Color c = second.GetPixel(mark.X, mark.Y);
+					Assert.IsTrue(c.B > c.R + 60 && c.B > c.G + 60, "a point's mark at " + mark + ": " + c);
+				}
+				Color area = second.GetPixel(140, 10);
+				Assert.IsTrue(area.G > area.R + 30 && area.G > area.B + 30, "the correct area tinted: " + area);
+				Assert.AreEqual(Color.White.ToArgb(), second.GetPixel(300, 10).ToArgb(), "the rest untouched");
 			}
 			Assert.AreEqual(points, spot.FinalResults.otherPoints.Count);
 		}

@@ -679,7 +679,10 @@ namespace DraleZaWeb.Dialogs
 
         private void mnuTrueFalse_Click(object sender, RoutedEventArgs e)
         {
-            
+            TWMultipleChoiceQuestionModel question = (TWMultipleChoiceQuestionModel)MakeSingleResponseQuestion(0);
+            question.answers.answer.Add(new TWMultipleChoiceQuestionModel.TPAnswer("True"));
+            question.answers.answer.Add(new TWMultipleChoiceQuestionModel.TPAnswer("False"));
+            StartPolling(question);
         }
 
         private void mnuShortAnswer_Click(object sender, RoutedEventArgs e)

@@ -296,9 +296,7 @@ namespace BelriDex.Dialogs
 
 			userSettings.showCountdownTimer = optEnableCountdownYes.IsChecked.GetValueOrDefault();
 			userSettings.autoStartCountdown = optStartCountdownYes.IsChecked.GetValueOrDefault();
-			int seconds;
-			if (int.TryParse(txtSeconds.Text, out seconds))
-				userSettings.countdownTime = seconds;
+			userSettings.countdownTime = int.Parse(txtSeconds.Text);
 		}
 
 		public void DisplayAnywhereSettings()
@@ -333,14 +331,9 @@ namespace BelriDex.Dialogs
 			userSettings.chartValueFormatAW = (optPercentAW.IsChecked.GetValueOrDefault()) ? ChartValueFormat.PERCENT : ChartValueFormat.COUNT;
 			userSettings.sendScreenshotToParticipantsAW = optSendScreenshotAW.IsChecked.GetValueOrDefault();
 
-			int number;
-			double points;
-			if (int.TryParse(txtAnswerCount.Text, out number))
-				userSettings.defaultAnswerChoicesAW = number;
-			if (double.TryParse(txtCorrectPointsAW.Text, out points))
-				userSettings.correctPointsAW = points;
-			if (int.TryParse(txtSecondsAW.Text, out number))
-				userSettings.countdownTimeAW = number;
+			userSettings.defaultAnswerChoicesAW = int.Parse(txtAnswerCount.Text);
+			userSettings.correctPointsAW = double.Parse(txtCorrectPointsAW.Text);
+			userSettings.countdownTimeAW = int.Parse(txtSecondsAW.Text);
 		}
 
 

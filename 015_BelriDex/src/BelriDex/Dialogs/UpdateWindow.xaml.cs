@@ -14,7 +14,8 @@ namespace BelriDex.Dialogs
     /// <summary>
     /// Interaction logic for UpdateWindow.xaml. The region's content server lists the newest version of the add-in
     /// and of the desktop app (updates/addin|desktop/version.json) beside its installer (setup.exe). A chosen update
-    /// is downloaded now and its installer started by LaunchUpdate when the program ends.
+    /// is downloaded now and its installer started by LaunchUpdate when the program ends: the add-in's host calls it, the
+    /// desktop app's own end does.
     /// </summary>
     public partial class UpdateWindow : Window
     {
@@ -23,6 +24,7 @@ namespace BelriDex.Dialogs
 
         private string updateUrl;
         private string versionText;
+        private bool desktop;
 
         /// <summary> Offers a newer version unless the user chose to ignore it. </summary>
         public static void AutoCheckUpdate(Version version, string appDirectory, bool desktop)
@@ -33,7 +35,7 @@ namespace BelriDex.Dialogs
                 UpdateVersion available = FindUpdate(url, version);
                 if (available != null && UserSettings.IgnoreVersionUpdate != VersionText(available))
                 {
-                    new UpdateWindow(url, available, true).ShowDialog();
+                    new UpdateWindow(url, available, true, desktop).ShowDialog();
                 }
             }
             catch (Exception ex)
@@ -54,7 +56,7 @@ namespace BelriDex.Dialogs
                     MessageBoxWindow.ShowMessage(Translations.NoUpdate, Translations.Update);
                     return false;
                 }
-                return new UpdateWindow(url, available, false).ShowDialog() == true;
+                return new UpdateWindow(url, available, false, desktop).ShowDialog() == true;
             }
             catch (Exception ex)
             {
@@ -93,8 +95,9 @@ namespace BelriDex.Dialogs
             return version.major + "." + version.minor + "." + version.patch;
         }
 
-        private UpdateWindow(string updateUrl, UpdateVersion available, bool offerIgnore)
+        private UpdateWindow(string updateUrl, UpdateVersion available, bool offerIgnore, bool desktop)
         {
+            this.desktop = desktop;
             InitializeComponent();
             WindowBehavior.TrySetOwner(this);
             this.updateUrl = updateUrl;
@@ -114,6 +117,10 @@ namespace BelriDex.Dialogs
                     client.DownloadFile(updateUrl + "setup.exe", installer);
                 }
                 pendingInstaller = installer;
+                if (desktop)
+                {
+                    Application.Current.Exit += (s, args) => LaunchUpdate();
+                }
                 DialogResult = true;
             }
             catch (Exception ex)
