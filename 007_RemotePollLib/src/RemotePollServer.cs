@@ -500,6 +500,7 @@ namespace RemotePollLib
 
             client = null;
             _receivers.Clear();
+            isJoined = false;
 
             // Give the worker up to a second to shut down before the listener is stopped
             DateTime timeout = DateTime.Now.AddSeconds(1);

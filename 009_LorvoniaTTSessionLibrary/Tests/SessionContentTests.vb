@@ -174,7 +174,10 @@ Public Class SessionXmlRuleTests
         Dim previous = Threading.Thread.CurrentThread.CurrentCulture
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
         Try
+            Assert.IsFalse(New TTSession().Load(New MemoryStream(System.Text.Encoding.UTF8.GetBytes("<other/>"))))
+            Assert.AreEqual("de-DE", Threading.Thread.CurrentThread.CurrentCulture.Name, "after a file with no session")
             Dim session As New TTSession(TTSessionType.DraleZa)
+            Assert.IsTrue(session.MakeAnonymous(), "its list is saved with the anonymous flag alone")
             Dim numeric As NumericResponseQuestion = session.AddQuestion(TTQuestionType.Numeric)
             numeric.NumericValueType = NumericResponseValueType.RangeOnly
             numeric.MinimumValue = 1.5

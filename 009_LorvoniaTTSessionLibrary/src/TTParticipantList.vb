@@ -292,6 +292,7 @@ Public Class TTParticipantList
         ' values unchanged.
         If srData.IsEmptyElement = True Then
             srData.Read()
+            Call RestoreCultureInfo()
             Return False
         End If
         ' A file with no guid element leaves the list with Guid.Empty.
@@ -599,6 +600,7 @@ Public Class TTParticipantList
             If Me._anonymousList Then
                 ConditionalNode(xWriter, "anonymous", Me._anonymousList)
                 xWriter.WriteEndElement()
+                Call RestoreCultureInfo()
                 Exit Sub
             End If
             ' No guid element is written for an empty GUID, which Load then reads back as

@@ -1668,7 +1668,10 @@ Partial Public Class TTSession
                 srData.Read()
             End If
         End While
-        If srData.EOF Then Return False
+        If srData.EOF Then
+            PublicMethods.RestoreCultureInfo()
+            Return False
+        End If
         srData.Read()
 
         ' The loop stops at the first end element. That is </session> as long as each handler

@@ -326,7 +326,7 @@ Public Class TTSessionMetaData
   Private _instructorSeatCount As Integer = 0
   Public WriteOnly Property InstructorSeatCount As Integer
     Set(value As Integer)
-      _instructorSeatCount = value
+      _instructorSeatCount = 0
     End Set
   End Property
 

@@ -184,6 +184,13 @@ namespace CloudServer
             {
                 return Login(JObject.Parse(Encoding.UTF8.GetString(request.Body)));
             }
+            // The content address serves the files of the folder cdn/ beside the stand-in, as a plain web server
+            if (path.StartsWith("/cdn/") && request.Method == "GET")
+            {
+                string content = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "cdn", path.Substring(5));
+                return !path.Contains("..") && File.Exists(content)
+                    ? new Response { ContentType = "application/octet-stream", Body = File.ReadAllBytes(content) } : Response.Error(404, "no such file");
+            }
             Match presenter = Regex.Match(path, "^/responseware/legacy/pollingPresenter/([^/]+)$");
             if (presenter.Success)
             {

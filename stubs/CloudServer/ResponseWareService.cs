@@ -27,6 +27,7 @@ namespace CloudServer
             public JObject question;
             public List<JObject> displays = new List<JObject>();
             public List<string> received = new List<string>();
+            public Dictionary<string, JObject> participants = new Dictionary<string, JObject>();
             internal PresenterSocket socket;
         }
 
@@ -69,6 +70,9 @@ namespace CloudServer
                     }
                     liveSessions[name] = new LiveSession { id = name, owner = account, courseId = (string)json["courseId"], pollingSessionId = (string)json["pollingSessionId"] };
                     return Response.Json(new JObject { ["sessionName"] = name, ["websocketUrl"] = BaseUrl + "/responseware/legacy/pollingPresenter/" + name }.ToString());
+                case "POST /responseware/legacy/sessionApi/getParticipants":
+                    LiveSession joined = OwnSession(id, account);
+                    return joined == null ? RwError("SESSION_NOT_FOUND") : Response.Json(new JObject { ["participants"] = new JArray(joined.participants.Values) }.ToString());
                 case "POST /responseware/legacy/sessionApi/end":
                     if (!liveSessions.TryGetValue(id ?? "", out LiveSession ended) || ended.owner != account)
                     {
@@ -138,6 +142,10 @@ namespace CloudServer
                 {
                     session.question = (JObject)json["question"];
                     session.state = (string)session.question["type"] == "INFO_SLIDE" ? "PRESENTING" : "POLLING";
+                    if (session.state == "POLLING" && session.pollingSessionId != null)
+                    {
+                        KeepResultQuestion(session.pollingSessionId, session.question);
+                    }
                     return Response.Json("{}");
                 }
             }
@@ -160,6 +168,32 @@ namespace CloudServer
                 return Response.Json("{}");
             }
             return null;
+        }
+
+        // The service keeps each polled question in the results session the live session was created with, in the
+        // results service's form; polled again, it takes the place of the one kept before
+        private void KeepResultQuestion(string resultsSessionId, JObject polled)
+        {
+            var kept = new JObject { ["id"] = polled["id"], ["points"] = polled["points"] };
+            switch ((string)polled["type"])
+            {
+                case "MULTIPLE_CHOICE":
+                    kept["type"] = "multipleChoice";
+                    kept["answers"] = new JArray(polled["answers"].Select((answer, i) => new JObject { ["id"] = i.ToString(), ["text"] = answer["text"], ["isCorrect"] = answer["correctAnswer"] }));
+                    break;
+                case "HOT_SPOT":
+                    kept["type"] = "hotspot";
+                    kept["correctAnswerRectangles"] = polled["correctAnswerRectangles"];
+                    break;
+                default:
+                    bool numeric = (string)polled["responseType"] == "NUMERIC";
+                    kept["type"] = numeric ? "numeric" : "shortAnswer";
+                    kept[numeric ? "correctValue" : "keywords"] = polled[numeric ? "correctValue" : "keywords"];
+                    break;
+            }
+            resultQuestions.TryGetValue(resultsSessionId, out List<JObject> questions);
+            questions?.RemoveAll(question => (string)question["id"] == (string)kept["id"]);
+            AddResultQuestion(resultsSessionId, kept);
         }
 
         private LiveSession OwnSession(string id, Account account)
@@ -208,11 +242,13 @@ namespace CloudServer
             var fields = new JArray();
             if (firstName != null) fields.Add(new JObject { ["name"] = "FIRST_NAME", ["value"] = firstName });
             if (lastName != null) fields.Add(new JObject { ["name"] = "LAST_NAME", ["value"] = lastName });
-            SendEvents(sessionId, new JObject
+            var connected = new JObject
             {
                 ["type"] = "PARTICIPANT_CONNECTED_TO_SESSION", ["deviceId"] = deviceId, ["timeStamp"] = DateTime.Now,
                 ["deviceType"] = "WEB", ["deviceOsVersion"] = "1", ["appVersion"] = "1", ["fields"] = fields
-            });
+            };
+            lock (sync) Session(sessionId).participants[deviceId] = connected;
+            SendEvents(sessionId, connected);
         }
 
         // Responses come as a bundle that the presenter acknowledges
@@ -233,6 +269,7 @@ namespace CloudServer
 
         public void ParticipantLeaves(string sessionId, string deviceId)
         {
+            lock (sync) Session(sessionId).participants.Remove(deviceId);
             SendEvents(sessionId, new JObject { ["type"] = "PARTICIPANT_LEFT_SESSION", ["deviceId"] = deviceId, ["timeStamp"] = DateTime.Now });
         }
 

@@ -60,6 +60,10 @@ namespace UnitTest.RemotePoll
 				RemotePollServer.Stop();
 				Assert.IsFalse(RemotePollServer.IsConnected);
 				Assert.AreEqual(0, RemotePollServer.Receivers.Count);
+
+				RemotePollServer.Start(AppDirectory);
+				WaitFor(() => RemotePollServer.IsConnected, "the bridge to connect again");
+				Assert.IsFalse(RemotePollServer.IsJoined, "a restarted bridge has joined no session yet");
 			}
 			finally
 			{

@@ -122,14 +122,18 @@ namespace UnitTest.ResponseWare
 		}
 
 		[TestMethod]
-		public void DroppedConnection_RaisesConnectionLost_AndTheServiceEndingTheSessionRaisesSessionEnded()
+		public void DroppedConnection_RaisesConnectionLost_AReconnectCountsTheJoined_AndTheServiceEndingTheSessionRaisesSessionEnded()
 		{
 			string id = rw.SessionId;
+			server.ParticipantJoins(id, "D1");
+			server.ParticipantJoins(id, "D2");
+			Next(); Next(); Next(); Next();
 			server.DropConnection(id);
 			Assert.AreEqual("lost", Next());
 			Assert.IsFalse(rw.IsConnected);
 
 			Assert.IsTrue(rw.ReconnectSession(id).Success);
+			Assert.AreEqual(2, rw.ParticipantCount, "the devices still joined");
 			server.EndSession(id);
 			Assert.AreEqual("ended", Next());
 			Assert.IsNull(rw.SessionId);

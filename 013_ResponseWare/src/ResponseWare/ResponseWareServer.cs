@@ -176,10 +176,15 @@ namespace ResponseWare
             return Connect(session.sessionName, new Uri(session.websocketUrl));
         }
 
-        // Takes an orphaned session back: its devices stay joined
+        // Takes an orphaned session back: its devices stay joined, and are counted again as the service lists them
         public ResponseWareResult ReconnectSession(string sessionId)
         {
-            return Connect(sessionId, new Uri(_baseUrl + MethodUris.AtmospherePresenterService + sessionId));
+            ResponseWareResult result = Connect(sessionId, new Uri(_baseUrl + MethodUris.AtmospherePresenterService + sessionId));
+            if (result.Success && Call(MethodUris.GetParticipants, "POST", new GenericSessionRequest { id = sessionId }, out string body).Success)
+            {
+                lock (_participants) _participants.UnionWith(JsonConvert.DeserializeObject<GetParticipantsResponse>(body).participants.Select(p => p.deviceId));
+            }
+            return result;
         }
 
         private ResponseWareResult Connect(string sessionId, Uri websocketUrl)
