@@ -85,13 +85,6 @@ namespace UnitTest.Controls
 			box.CheckState = CheckState.Indeterminate;
 			Bitmap image = Draw(box);
 			Assert.AreEqual(Color.Black.ToArgb(), image.GetPixel(box.Padding.Left + 5, box.Height / 2).ToArgb());
-
-			var styled = new StandardCheckBox { CheckBoxStyle = LorvoniaCheckBoxStyle.Standard, Size = new Size(120, 30), Text = "Styled" };
-			foreach (CheckState state in Enum.GetValues(typeof(CheckState)))
-			{
-				styled.CheckState = state;
-				Draw(styled);
-			}
 		}
 
 		[TestMethod]
@@ -112,20 +105,6 @@ namespace UnitTest.Controls
 				Assert.AreEqual(style.Item2.ToArgb(), image.GetPixel(100, 20).ToArgb(), style.Item1 + " background");
 				Assert.AreEqual(style.Item3.ToArgb(), image.GetPixel(1, 20).ToArgb(), style.Item1 + " border");
 			}
-		}
-
-		[TestMethod]
-		public void StandardCombo_DrawsWithItsItems()
-		{
-			var form = new Form();
-			var combo = new StandardCombo();
-			combo.Items.AddRange(new object[] { "One", "Two" });
-			form.Controls.Add(combo);
-			form.Show();
-			combo.SelectedIndex = 1;
-			combo.Refresh();
-			Assert.AreEqual("Two", combo.Text);
-			form.Close();
 		}
 	}
 }

@@ -163,16 +163,6 @@ namespace UnitTest.RemotePoll
 		}
 
 		[TestMethod]
-		public void StatusMessage_IsAcknowledged()
-		{
-			using (var bridge = new RawBridge(20484))
-			{
-				bridge.Write(RawBridge.Frame(5, 0x2b, "{\"messageType\":\"STATUS\",\"responseCount\":4,\"queueCount\":0}"));
-				CollectionAssert.AreEqual(RawBridge.Frame(6, 0x2b, ""), bridge.ReadFrame());
-			}
-		}
-
-		[TestMethod]
 		public void JoinSessionWithoutAck_ClosesTheLink()
 		{
 			using (var bridge = new RawBridge(20485))

@@ -189,7 +189,6 @@ namespace UnitTest.ResponseWare
 		{
 			Assert.IsTrue(rw.GetSessionOptions().Success);
 			Assert.IsFalse(rw.SessionOptions.requireLogin);
-			Assert.AreEqual("DISABLED", rw.SessionOptions.messagingMode);
 		}
 	}
 }

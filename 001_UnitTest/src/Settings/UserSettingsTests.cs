@@ -31,16 +31,6 @@ namespace UnitTest.Settings
 			public override void FileWriteAllText(string path, string content) { lock (Files) { Files[path] = content; Writes++; } }
 		}
 
-		private class ConversionOverride : ISettingsOverride
-		{
-			public TWChartType ChartType { get { return TWChartType.PIE; } }
-			public TWLabelFormat ChartLabelFormat { get { return TWLabelFormat.TEXT; } }
-			public ChartValueFormat ChartValueFormat { get { return ChartValueFormat.COUNT; } }
-			public TWColorType ChartColorType { get { return TWColorType.SCHEME; } }
-			public bool ShowCountdownTimer { get { return true; } }
-			public int CountdownTime { get { return 15; } }
-		}
-
 		private MemoryFiles files;
 
 		[TestInitialize]
@@ -182,16 +172,20 @@ namespace UnitTest.Settings
 			Assert.IsNull(UserSettings.GetCustomSizePosition("chart"));
 		}
 
+		// While an older deck's slides are converted, the converter's chart settings stand for the user's
 		[TestMethod]
-		public void Override_StandsForTheChartSettings_WhileSet()
+		public void ActiveConverter_StandsForTheChartSettings_WhileSet()
 		{
-			UserSettings.Override = new ConversionOverride();
-			Assert.AreEqual(TWChartType.PIE, UserSettings.ChartType);
-			Assert.AreEqual(ChartValueFormat.COUNT, UserSettings.ChartValueFormatAW);
-			Assert.AreEqual(15, UserSettings.CountdownTime);
-			UserSettings.Override = null;
+			files.Files[SettingsFile] = "{\"chartType\": \"HORIZONTAL\", \"chartValueFormat\": \"COUNT\"}";
+			Assert.AreEqual(TWChartType.HORIZONTAL, UserSettings.ChartType);
+			var beta = new QualeNo.Utilities.Conversion.TWBeta.TWBetaConverter(new Microsoft.Office.Interop.PowerPoint.Application().CreatePresentation("Beta"));
+
+			QualeNo.Utilities.Conversion.ITPSlideConverter.ActiveConverter = beta;
 			Assert.AreEqual(TWChartType.VERTICAL, UserSettings.ChartType);
-			Assert.AreEqual(60, UserSettings.CountdownTime);
+			Assert.AreEqual(ChartValueFormat.PERCENT, UserSettings.ChartValueFormat);
+			QualeNo.Utilities.Conversion.ITPSlideConverter.ActiveConverter = null;
+			Assert.AreEqual(TWChartType.HORIZONTAL, UserSettings.ChartType);
+			Assert.AreEqual(ChartValueFormat.COUNT, UserSettings.ChartValueFormat);
 		}
 
 		[TestMethod]

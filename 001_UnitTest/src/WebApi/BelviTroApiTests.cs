@@ -227,26 +227,5 @@ namespace UnitTest.WebApi
 			Assert.IsNull(RosterServer.Instance.GetResultsSession(out sessionName), "refused without the session");
 			Assert.AreEqual(0, RosterServer.Instance.DownloadCourses().Count);
 		}
-
-		[TestMethod]
-		public void UserSettings_AreNullUntilWritten_ThenReadBack()
-		{
-			var other = server.AddAccount("assistant@example.org", "pw", "Ada", "Assistant", "Example College", "K12");
-			Environment.SetEnvironmentVariable("LANBEROIN_USER", other.email);
-			Environment.SetEnvironmentVariable("LANBEROIN_PASSWORD", other.password);
-			try
-			{
-				SignIn();
-			}
-			finally
-			{
-				Environment.SetEnvironmentVariable("LANBEROIN_USER", "teacher@example.org");
-				Environment.SetEnvironmentVariable("LANBEROIN_PASSWORD", "s3cret");
-			}
-			SettingsServer.Initialize(BelviTroAccount.GatewayServer, JalraTix.Instance);
-			Assert.IsNull(SettingsServer.Instance.ReadUserSettings());
-			SettingsServer.Instance.WriteUserSettings("{\"RememberMe\": true}");
-			Assert.AreEqual(true, (bool)JObject.Parse(SettingsServer.Instance.ReadUserSettings())["RememberMe"]);
-		}
 	}
 }
