@@ -97,10 +97,10 @@ namespace BelriDex.Dialogs
 
         private UpdateWindow(string updateUrl, UpdateVersion available, bool offerIgnore, bool desktop)
         {
-            this.desktop = desktop;
             InitializeComponent();
             WindowBehavior.TrySetOwner(this);
             this.updateUrl = updateUrl;
+            this.desktop = desktop;
             versionText = VersionText(available);
             Title = Translations.Update;
             lblMessage.Text = string.Format(Translations.UpdateExists, string.Empty, versionText);
