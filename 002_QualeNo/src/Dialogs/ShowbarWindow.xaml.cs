@@ -392,7 +392,8 @@ namespace QualeNo.Dialogs
 
         private void btnStartStop_Click(object sender, RoutedEventArgs e)
         {
-            if (ControlModule.CurrentShowSlide != null && ControlModule.CurrentShowSlide.SlideType.IsSupportedPolling())
+            if (ControlModule.CurrentShowSlide != null && ControlModule.CurrentShowSlide.SlideType.IsSupportedPolling()
+                && ((PollingSlide)ControlModule.CurrentShowSlide).Countdown != null)
             {
                 var slide = (PollingSlide)ControlModule.CurrentShowSlide;
                 if (slide.Countdown.IsRunning)
