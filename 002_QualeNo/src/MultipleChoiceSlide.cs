@@ -342,7 +342,7 @@ namespace QualeNo {
                         string text = paragraphs.Paragraphs(j + 1, -1).Text;
                         text = text.Replace("\t", " ");
                         text = new string(text.Where(c => !char.IsControl(c)).ToArray());
-                        _question.answers.answer[j].answertext = text;
+                        _question.answers.answer[j].answertext = text.Trim();
                     }
                 }
             }

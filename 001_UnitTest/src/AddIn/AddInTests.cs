@@ -58,6 +58,12 @@ namespace UnitTest.AddIn
 			var numeric = (NumericResponseSlide)TWASlide.LoadSlide(NewSlide(deck, "NumericSlide", Legs));
 			numeric.SetQuestion(new TWNumericResponseQuestionModel { questiontext = "Wheels?" });
 			Assert.AreEqual("Wheels?", ((NumericResponseSlide)TWASlide.LoadSlide(numeric.PPSlide)).Question.questiontext);
+
+			// Answers typed on the slide are read once; a space at an end is no change the next time
+			var choice = (MultipleChoiceSlide)TWASlide.LoadSlide(NewSlide(deck, "MultiChoiceSlide", Choice));
+			choice.FindShape(PollingSlide.ANSWERS_SHAPE).TextFrame.TextRange.Text = "Green \rBlue";
+			Assert.IsTrue(choice.HaveAnswersChanged(false));
+			Assert.IsFalse(choice.HaveAnswersChanged(false));
 		}
 
 		// A poll's results are drawn into the chart shape of the slide
