@@ -293,6 +293,7 @@ namespace QualeNo
 				if (Anonymous != value)
 				{
 					Question.anonymous = value.ToLorvoniaBoolean();
+					Save();
 				}
 			}
 		}
