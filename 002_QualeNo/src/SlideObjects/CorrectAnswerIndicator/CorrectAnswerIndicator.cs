@@ -136,7 +136,7 @@ namespace QualeNo.SlideObjects.CorrectAnswerIndicator
             {
                 myEffect.MoveAfter(bdat);
             }
-            else
+            else if (chartAnim != null)
             {
                 myEffect.MoveAfter(chartAnim);
             }
