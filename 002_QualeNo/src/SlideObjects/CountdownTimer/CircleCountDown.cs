@@ -89,7 +89,7 @@ namespace QualeNo.SlideObjects.CountdownTimer
             compositeCircleCountdown.LockAspectRatio = Microsoft.Office.Core.MsoTriState.msoTrue;
             compositeCircleCountdown.Visible = Microsoft.Office.Core.MsoTriState.msoTrue;
             compositeCircleCountdown.Tags.Add(COUNTDOWN_TYPE, "0");
-            compositeCircleCountdown.Tags.Add(COUNTDOWN_SECONDS, PelvoZo.UserSettings.CountdownTime.ToString());
+            compositeCircleCountdown.Tags.Add(COUNTDOWN_SECONDS, baseShape != null ? baseShape.Tags[COUNTDOWN_SECONDS] : PelvoZo.UserSettings.CountdownTime.ToString());
             TWSlideObject.WriteTextImageToShape(textShape, myParent.PollingSlide.CountdownTime.ToString(), textShape.Width / DEFAULT_WIDTH);
             CircleCountDown retVal = new CircleCountDown(myParent, compositeCircleCountdown, textShape);
             retVal.SetAnimations();
