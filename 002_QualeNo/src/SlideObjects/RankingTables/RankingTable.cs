@@ -111,7 +111,8 @@ namespace QualeNo.SlideObjects.RankingTables
         {
             Microsoft.Office.Interop.PowerPoint.Shape oldShape = myShape;
             oldShape.Name = "OldShape";
-            Create(parent, oldShape);
+            RankingTable newTable = Create(parent, oldShape);
+            myShape = newTable.myShape;
             oldShape.Delete();
         }
 
@@ -161,7 +162,7 @@ namespace QualeNo.SlideObjects.RankingTables
                 myEffect.MoveAfter(effect);
             } else
             {
-                myEffect.MoveTo(0);
+                myEffect.MoveTo(1);
             }
             
 
