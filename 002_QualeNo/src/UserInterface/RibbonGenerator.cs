@@ -1,4 +1,5 @@
 using System;
+using System.Globalization;
 using System.IO;
 using System.Xml;
 
@@ -27,7 +28,8 @@ namespace QualeNo.UserInterface
             var mainTabElement = ribbonXml.CreateElement("tab");
             mainTabElement.SetAttribute("id", "Main.Tab");
             double version = 16.0;
-            double.TryParse(ControlModule.powerPointApp.Version, out version);
+            if (!double.TryParse(ControlModule.powerPointApp.Version, NumberStyles.Float, CultureInfo.InvariantCulture, out version))
+                version = 16.0;
             switch ((int)version)
             {
                 case 11:
