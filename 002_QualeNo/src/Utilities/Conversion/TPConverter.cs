@@ -83,7 +83,11 @@ namespace QualeNo.Utilities.Conversion
                         }
                         if (converter.IsConvertable)
                         {
-                            if (issueList.Count > 0)
+                            if (issueList.Any(i => i.severity == Severity.HIGH))
+                            {
+                                ConvertableWithMajor.Add(converter);
+                            }
+                            else if (issueList.Count > 0)
                             {
                                 ConvertableWithMinor.Add(converter);
                             }
