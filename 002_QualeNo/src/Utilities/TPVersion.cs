@@ -57,7 +57,7 @@ namespace QualeNo.Utilities
             }
             else
             {
-                compatability = item1.version.CompareTo(item2.version);
+                compatability = item2.version.CompareTo(item1.version);
             }
 
             return compatability > 0;
@@ -72,7 +72,7 @@ namespace QualeNo.Utilities
             }
             else
             {
-                compatability = item1.version.CompareTo(item2.version);
+                compatability = item2.version.CompareTo(item1.version);
             }
 
             return compatability < 0;
