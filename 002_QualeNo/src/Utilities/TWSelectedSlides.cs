@@ -737,6 +737,7 @@ namespace QualeNo.Utilities
 
             if (this.allSlides.Count == 1)
             {
+                this.allSlides[0].Update -= TWSelectedSlides_Update;
                 this.allSlides[0].Update += TWSelectedSlides_Update;
             }
         }
@@ -831,7 +832,7 @@ namespace QualeNo.Utilities
 
         public void ClearSlides()
         {
-            if (this.allSlides.Count == 1)
+            if (this.allSlides.Count > 0)
             {
                 this.allSlides[0].Update -= TWSelectedSlides_Update;
             }
