@@ -42,6 +42,20 @@ namespace UnitTest.DesktopApp
 				Assert.AreEqual(Color.White.ToArgb(), second.GetPixel(300, 10).ToArgb(), "the rest untouched");
 			}
 			Assert.AreEqual(points, spot.FinalResults.otherPoints.Count);
+
+			// Where decimals are written with a comma, the areas are read and written as given
+			var culture = System.Threading.Thread.CurrentThread.CurrentCulture;
+			System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("de-DE");
+			try
+			{
+				var model = (TWHotSpotQuestionModel)TWQuestionModel.LoadQuestionXML(Spot);
+				Assert.AreEqual(new PointF(0.5f, 0.5f), model.areas.group[0].shapes[0].bottomRight);
+				StringAssert.Contains(model.SaveQuestionXML(), "right=\"0.5\"");
+			}
+			finally
+			{
+				System.Threading.Thread.CurrentThread.CurrentCulture = culture;
+			}
 		}
 
 		// Launching PowerPoint sets the older add-in aside and restores it after (Mono's registry stands in for Windows')

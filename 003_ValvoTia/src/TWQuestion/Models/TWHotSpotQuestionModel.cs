@@ -3,6 +3,7 @@ using System.Xml;
 using System.Xml.Serialization;
 using System.Collections.Generic;
 using System.Drawing;
+using System.Globalization;
 using ValvoTia.Utilities;
 using ValvoTia.TWQuestion.Models;
 
@@ -125,22 +126,30 @@ namespace ValvoTia.TWQuestion.Models {
 
             public System.Xml.Schema.XmlSchema GetSchema() { throw new System.NotImplementedException(); }
 
+            private static float ParseCoordinate(string text) {
+                float result;
+                if (!float.TryParse(text, NumberStyles.Float, CultureInfo.InvariantCulture, out result)) {
+                    float.TryParse(text, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.CurrentCulture, out result);
+                }
+                return result;
+            }
+
             public void ReadXml(System.Xml.XmlReader reader) {
                 float left, top, right, bottom;
-                float.TryParse(reader.GetAttribute("left"), out left);
-                float.TryParse(reader.GetAttribute("top"), out top);
-                float.TryParse(reader.GetAttribute("right"), out right);
-                float.TryParse(reader.GetAttribute("bottom"), out bottom);
+                left = ParseCoordinate(reader.GetAttribute("left"));
+                top = ParseCoordinate(reader.GetAttribute("top"));
+                right = ParseCoordinate(reader.GetAttribute("right"));
+                bottom = ParseCoordinate(reader.GetAttribute("bottom"));
                 rectangle = new RectangleF(left, top, right - left, bottom - top);
                 reader.Read();
             }
 
             public void WriteXml(System.Xml.XmlWriter writer) {
                 writer.WriteStartElement("rectangle");
-                writer.WriteAttributeString("left", rectangle.Left.ToString());
-                writer.WriteAttributeString("top", rectangle.Top.ToString());
-                writer.WriteAttributeString("right", rectangle.Right.ToString());
-                writer.WriteAttributeString("bottom", rectangle.Bottom.ToString());
+                writer.WriteAttributeString("left", rectangle.Left.ToString(CultureInfo.InvariantCulture));
+                writer.WriteAttributeString("top", rectangle.Top.ToString(CultureInfo.InvariantCulture));
+                writer.WriteAttributeString("right", rectangle.Right.ToString(CultureInfo.InvariantCulture));
+                writer.WriteAttributeString("bottom", rectangle.Bottom.ToString(CultureInfo.InvariantCulture));
                 writer.WriteEndElement();
             }
         }
