@@ -158,6 +158,12 @@ namespace RenriBex
                 }
                 OnValueChanged(e);
             }
+            else if (String.IsNullOrEmpty(Text) && _value.HasValue)
+            {
+                _value = null;
+                OnValueChanged(e);
+            }
+            base.OnTextChanged(e);
         }
 
         public bool IsValid(string text)
