@@ -313,12 +313,15 @@ namespace DraleZaWeb
             if (AuthenticationModule.MyAccount != null)
             {
                 bool rememberMe = UserSettings.RememberMe;
-                MessageBoxWindow.PromptData data = MessageBoxWindow.PromptData.Create(BelriDex.Translations.RememberMe, string.Format(BelriDex.Translations.RememberMeMessage, string.Empty, AppName));
-                data.MakeYesNo();
-                data.ShowSuppress = true;
-                data.ShowDialog();
-                rememberMe = data.Result == 0; /* Yes */
-                UserSettings.SuppressRememberMe = data.SuppressState;
+                if (!UserSettings.SuppressRememberMe)
+                {
+                    MessageBoxWindow.PromptData data = MessageBoxWindow.PromptData.Create(BelriDex.Translations.RememberMe, string.Format(BelriDex.Translations.RememberMeMessage, string.Empty, AppName));
+                    data.MakeYesNo();
+                    data.ShowSuppress = true;
+                    data.ShowDialog();
+                    rememberMe = data.Result == 0; /* Yes */
+                    UserSettings.SuppressRememberMe = data.SuppressState;
+                }
                 UserSettings.RememberMe = rememberMe;
                 if (rememberMe)
                     PelvoZo.SystemSettings.rememberedUser = BelviTroAccount.LoginData;
