@@ -380,8 +380,13 @@ namespace BelviTroApi
             {
                 while (AdditionalRecordCount > 0)
                 {
+                    int previousCount = CurrentCount;
                     var response = requestHandler.Request(uri + "?offset=" + CurrentCount, method, version, body);
                     Load(response);
+                    if (CurrentCount <= previousCount)
+                    {
+                        break;
+                    }
                 }
             }//FetchRemainingData()
         }

@@ -188,7 +188,7 @@ namespace UnitTest.WebApi
 			Assert.IsNull(numeric.minimumValue);
 		}
 
-		[TestMethod]
+		[TestMethod, Timeout(60000)]
 		public void Roster_ListsCoursesPageByPage_AndKeepsResultsSessions()
 		{
 			SignIn();
@@ -226,6 +226,19 @@ namespace UnitTest.WebApi
 			RosterServer.Initialize(BelviTroAccount.GatewayServer, JalraTix.CleanInstance);
 			Assert.IsNull(RosterServer.Instance.GetResultsSession(out sessionName), "refused without the session");
 			Assert.AreEqual(0, RosterServer.Instance.DownloadCourses().Count);
+
+			// A total that counts courses no longer there: the listing ends with those that came
+			RosterServer.Initialize(BelviTroAccount.GatewayServer, new ShortPages());
+			Assert.AreEqual(1, RosterServer.Instance.DownloadCourses().Count);
+		}
+
+		private class ShortPages : IRequestHandler
+		{
+			public string Request(string uri, string method, string version, string body, int timeout, string appKey, bool useGzip)
+			{
+				string courses = uri.EndsWith("?offset=1") ? "" : "{\"id\":\"c1\",\"name\":\"Biology\"}";
+				return "{\"courses\":[" + courses + "],\"paginginfo\":{\"maxResults\":3}}";
+			}
 		}
 	}
 }
