@@ -175,6 +175,7 @@ namespace PelvoZo
 
         private static InternalUserSettings settings;
         private static BackgroundWorker saveWorker;
+        private static bool savePending;
 
         private static ISettingsOverride _override;
 
@@ -280,17 +281,31 @@ namespace PelvoZo
 
         }
 
+        private static void SaveWorker_RunWorkerCompleted(object sender, RunWorkerCompletedEventArgs e)
+        {
+            if (savePending)
+            {
+                savePending = false;
+                SaveSettings();
+            }
+        }
+
         public static void SaveSettings()
         {
             if (saveWorker == null)
             {
                 saveWorker = new BackgroundWorker();
                 saveWorker.DoWork += SaveWorker_DoWork;
+                saveWorker.RunWorkerCompleted += SaveWorker_RunWorkerCompleted;
             }
 
             if (saveWorker != null && !saveWorker.IsBusy)
             {
                 saveWorker.RunWorkerAsync();
+            }
+            else
+            {
+                savePending = true;
             }
         }
 
