@@ -215,7 +215,6 @@ namespace QualeNo.ResponseSource.ResponseWare
                 builder.Append(msg.Length + "|" + msg);
             }
             _transport.SendMessage(builder.ToString());
-            ProcessMessage(builder.ToString());
         }
 
 
