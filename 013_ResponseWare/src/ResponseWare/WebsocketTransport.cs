@@ -46,6 +46,7 @@ namespace ResponseWare
     private string _trackingId = "0";
     private CancellationTokenSource cancelTokenSource = new CancellationTokenSource();
     private static Logger logger = LogManager.GetCurrentClassLogger();
+    private readonly object sendLock = new object();
 
     private class myWebHeaderCollection : WebHeaderCollection
     {
@@ -120,7 +121,7 @@ namespace ResponseWare
       if (this.socket != null && this.socket.State != WebSocketState.Aborted && (this.socket.State != WebSocketState.Closed && this.socket.State != WebSocketState.None))
       {
         if (this.socket.State != WebSocketState.CloseSent && this.socket.State != WebSocketState.Closed)
-          this.socket.CloseAsync(WebSocketCloseStatus.Empty, "Closing", new CancellationToken());
+          this.socket.CloseAsync(WebSocketCloseStatus.NormalClosure, "Closing", new CancellationToken());
         DateTime now = DateTime.Now;
         while (this.socket.State != WebSocketState.Closed && (DateTime.Now - now).TotalMilliseconds < 5000.0)
           Thread.Sleep(1);
@@ -188,7 +189,17 @@ namespace ResponseWare
 
       ArraySegment<byte> buffer = new ArraySegment<byte>(Encoding.UTF8.GetBytes(data));
 
-      this.socket.SendAsync(buffer, WebSocketMessageType.Text, true, CancellationToken.None);
+      lock (this.sendLock)
+      {
+        try
+        {
+          this.socket.SendAsync(buffer, WebSocketMessageType.Text, true, CancellationToken.None).Wait();
+        }
+        catch (AggregateException ex)
+        {
+          WebsocketTransport.logger.Error(ex, "Exception fired during socket send " + ex.Message);
+        }
+      }
     }
 
 
