@@ -91,6 +91,9 @@ namespace TTChartEngine.ChartEngines
             this._barCount = 0;
             this._sectionTotals.Clear();
             this._sectionLabels.Clear();
+            this._miniumBarThickness = 10;
+            this._marginThickness = 15;
+            this._scalewidth = 50;
             this._dataLabelWidth = 0;
 
             baseFont            = chartData.baseFont;
@@ -162,7 +165,7 @@ namespace TTChartEngine.ChartEngines
             }
             else
             {
-                this._maxResult = (double)this._data.highest / (double)this._data.responseCount;
+                this._maxResult = this._data.responseCount > 0 ? (double)this._data.highest / (double)this._data.responseCount : 0;
             }
 
             foreach (TTChartResults.TTChartResult item in this._data.results)
@@ -390,7 +393,7 @@ namespace TTChartEngine.ChartEngines
                 }
                 else
                 {
-                    barResult = (double)result.count / (double)this._data.responseCount;
+                    barResult = this._data.responseCount > 0 ? (double)result.count / (double)this._data.responseCount : 0;
                 }
 
                 currentBarY = this._marginTop + (this._using3D ? (int)(this._barThickness / 3) : 0) + this._chartHeight - (int)(this._chartHeight * (barResult / this._maxResult));
