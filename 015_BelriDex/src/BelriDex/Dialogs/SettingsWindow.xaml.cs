@@ -296,7 +296,9 @@ namespace BelriDex.Dialogs
 
 			userSettings.showCountdownTimer = optEnableCountdownYes.IsChecked.GetValueOrDefault();
 			userSettings.autoStartCountdown = optStartCountdownYes.IsChecked.GetValueOrDefault();
-			userSettings.countdownTime = int.Parse(txtSeconds.Text);
+			int seconds;
+			if (int.TryParse(txtSeconds.Text, out seconds))
+				userSettings.countdownTime = seconds;
 		}
 
 		public void DisplayAnywhereSettings()
@@ -332,8 +334,12 @@ namespace BelriDex.Dialogs
 			userSettings.sendScreenshotToParticipantsAW = optSendScreenshotAW.IsChecked.GetValueOrDefault();
 
 			userSettings.defaultAnswerChoicesAW = int.Parse(txtAnswerCount.Text);
-			userSettings.correctPointsAW = double.Parse(txtCorrectPointsAW.Text);
-			userSettings.countdownTimeAW = int.Parse(txtSecondsAW.Text);
+			double correctPoints;
+			if (double.TryParse(txtCorrectPointsAW.Text, out correctPoints))
+				userSettings.correctPointsAW = correctPoints;
+			int secondsAW;
+			if (int.TryParse(txtSecondsAW.Text, out secondsAW))
+				userSettings.countdownTimeAW = secondsAW;
 		}
 
 
