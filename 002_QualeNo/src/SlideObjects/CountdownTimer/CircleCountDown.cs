@@ -110,7 +110,9 @@ namespace QualeNo.SlideObjects.CountdownTimer
             {
                 subShapes.Name = System.Guid.NewGuid().ToString();
             }
-            Create(this.parent, oldShape);
+            CircleCountDown newCountdown = Create(this.parent, oldShape);
+            myShape = newCountdown.myShape;
+            textShape = newCountdown.textShape;
             oldShape.Delete();
         }
     }
