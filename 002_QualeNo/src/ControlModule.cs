@@ -863,12 +863,15 @@ namespace QualeNo
                 {
                     bool remember = UserSettings.RememberMe;
 
-                    BelriDex.Dialogs.MessageBoxWindow.PromptData rememberPrompt = BelriDex.Dialogs.MessageBoxWindow.PromptData.Create(Translations.RememberMe, String.Format(Translations.RememberMeMessage, string.Empty, AppName));
-                    rememberPrompt.MakeYesNo();
-                    rememberPrompt.ShowSuppress = true;
-                    rememberPrompt.ShowDialog();
-                    remember = rememberPrompt.Result == 0;
-                    UserSettings.SuppressRememberMe = rememberPrompt.SuppressState;
+                    if (!UserSettings.SuppressRememberMe)
+                    {
+                        BelriDex.Dialogs.MessageBoxWindow.PromptData rememberPrompt = BelriDex.Dialogs.MessageBoxWindow.PromptData.Create(Translations.RememberMe, String.Format(Translations.RememberMeMessage, string.Empty, AppName));
+                        rememberPrompt.MakeYesNo();
+                        rememberPrompt.ShowSuppress = true;
+                        rememberPrompt.ShowDialog();
+                        remember = rememberPrompt.Result == 0;
+                        UserSettings.SuppressRememberMe = rememberPrompt.SuppressState;
+                    }
                     UserSettings.RememberMe = remember;
                     if (remember)
                     {
