@@ -1,545 +1,273 @@
+Option Explicit On
+Option Strict On
 Imports System.Xml
+Imports Newtonsoft.Json
+Imports Newtonsoft.Json.Linq
 
 Namespace TTEvents
-
-
-    ''' <summary>
-    ''' Records attendance opening for the given index, which appears in both the description and
-    ''' the saved parameter.
-    ''' </summary>
-    Public Class AttendanceOpenEvent
-        Inherits TTSessionEvent
-        Private _index As Integer
-
-        Public Sub New(index As Integer)
-            _index = index
-            ' The time is read from the local clock when the object is built, not when it is
-            ' saved, so a late Save still records when the event happened.
-            Me.TimeStamp = Now
-            Me.EventType = TTSessionEvent.SessionEventType.ATTENDANCE_OPEN
-        End Sub
-
-        Public Overrides Function GetDescription() As String
-            Return DisplayString(My.Resources.Localization.AttendanceOpened, _index)
-        End Function
-        ''' <summary>
-        ''' Every event here writes the same layout: an event element holding eventtype, a
-        ''' parameters block of positional parameter elements, then time. Keeping this order and
-        ''' shape is what lets all event types be read back the same way.
-        ''' </summary>
-        Public Overrides Sub Save(ByRef xWriter As System.Xml.XmlWriter)
-            xWriter.WriteStartElement("event")
-            SimpleNode(xWriter, "eventtype", Me.EventType)
-            xWriter.WriteStartElement("parameters")
-            SimpleNode(xWriter, "parameter", _index)
-            xWriter.WriteEndElement()
-            SimpleNode(xWriter, "time", WriteXMLDate(Me.TimeStamp))
-            xWriter.WriteEndElement()
-        End Sub
-    End Class
-    ''' <summary>
-    ''' Records a device ID that was not accepted, keeping the ID as it arrived.
-    ''' </summary>
-    Public Class BadDeviceIdEvent
-        Inherits TTSessionEvent
-        Private _deviceID As String
-
-        Public Sub New(deviceID As String)
-            Me._deviceID = deviceID
-            Me.EventType = TTSessionEvent.SessionEventType.BAD_DEVICEID
-            Me.TimeStamp = Now
-        End Sub
-
-        Public Overrides Function GetDescription() As String
-            Return DisplayString(My.Resources.Localization.BadDeviceId, _deviceID)
-        End Function
-        Public Overrides Sub Save(ByRef xWriter As System.Xml.XmlWriter)
-            xWriter.WriteStartElement("event")
-            SimpleNode(xWriter, "eventtype", Me.EventType)
-            xWriter.WriteStartElement("parameters")
-            SimpleNode(xWriter, "parameter", _deviceID)
-            xWriter.WriteEndElement()
-            SimpleNode(xWriter, "time", WriteXMLDate(Me.TimeStamp))
-            xWriter.WriteEndElement()
-        End Sub
-    End Class
-    Public Class BadFeedbackEvent
-        Inherits TTSessionEvent
-        Private _deviceID As String
-        Private _feedback As String
-
-
-        Public Sub New(deviceId As String, feedback As String)
-            _deviceID = deviceId
-            _feedback = feedback
-            Me.EventType = TTSessionEvent.SessionEventType.BAD_FEEDBACK
-            Me.TimeStamp = Now
-        End Sub
-
-        Public Overrides Function GetDescription() As String
-            ' The localized text takes the feedback first and the device ID second, the reverse of
-            ' the order Save writes them in. Change the resource text and this call together, and
-            ' leave the Save order alone, since parameters are read back by position.
-            Return DisplayString(My.Resources.Localization.BadFeedback, _feedback, _deviceID)
-        End Function
-        Public Overrides Sub Save(ByRef xWriter As System.Xml.XmlWriter)
-            xWriter.WriteStartElement("event")
-            SimpleNode(xWriter, "eventtype", Me.EventType)
-            xWriter.WriteStartElement("parameters")
-            ' Device ID is written before feedback, and parameter elements carry no names, so
-            ' swapping these two lines changes what a reader takes each value to be.
-            SimpleNode(xWriter, "parameter", _deviceID)
-            SimpleNode(xWriter, "parameter", _feedback)
-            xWriter.WriteEndElement()
-            SimpleNode(xWriter, "time", WriteXMLDate(Me.TimeStamp))
-            xWriter.WriteEndElement()
-        End Sub
-    End Class
-    Public Class BadResponseEvent
-        Inherits TTSessionEvent
-        Private _deviceID As String
-        Private _response As String
-
-
-        Public Sub New(deviceID As String, response As String)
-            _deviceID = deviceID
-            _response = response
-            Me.EventType = TTSessionEvent.SessionEventType.BAD_RESPONSE
-            Me.TimeStamp = Now
-        End Sub
-
-        Public Overrides Function GetDescription() As String
-            ' As with bad feedback, the text takes the response before the device ID, while Save
-            ' writes the device ID first.
-            Return DisplayString(My.Resources.Localization.BadResponse, _response, _deviceID)
-        End Function
-        Public Overrides Sub Save(ByRef xWriter As System.Xml.XmlWriter)
-            xWriter.WriteStartElement("event")
-            SimpleNode(xWriter, "eventtype", Me.EventType)
-            xWriter.WriteStartElement("parameters")
-            SimpleNode(xWriter, "parameter", _deviceID)
-            SimpleNode(xWriter, "parameter", _response)
-            xWriter.WriteEndElement()
-            SimpleNode(xWriter, "time", WriteXMLDate(Me.TimeStamp))
-            xWriter.WriteEndElement()
-        End Sub
-    End Class
-    Public Class BadUserInfoEvent
-        Inherits TTSessionEvent
-        Private _deviceID As String
-        Private _userInformation As String
-
-        Public Sub New(deviceID As String, userInfo As String)
-            _deviceID = deviceID
-            _userInformation = userInfo
-            Me.EventType = TTSessionEvent.SessionEventType.BAD_USER_INFO
-            Me.TimeStamp = Now
-        End Sub
-
-        Public Overrides Function GetDescription() As String
-            ' The text takes the user information before the device ID, while Save writes the
-            ' device ID first.
-            Return DisplayString(My.Resources.Localization.BadUserInformation, _userInformation, _deviceID)
-        End Function
-        Public Overrides Sub Save(ByRef xWriter As System.Xml.XmlWriter)
-            xWriter.WriteStartElement("event")
-            SimpleNode(xWriter, "eventtype", Me.EventType)
-            xWriter.WriteStartElement("parameters")
-            SimpleNode(xWriter, "parameter", _deviceID)
-            SimpleNode(xWriter, "parameter", _userInformation)
-            xWriter.WriteEndElement()
-            SimpleNode(xWriter, "time", WriteXMLDate(Me.TimeStamp))
-            xWriter.WriteEndElement()
-        End Sub
-    End Class
-    ''' <summary>
-    ''' Holds an event known only as a ready-made description, with no structured parameters.
-    ''' </summary>
-    Public Class LegacySessionEvent
-        Inherits TTSessionEvent
-
-        Private _description As String = String.Empty
-
-        Public Sub New(description As String)
-            _description = description
-            Me.TimeStamp = Now
-            Me.EventType = SessionEventType.LEGACY
-        End Sub
-
-        Public Overrides Function GetDescription() As String
-            Return _description
-        End Function
-
-        Public Overrides Sub Save(ByRef xWriter As XmlWriter)
-            xWriter.WriteStartElement("event")
-            SimpleNode(xWriter, "eventtype", Me.EventType)
-            xWriter.WriteStartElement("parameters")
-            ' The free text is the only parameter, so the whole description reads back as a single
-            ' parameter value.
-            SimpleNode(xWriter, "parameter", Me.GetDescription)
-            xWriter.WriteEndElement()
-            SimpleNode(xWriter, "time", WriteXMLDate(Me.TimeStamp))
-            xWriter.WriteEndElement()
-        End Sub
-    End Class
-    Public Class QuestionPollingClosedEvent
-        Inherits TTSessionEvent
-
-        Private _index As Integer
-
-        ''' <summary>
-        ''' The index is stored exactly as passed; nothing here checks or shifts it, so a 0 or
-        ''' negative value goes into both the text and the XML unchanged.
-        ''' </summary>
-        Public Sub New(oneBasedIndex As Integer)
-            _index = oneBasedIndex
-            Me.TimeStamp = Now
-            Me.EventType = SessionEventType.QUESTION_POLLING_CLOSED
-        End Sub
-
-        Public Overrides Function GetDescription() As String
-            Return DisplayString(My.Resources.Localization.QuestionPollingClosed, _index.ToString)
-        End Function
-
-        Public Overrides Sub Save(ByRef xWriter As XmlWriter)
-            xWriter.WriteStartElement("event")
-            SimpleNode(xWriter, "eventtype", Me.EventType)
-            xWriter.WriteStartElement("parameters")
-            ' ToString here uses the current culture, and for a plain Integer without a format
-            ' string that gives digits with an optional leading minus sign, e.g. 3 becomes "3".
-            SimpleNode(xWriter, "parameter", _index.ToString)
-            xWriter.WriteEndElement()
-            SimpleNode(xWriter, "time", WriteXMLDate(Me.TimeStamp))
-            xWriter.WriteEndElement()
-        End Sub
-    End Class
-    Public Class QuestionPollingOpenedEvent
-        Inherits TTSessionEvent
-
-        Private _index As Integer
-
-        Public Sub New(oneBasedIndex As Integer)
-            _index = oneBasedIndex
-            Me.TimeStamp = Now
-            Me.EventType = SessionEventType.QUESTION_POLLING_OPENED
-        End Sub
-
-        Public Overrides Function GetDescription() As String
-            Return DisplayString(My.Resources.Localization.QuestionPollingOpened, _index.ToString)
-        End Function
-
-        Public Overrides Sub Save(ByRef xWriter As XmlWriter)
-            xWriter.WriteStartElement("event")
-            SimpleNode(xWriter, "eventtype", Me.EventType)
-            xWriter.WriteStartElement("parameters")
-            SimpleNode(xWriter, "parameter", _index.ToString)
-            xWriter.WriteEndElement()
-            SimpleNode(xWriter, "time", WriteXMLDate(Me.TimeStamp))
-            xWriter.WriteEndElement()
-        End Sub
-    End Class
-    Public Class QuestionRemovedEvent
-        Inherits TTSessionEvent
-
-        Private _index As Integer
-
-        Public Sub New(oneBasedIndex As Integer)
-            _index = oneBasedIndex
-            Me.TimeStamp = Now
-            Me.EventType = SessionEventType.QUESTION_REMOVED
-        End Sub
-
-        Public Overrides Function GetDescription() As String
-            Return DisplayString(My.Resources.Localization.QuestionRemoved, _index.ToString)
-        End Function
-
-        Public Overrides Sub Save(ByRef xWriter As XmlWriter)
-            xWriter.WriteStartElement("event")
-            SimpleNode(xWriter, "eventtype", Me.EventType)
-            xWriter.WriteStartElement("parameters")
-            SimpleNode(xWriter, "parameter", _index.ToString)
-            xWriter.WriteEndElement()
-            SimpleNode(xWriter, "time", WriteXMLDate(Me.TimeStamp))
-            xWriter.WriteEndElement()
-        End Sub
-    End Class
-    Public Class QuestionRepollingOpenedEvent
-        Inherits TTSessionEvent
-
-        Private _index As Integer
-
-        Public Sub New(oneBasedIndex As Integer)
-            _index = oneBasedIndex
-            Me.TimeStamp = Now
-            Me.EventType = SessionEventType.QUESTION_REPOLLING_OPENED
-        End Sub
-
-        Public Overrides Function GetDescription() As String
-            Return DisplayString(My.Resources.Localization.QuestionRepolled, _index.ToString)
-        End Function
-
-        Public Overrides Sub Save(ByRef xWriter As XmlWriter)
-            xWriter.WriteStartElement("event")
-            SimpleNode(xWriter, "eventtype", Me.EventType)
-            xWriter.WriteStartElement("parameters")
-            SimpleNode(xWriter, "parameter", _index.ToString)
-            xWriter.WriteEndElement()
-            SimpleNode(xWriter, "time", WriteXMLDate(Me.TimeStamp))
-            xWriter.WriteEndElement()
-        End Sub
-    End Class
-    Public Class SlidePollingClosedEvent
-        Inherits TTSessionEvent
-
-        Private _index As Integer
-
-        Public Sub New(oneBasedIndex As Integer)
-            _index = oneBasedIndex
-            Me.TimeStamp = Now
-            Me.EventType = SessionEventType.SLIDE_POLLING_CLOSED
-        End Sub
-
-        Public Overrides Function GetDescription() As String
-            Return DisplayString(My.Resources.Localization.SlidePollingClosed, _index.ToString)
-        End Function
-
-        Public Overrides Sub Save(ByRef xWriter As XmlWriter)
-            xWriter.WriteStartElement("event")
-            SimpleNode(xWriter, "eventtype", Me.EventType)
-            xWriter.WriteStartElement("parameters")
-            SimpleNode(xWriter, "parameter", _index.ToString)
-            xWriter.WriteEndElement()
-            SimpleNode(xWriter, "time", WriteXMLDate(Me.TimeStamp))
-            xWriter.WriteEndElement()
-        End Sub
-    End Class
-    Public Class SlidePollingOpenedEvent
-        Inherits TTSessionEvent
-
-        Private _index As Integer
-
-        Public Sub New(oneBasedIndex As Integer)
-            _index = oneBasedIndex
-            Me.TimeStamp = Now
-            Me.EventType = SessionEventType.SLIDE_POLLING_OPENED
-        End Sub
-
-        Public Overrides Function GetDescription() As String
-            Return DisplayString(My.Resources.Localization.SlidePollingOpened, _index.ToString)
-        End Function
-
-        Public Overrides Sub Save(ByRef xWriter As XmlWriter)
-            xWriter.WriteStartElement("event")
-            SimpleNode(xWriter, "eventtype", Me.EventType)
-            xWriter.WriteStartElement("parameters")
-            SimpleNode(xWriter, "parameter", _index.ToString)
-            xWriter.WriteEndElement()
-            SimpleNode(xWriter, "time", WriteXMLDate(Me.TimeStamp))
-            xWriter.WriteEndElement()
-        End Sub
-    End Class
-    Public Class SlideRepollingOpenedEvent
-        Inherits TTSessionEvent
-
-        Private _index As Integer
-
-        Public Sub New(oneBasedIndex As Integer)
-            _index = oneBasedIndex
-            Me.TimeStamp = Now
-            Me.EventType = SessionEventType.SLIDE_REPOLLING_OPENED
-        End Sub
-
-        Public Overrides Function GetDescription() As String
-            Return DisplayString(My.Resources.Localization.SlideRepolled, _index.ToString)
-        End Function
-
-        Public Overrides Sub Save(ByRef xWriter As XmlWriter)
-            xWriter.WriteStartElement("event")
-            SimpleNode(xWriter, "eventtype", Me.EventType)
-            xWriter.WriteStartElement("parameters")
-            SimpleNode(xWriter, "parameter", _index.ToString)
-            xWriter.WriteEndElement()
-            SimpleNode(xWriter, "time", WriteXMLDate(Me.TimeStamp))
-            xWriter.WriteEndElement()
-        End Sub
-    End Class
-    Public Class SlideShowEndedEvent
-        Inherits TTSessionEvent
-
-        Private _slideShow As String
-
-        ''' <summary>
-        ''' The slide show name is passed through as given to both the description and the saved
-        ''' parameter.
-        ''' </summary>
-        Public Sub New(slideShowName As String)
-            _slideShow = slideShowName
-            Me.TimeStamp = Now
-            Me.EventType = SessionEventType.SLIDESHOW_ENDED
-        End Sub
-
-        Public Overrides Function GetDescription() As String
-            Return DisplayString(My.Resources.Localization.SlideShowEnded, _slideShow)
-        End Function
-
-        Public Overrides Sub Save(ByRef xWriter As XmlWriter)
-            xWriter.WriteStartElement("event")
-            SimpleNode(xWriter, "eventtype", Me.EventType)
-            xWriter.WriteStartElement("parameters")
-            SimpleNode(xWriter, "parameter", _slideShow)
-            xWriter.WriteEndElement()
-            SimpleNode(xWriter, "time", WriteXMLDate(Me.TimeStamp))
-            xWriter.WriteEndElement()
-        End Sub
-    End Class
-    Public Class SlideShowStartedEvent
-        Inherits TTSessionEvent
-
-        Private _slideShow As String
-
-        Public Sub New(slideShowName As String)
-            _slideShow = slideShowName
-            Me.TimeStamp = Now
-            Me.EventType = SessionEventType.SLIDESHOW_STARTED
-        End Sub
-
-        Public Overrides Function GetDescription() As String
-            Return DisplayString(My.Resources.Localization.SlideShowStarted, _slideShow)
-        End Function
-
-        Public Overrides Sub Save(ByRef xWriter As XmlWriter)
-            xWriter.WriteStartElement("event")
-            SimpleNode(xWriter, "eventtype", Me.EventType)
-            xWriter.WriteStartElement("parameters")
-            SimpleNode(xWriter, "parameter", _slideShow)
-            xWriter.WriteEndElement()
-            SimpleNode(xWriter, "time", WriteXMLDate(Me.TimeStamp))
-            xWriter.WriteEndElement()
-        End Sub
-    End Class
-    Public Class SlideViewedEvent
-        Inherits TTSessionEvent
-
-        Private _index As Integer
-
-        Public Sub New(oneBasedIndex As Integer)
-            _index = oneBasedIndex
-            Me.TimeStamp = Now
-            Me.EventType = SessionEventType.SLIDE_VIEWED
-        End Sub
-
-        Public Overrides Function GetDescription() As String
-            Return DisplayString(My.Resources.Localization.SlideXViewed, _index.ToString)
-        End Function
-
-        Public Overrides Sub Save(ByRef xWriter As XmlWriter)
-            xWriter.WriteStartElement("event")
-            SimpleNode(xWriter, "eventtype", Me.EventType)
-            xWriter.WriteStartElement("parameters")
-            SimpleNode(xWriter, "parameter", _index.ToString)
-            xWriter.WriteEndElement()
-            SimpleNode(xWriter, "time", WriteXMLDate(Me.TimeStamp))
-            xWriter.WriteEndElement()
-        End Sub
-    End Class
-    Public Class TestEndedEvent
-        Inherits TTSessionEvent
-
-        Private _testName As String
-
-        ''' <summary>
-        ''' The test name is passed through as given to both the description and the saved
-        ''' parameter.
-        ''' </summary>
-        Public Sub New(testName As String)
-            _testName = testName
-            Me.TimeStamp = Now
-            Me.EventType = SessionEventType.TEST_ENDED
-        End Sub
-
-        Public Overrides Function GetDescription() As String
-            Return DisplayString(My.Resources.Localization.SPTestEnded, _testName)
-        End Function
-
-        Public Overrides Sub Save(ByRef xWriter As XmlWriter)
-            xWriter.WriteStartElement("event")
-            SimpleNode(xWriter, "eventtype", Me.EventType)
-            xWriter.WriteStartElement("parameters")
-            SimpleNode(xWriter, "parameter", _testName)
-            xWriter.WriteEndElement()
-            SimpleNode(xWriter, "time", WriteXMLDate(Me.TimeStamp))
-            xWriter.WriteEndElement()
-        End Sub
-    End Class
-    Public Class TestStartedEvent
-        Inherits TTSessionEvent
-
-        Private _testName As String
-
-        Public Sub New(testName As String)
-            _testName = testName
-            Me.TimeStamp = Now
-            Me.EventType = SessionEventType.TEST_STARTED
-        End Sub
-
-        Public Overrides Function GetDescription() As String
-            Return DisplayString(My.Resources.Localization.SPTestStarted, _testName)
-        End Function
-
-        Public Overrides Sub Save(ByRef xWriter As XmlWriter)
-            xWriter.WriteStartElement("event")
-            SimpleNode(xWriter, "eventtype", Me.EventType)
-            xWriter.WriteStartElement("parameters")
-            SimpleNode(xWriter, "parameter", _testName)
-            xWriter.WriteEndElement()
-            SimpleNode(xWriter, "time", WriteXMLDate(Me.TimeStamp))
-            xWriter.WriteEndElement()
-        End Sub
-    End Class
-
-    ''' <summary>
-    ''' Holds an event whose type has no class of its own, keeping its type, raw parameters and time
-    ''' so they can still be written out.
-    ''' </summary>
-    Public Class UnknownSessionEvent
-        Inherits TTSessionEvent
-
-        Private _parameterList As List(Of String)
-
-        ''' <summary>
-        ''' Unlike every other event here, the time comes from the caller rather than Now, so a
-        ''' rebuilt record keeps the time it was first logged at. The caller's list itself is kept,
-        ''' not a copy, so later changes to that list show up in Save.
-        ''' </summary>
-        Public Sub New(eventType As SessionEventType, parametersList As List(Of String), timeStamp As Date)
-            Me.EventType = eventType
-            _parameterList = parametersList
-            Me.TimeStamp = timeStamp
-        End Sub
-
-        ''' <summary>
-        ''' Returns Nothing instead of text, so anything that displays, sorts or compares
-        ''' descriptions has to allow for a Nothing value.
-        ''' </summary>
-        Public Overrides Function GetDescription() As String
-            Return Nothing
-        End Function
-
-        Public Overrides Sub Save(ByRef xWriter As XmlWriter)
-            xWriter.WriteStartElement("event")
-            SimpleNode(xWriter, "eventtype", Me.EventType)
-            ' The parameters element is left out entirely when the list is Nothing or empty, while
-            ' every other event always writes one, so a reader of the saved XML must accept an
-            ' event without it.
-            If _parameterList IsNot Nothing AndAlso _parameterList.Count > 0 Then
-                xWriter.WriteStartElement("parameters")
-                For Each p In _parameterList
-                    SimpleNode(xWriter, "parameter", p)
-                Next
-                xWriter.WriteEndElement()
-            End If
-            SimpleNode(xWriter, "time", WriteXMLDate(Me.TimeStamp))
-            xWriter.WriteEndElement()
-        End Sub
-    End Class
+''' <summary>
+''' Base for typed session events. Instances come from Create, which maps an event type and its text
+''' parameters to the matching subclass.
+''' </summary>
+Public MustInherit Class TTSessionEvent
+	Implements ITTEvent
+
+	''' <summary>
+	''' Compare sorts events with the same time stamp by these numbers, so renumbering a member
+	''' changes the order in which such events are listed.
+	''' </summary>
+	Public Enum SessionEventType
+		LEGACY = 0
+		SLIDESHOW_STARTED = 1
+		SLIDESHOW_ENDED = 2
+
+		' Slide events
+		' NOTE: these values are sequential and must remain sequential because 
+		' they are checked against in sequence all over the place.
+		SLIDE_POLLING_OPENED = 100
+		SLIDE_REPOLLING_OPENED = 101
+		SLIDE_POLLING_CLOSED = 102
+		SLIDE_VIEWED = 103
+
+		' Question events
+		' NOTE: these values are sequential and must remain sequential because
+		' they are checked against in sequence all over the place.
+		QUESTION_POLLING_OPENED = 200
+		QUESTION_REPOLLING_OPENED = 201
+		QUESTION_POLLING_CLOSED = 202
+		QUESTION_REMOVED = 203
+
+		' Test events
+		' NOTE: these values are sequential and must remain sequential because
+		' they are checked against in sequence all over the place.
+		ACCEPTING_TEST_LOGINS = 300
+		TEST_STARTED = 301
+		TEST_ENDED = 302
+
+		' Attendance events
+		' NOTE: these values are sequential and must remain sequential because
+		' they are checked against in sequence all over the place.
+		ATTENDANCE_OPEN = 400
+		ATTENDANCE_CLOSED = 401
+
+		''' <summary>
+		''' Bad-input events sit above 10000, so at an equal time stamp they sort after every other
+		''' event type.
+		''' </summary>
+		BAD_DEVICEID = 10001
+		BAD_FEEDBACK = 10002
+		BAD_RESPONSE = 10003
+		BAD_USER_INFO = 10004
+	End Enum
+
+#Region "Properties"
+	Public Property TimeStamp As DateTime Implements ITTEvent.TimeStamp
+	Public Property EventType As SessionEventType
+#End Region
+
+	''' <summary>
+	''' Missing or empty parameters fall back to defaults: "" for text, -1 for slide and question
+	''' numbers, 0 for attendance. Numeric parameters go through CInt, so a non-numeric string
+	''' throws instead of defaulting. Parameters beyond the ones a type uses are ignored.
+	''' </summary>
+	Public Shared Function Create(eventType As SessionEventType, parametersList As List(Of String), timeStamp As DateTime) As ITTEvent
+		Dim sessionEvent As ITTEvent = Nothing
+		Select Case eventType
+			Case SessionEventType.LEGACY
+				If parametersList IsNot Nothing AndAlso parametersList.Count > 0 Then
+					sessionEvent = New LegacySessionEvent(parametersList(0))
+				Else
+					sessionEvent = New LegacySessionEvent("")
+				End If
+			Case SessionEventType.SLIDESHOW_STARTED
+				If parametersList IsNot Nothing AndAlso parametersList.Count > 0 Then
+					sessionEvent = New SlideShowStartedEvent(parametersList(0))
+				Else
+					sessionEvent = New SlideShowStartedEvent("")
+				End If
+			Case SessionEventType.SLIDESHOW_ENDED
+				If parametersList IsNot Nothing AndAlso parametersList.Count > 0 Then
+					sessionEvent = New SlideShowEndedEvent(parametersList(0))
+				Else
+					sessionEvent = New SlideShowEndedEvent("")
+				End If
+			Case SessionEventType.SLIDE_POLLING_OPENED
+				If parametersList IsNot Nothing AndAlso parametersList.Count > 0 Then
+					sessionEvent = New SlidePollingOpenedEvent(CInt(parametersList(0)))
+				Else
+					sessionEvent = New SlidePollingOpenedEvent(-1)
+				End If
+			Case SessionEventType.SLIDE_REPOLLING_OPENED
+				If parametersList IsNot Nothing AndAlso parametersList.Count > 0 Then
+					sessionEvent = New SlideRepollingOpenedEvent(CInt(parametersList(0)))
+				Else
+					sessionEvent = New SlideRepollingOpenedEvent(-1)
+				End If
+			Case SessionEventType.SLIDE_POLLING_CLOSED
+				If parametersList IsNot Nothing AndAlso parametersList.Count > 0 Then
+					sessionEvent = New SlidePollingClosedEvent(CInt(parametersList(0)))
+				Else
+					sessionEvent = New SlidePollingClosedEvent(-1)
+				End If
+			Case SessionEventType.SLIDE_VIEWED
+				If parametersList IsNot Nothing AndAlso parametersList.Count > 0 Then
+					sessionEvent = New SlideViewedEvent(CInt(parametersList(0)))
+				Else
+					sessionEvent = New SlideViewedEvent(-1)
+				End If
+			Case SessionEventType.QUESTION_POLLING_OPENED
+				If parametersList IsNot Nothing AndAlso parametersList.Count > 0 Then
+					sessionEvent = New QuestionPollingOpenedEvent(CInt(parametersList(0)))
+				Else
+					sessionEvent = New QuestionPollingOpenedEvent(-1)
+				End If
+			Case SessionEventType.QUESTION_REPOLLING_OPENED
+				If parametersList IsNot Nothing AndAlso parametersList.Count > 0 Then
+					sessionEvent = New QuestionRepollingOpenedEvent(CInt(parametersList(0)))
+				Else
+					sessionEvent = New QuestionRepollingOpenedEvent(-1)
+				End If
+			Case SessionEventType.QUESTION_REMOVED
+				If parametersList IsNot Nothing AndAlso parametersList.Count > 0 Then
+					sessionEvent = New QuestionRemovedEvent(CInt(parametersList(0)))
+				Else
+					sessionEvent = New QuestionRemovedEvent(-1)
+				End If
+			Case SessionEventType.QUESTION_POLLING_CLOSED
+				If parametersList IsNot Nothing AndAlso parametersList.Count > 0 Then
+					sessionEvent = New QuestionPollingClosedEvent(CInt(parametersList(0)))
+				Else
+					sessionEvent = New QuestionPollingClosedEvent(-1)
+				End If
+			Case SessionEventType.ACCEPTING_TEST_LOGINS
+				If parametersList IsNot Nothing AndAlso parametersList.Count > 0 Then
+					sessionEvent = New AcceptingTestLoginsEvent(parametersList(0))
+				Else
+					sessionEvent = New AcceptingTestLoginsEvent("")
+				End If
+			Case SessionEventType.TEST_STARTED
+				If parametersList IsNot Nothing AndAlso parametersList.Count > 0 Then
+					sessionEvent = New TestStartedEvent(parametersList(0))
+				Else
+					sessionEvent = New TestStartedEvent("")
+				End If
+			Case SessionEventType.TEST_ENDED
+				If parametersList IsNot Nothing AndAlso parametersList.Count > 0 Then
+					sessionEvent = New TestEndedEvent(parametersList(0))
+				Else
+					sessionEvent = New TestEndedEvent("")
+				End If
+			Case SessionEventType.ATTENDANCE_OPEN
+				If parametersList IsNot Nothing AndAlso parametersList.Count > 0 Then
+					sessionEvent = New AttendanceOpenEvent(CInt(parametersList(0)))
+				Else
+					sessionEvent = New AttendanceOpenEvent(0)
+				End If
+			Case SessionEventType.ATTENDANCE_CLOSED
+				' This type takes two parameters. A missing second one becomes Nothing rather than
+				' "", unlike the bad-input types below.
+				If parametersList IsNot Nothing AndAlso parametersList.Count > 1 Then
+					sessionEvent = New AttendanceCloseEvent(CInt(parametersList(0)), parametersList(1))
+				ElseIf parametersList IsNot Nothing AndAlso parametersList.Count > 0 Then
+					sessionEvent = New AttendanceCloseEvent(CInt(parametersList(0)), Nothing)
+				Else
+					sessionEvent = New AttendanceCloseEvent(0, Nothing)
+				End If
+			Case SessionEventType.BAD_DEVICEID
+				If parametersList IsNot Nothing AndAlso parametersList.Count > 0 Then
+					sessionEvent = New BadDeviceIdEvent(parametersList(0))
+				Else
+					sessionEvent = New BadDeviceIdEvent("")
+				End If
+			Case SessionEventType.BAD_FEEDBACK
+				If parametersList IsNot Nothing AndAlso parametersList.Count > 0 Then
+					' The second parameter is optional; with only one given it becomes "".
+					Select Case parametersList.Count
+						Case 1
+							sessionEvent = New BadFeedbackEvent(parametersList(0), "")
+						Case Else
+							sessionEvent = New BadFeedbackEvent(parametersList(0), parametersList(1))
+					End Select
+				Else
+					sessionEvent = New BadFeedbackEvent("", "")
+				End If
+			Case SessionEventType.BAD_RESPONSE
+				If parametersList IsNot Nothing AndAlso parametersList.Count > 0 Then
+					Select Case parametersList.Count
+						Case 1
+							sessionEvent = New BadResponseEvent(parametersList(0), "")
+						Case Else
+							sessionEvent = New BadResponseEvent(parametersList(0), parametersList(1))
+					End Select
+				Else
+					sessionEvent = New BadResponseEvent("", "")
+				End If
+			Case SessionEventType.BAD_USER_INFO
+				If parametersList IsNot Nothing AndAlso parametersList.Count > 0 Then
+					Select Case parametersList.Count
+						Case 1
+							sessionEvent = New BadUserInfoEvent(parametersList(0), "")
+						Case Else
+							sessionEvent = New BadUserInfoEvent(parametersList(0), parametersList(1))
+					End Select
+				Else
+					sessionEvent = New BadUserInfoEvent("", "")
+				End If
+			' A numeric value this enum does not name lands here with the full parameter list, so
+			' it still yields an event instead of Nothing.
+			Case Else
+				sessionEvent = New UnknownSessionEvent(eventType, parametersList, timeStamp)
+		End Select
+		' Set after construction so every branch, including those whose constructors take no time,
+		' carries the caller's time stamp.
+		sessionEvent.TimeStamp = timeStamp
+		Return sessionEvent
+	End Function
+
+	''' <summary>
+	''' Session events never produce a message; callers always receive Nothing.
+	''' </summary>
+	Public Function CreateEventMessage() As TTMessage Implements ITTEvent.CreateEventMessage
+		Return Nothing
+	End Function
+
+	Public MustOverride Function GetDescription() As String Implements ITTEvent.GetDescription
+	Public MustOverride Sub Save(ByRef xWriter As XmlWriter) Implements ITTEvent.Save
+
+	Public Class TTSessionEventComparer
+		Implements IComparer(Of TTSessionEvent)
+
+		''' <summary>
+		''' Orders by time stamp, then by numeric event type, then by description using a
+		''' current-culture string comparison. Neither argument may be Nothing.
+		''' </summary>
+		Function Compare(x As TTSessionEvent, y As TTSessionEvent) As Integer Implements IComparer(Of TTSessionEvent).Compare
+			Dim returnValue As Integer
+
+			returnValue = Date.Compare(x.TimeStamp, y.TimeStamp)
+
+
+			If returnValue <> 0 Then
+				Return returnValue
+			End If
+
+			' For example, at the same time SLIDE_POLLING_OPENED (100) sorts before
+			' SLIDE_POLLING_CLOSED (102).
+			If x.EventType > y.EventType Then
+				Return 1
+			ElseIf x.EventType < y.EventType Then
+				Return -1
+			End If
+
+			Return String.Compare(x.GetDescription, y.GetDescription)
+
+		End Function
+	End Class
+
+	''' <summary>
+	''' Protected so only subclasses construct directly; other code goes through Create.
+	''' </summary>
+	Protected Sub New()
+	End Sub
+End Class
 End Namespace
