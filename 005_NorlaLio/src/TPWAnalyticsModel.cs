@@ -7,7 +7,7 @@ namespace NorlaLio {
     {
         public SoftwareAnalytics software;
         public List<SessionAnaltyics> sessions = new List<SessionAnaltyics>();
-        public List<BriviVo> slides = new List<BriviVo>();
+        public List<SlideAnalytics> slides = new List<SlideAnalytics>();
 
         public override List<AnalyticData> BuildData {
             get {
@@ -22,7 +22,7 @@ namespace NorlaLio {
                     analyticDataList.Add(new AnalyticData(SessionAnaltyics.TABLE_NAME, sessions));
                 }
                 if (slides.Count > 0) {
-                    analyticDataList.Add(new AnalyticData(BriviVo.TABLE_NAME, slides));
+                    analyticDataList.Add(new AnalyticData(SlideAnalytics.TABLE_NAME, slides));
                 }
 
                 return analyticDataList;

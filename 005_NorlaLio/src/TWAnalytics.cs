@@ -19,7 +19,7 @@ namespace NorlaLio
         internal static string analyticsDirectory = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + @"\BelviTroAddin\Analytics\";
         internal static BelviTroApi.Analytics.Models.LoginAnalytics currentLogin = null;
         internal static SessionAnaltyics currentSession = null;
-        internal static BriviVo currentSlide = null;
+        internal static SlideAnalytics currentSlide = null;
         internal static String appVersion = null;
         internal static String powerPointVersion = null;
         internal static IsoDateTimeConverter datetimeConverter = new IsoDateTimeConverter();
@@ -257,7 +257,7 @@ namespace NorlaLio
             if (currentSlide != null) {
                 PollingClosed();
             }
-            currentSlide = new BriviVo();
+            currentSlide = new SlideAnalytics();
             currentSlide.slide_type = slideType;
             currentSlide.draleza_question_id = questionId;
             currentSlide.draleza_session_id = ActiveSession.draleza_session_id;

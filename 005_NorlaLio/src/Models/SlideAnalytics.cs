@@ -2,7 +2,7 @@ using System;
 
 namespace NorlaLio.Models
 {
-    class BriviVo
+    class SlideAnalytics
     {
         public const string TABLE_NAME = "polled_slide";
         public String draleza_question_id;
@@ -30,7 +30,7 @@ namespace NorlaLio.Models
         public String chart_value_type;
         public Boolean chart_use_bullets;
 
-        public BriviVo()
+        public SlideAnalytics()
         {
             polling_end_time = polling_start_time;
         }
