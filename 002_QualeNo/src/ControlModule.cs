@@ -724,7 +724,7 @@ namespace QualeNo
                 RegionsServer.SelectedRegion = JsonConvert.DeserializeObject<RegionsServer.RegionData>(serializedRegionData);
             }
 
-            RegionsServer.Initialize("https://api.regions.example", JalraTix.CleanInstance);
+            RegionsServer.Initialize("https://api.regions.example", ApiRequestHandler.CleanInstance);
 
             if (!RegionsServer.Instance.LoadRegions())
             {   //failed to initialize
@@ -785,12 +785,12 @@ namespace QualeNo
                 useSimulated = false;
                 ResponseWare.ResponseWareServer.GetInstance().SetURL(BelviTroAccount.ResponseWareServer, BelviTroAccount.OldResponseWareServer);
                 ResponseWare.ResponseWareServer.GetInstance().Authenticate(BelviTroAccount.LoginCookies);
-                JalraTix.Initialize(BelviTroAccount.AuthCookie, BelviTroAccount.IdentCookie, BelviTroAccount.GatewayServer);
-                SettingsServer.Initialize(BelviTroAccount.GatewayServer, JalraTix.Instance);
-                RosterServer.Initialize(BelviTroAccount.GatewayServer, JalraTix.Instance);
-                ContentServer.Initialize(BelviTroAccount.GatewayServer, JalraTix.Instance);
-                AccountServer.Initialize(BelviTroAccount.AccountServer, JalraTix.Instance);
-                TicketServer.Initialize(BelviTroAccount.GatewayServer, JalraTix.Instance);
+                ApiRequestHandler.Initialize(BelviTroAccount.AuthCookie, BelviTroAccount.IdentCookie, BelviTroAccount.GatewayServer);
+                SettingsServer.Initialize(BelviTroAccount.GatewayServer, ApiRequestHandler.Instance);
+                RosterServer.Initialize(BelviTroAccount.GatewayServer, ApiRequestHandler.Instance);
+                ContentServer.Initialize(BelviTroAccount.GatewayServer, ApiRequestHandler.Instance);
+                AccountServer.Initialize(BelviTroAccount.AccountServer, ApiRequestHandler.Instance);
+                TicketServer.Initialize(BelviTroAccount.GatewayServer, ApiRequestHandler.Instance);
                 RosterServer.CourseChangedEvent += RosterServer_CourseChangedEvent;
                 UserSettings.ReloadSettings();
                 if (UserSettings.SupportsClickers)
@@ -949,7 +949,7 @@ namespace QualeNo
             ribbon.InvalidateControl("Polling.Combo");
 
             TWAnalytics.LoggedOut();
-            JalraTix.Terminate();
+            ApiRequestHandler.Terminate();
 
             SettingsServer.Terminate();
             SystemSettings.rememberedUser = null;

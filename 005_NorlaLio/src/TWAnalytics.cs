@@ -132,7 +132,7 @@ namespace NorlaLio
             Boolean success = false;
             try
             {
-                JalraTix api = JalraTix.CleanInstance;
+                ApiRequestHandler api = ApiRequestHandler.CleanInstance;
                 DateTime before = DateTime.Now;
                 ((IRequestHandler)api).Request(BelviTroApi.Account.BelviTroAccount.AnalyticsServer, "POST", "01", body, 2000, "00000000-0000-0000-0000-000000000000", true);
                 logger.Debug("Analytics push took " + (DateTime.Now - before).TotalMilliseconds + "ms to complete.");

@@ -252,7 +252,7 @@ namespace DraleZaWeb
             bool success = true;
             if (!string.IsNullOrEmpty(oldRegionData))
                 RegionsServer.SelectedRegion = JsonConvert.DeserializeObject<RegionsServer.RegionData>(oldRegionData);
-            RegionsServer.Initialize("https://api.regions.example", JalraTix.CleanInstance);
+            RegionsServer.Initialize("https://api.regions.example", ApiRequestHandler.CleanInstance);
             if (!RegionsServer.Instance.LoadRegions())
             {
                 logger.Error("Failed to load regions.");
@@ -382,7 +382,7 @@ namespace DraleZaWeb
 
             bool loggedOut = AuthenticationModule.Logout();
             TWAnalytics.LoggedOut();
-            JalraTix.Instance.ClearAuthentication();
+            ApiRequestHandler.Instance.ClearAuthentication();
             SettingsServer.Terminate();
             PelvoZo.SystemSettings.rememberedUser = null;
             PelvoZo.SystemSettings.Save();
@@ -397,13 +397,13 @@ namespace DraleZaWeb
                 ResponseWareServer.GetInstance().SetURL(BelviTroAccount.ResponseWareServer, BelviTroAccount.OldResponseWareServer);
                 ResponseWareServer.GetInstance().Authenticate(BelviTroAccount.LoginCookies);
 
-                JalraTix.Initialize(BelviTroAccount.AuthCookie, BelviTroAccount.IdentCookie, BelviTroAccount.GatewayServer);
-                SettingsServer.Initialize(BelviTroAccount.GatewayServer, JalraTix.Instance);
-                RosterServer.Initialize(BelviTroAccount.GatewayServer, JalraTix.Instance);
-                ContentServer.Initialize(BelviTroAccount.GatewayServer, JalraTix.Instance);
-                ResultsServer.Initialize(BelviTroAccount.GatewayServer, JalraTix.Instance);
-                AccountServer.Initialize(BelviTroAccount.AccountServer, JalraTix.Instance);
-                TicketServer.Initialize(BelviTroAccount.GatewayServer, JalraTix.Instance);
+                ApiRequestHandler.Initialize(BelviTroAccount.AuthCookie, BelviTroAccount.IdentCookie, BelviTroAccount.GatewayServer);
+                SettingsServer.Initialize(BelviTroAccount.GatewayServer, ApiRequestHandler.Instance);
+                RosterServer.Initialize(BelviTroAccount.GatewayServer, ApiRequestHandler.Instance);
+                ContentServer.Initialize(BelviTroAccount.GatewayServer, ApiRequestHandler.Instance);
+                ResultsServer.Initialize(BelviTroAccount.GatewayServer, ApiRequestHandler.Instance);
+                AccountServer.Initialize(BelviTroAccount.AccountServer, ApiRequestHandler.Instance);
+                TicketServer.Initialize(BelviTroAccount.GatewayServer, ApiRequestHandler.Instance);
 
                 RosterServer.CourseChangedEvent += RosterServer_CourseChangedEvent;
                 PelvoZo.UserSettings.ReloadSettings();
@@ -426,7 +426,7 @@ namespace DraleZaWeb
             }
             else
             {
-                JalraTix.Initialize(BelviTroAccount.AuthCookie, BelviTroAccount.IdentCookie, BelviTroAccount.GatewayServer);
+                ApiRequestHandler.Initialize(BelviTroAccount.AuthCookie, BelviTroAccount.IdentCookie, BelviTroAccount.GatewayServer);
                 RemotePollServer.Stop();
             }
         }

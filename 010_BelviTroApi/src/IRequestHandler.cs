@@ -3,6 +3,6 @@ namespace BelviTroApi
     /// <summary> Sends a request to a web service and returns the body of its answer. </summary>
     public interface IRequestHandler
     {
-        string Request(string uri, string method, string version, string body, int timeout = JalraTix.DEFAULT_TIMEOUT, string appKey = JalraTix.APPLICATION_KEY, bool useGzip = true);
+        string Request(string uri, string method, string version, string body, int timeout = ApiRequestHandler.DEFAULT_TIMEOUT, string appKey = ApiRequestHandler.APPLICATION_KEY, bool useGzip = true);
     }
 }

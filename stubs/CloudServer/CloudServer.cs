@@ -130,7 +130,7 @@ namespace CloudServer
             return string.Concat(SHA256.Create().ComputeHash(data).Select(b => b.ToString("x2")));
         }
 
-        // The application headers every JalraTix request carries; returns the body, unzipped, or an error
+        // The application headers every ApiRequestHandler request carries; returns the body, unzipped, or an error
         private static Response CheckClient(Request request, out string body)
         {
             body = null;

@@ -55,7 +55,7 @@ namespace UnitTest.Analytics
 
 		private static void SelectRegion()
 		{
-			RegionsServer.Initialize(server.BaseUrl, JalraTix.CleanInstance);
+			RegionsServer.Initialize(server.BaseUrl, ApiRequestHandler.CleanInstance);
 			Assert.IsTrue(RegionsServer.Instance.LoadRegions());
 			RegionsServer.SelectedRegion = RegionsServer.Instance.GetRegion("local");
 		}

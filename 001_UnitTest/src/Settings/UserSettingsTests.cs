@@ -84,14 +84,14 @@ namespace UnitTest.Settings
 			using (var server = new CloudServer.CloudServer())
 			{
 				var account = server.AddAccount("settings@example.org", "pw", "Sam", "Settings", "Example College", "HIGHER_EDUCATION");
-				RegionsServer.Initialize(server.BaseUrl, JalraTix.CleanInstance);
+				RegionsServer.Initialize(server.BaseUrl, ApiRequestHandler.CleanInstance);
 				Assert.IsTrue(RegionsServer.Instance.LoadRegions());
 				RegionsServer.SelectedRegion = RegionsServer.Instance.GetRegion("local");
 				try
 				{
 					Assert.IsTrue(AuthenticationModule.AffirmCredentials(SignInData(server.BaseUrl, "settings@example.org", "pw")));
-					JalraTix.Initialize(BelviTroAccount.AuthCookie, BelviTroAccount.IdentCookie, BelviTroAccount.GatewayServer);
-					SettingsServer.Initialize(BelviTroAccount.GatewayServer, JalraTix.Instance);
+					ApiRequestHandler.Initialize(BelviTroAccount.AuthCookie, BelviTroAccount.IdentCookie, BelviTroAccount.GatewayServer);
+					SettingsServer.Initialize(BelviTroAccount.GatewayServer, ApiRequestHandler.Instance);
 
 					Assert.IsFalse(UserSettings.ReloadSettings(), "nothing in the cloud yet");
 					UserSettings.DefaultCourse = "course-7";
@@ -100,7 +100,7 @@ namespace UnitTest.Settings
 					Assert.AreEqual("course-7", (string)JObject.Parse(account.settings)["defaultCourse"]);
 
 					FreshSettings();
-					SettingsServer.Initialize(BelviTroAccount.GatewayServer, JalraTix.Instance);
+					SettingsServer.Initialize(BelviTroAccount.GatewayServer, ApiRequestHandler.Instance);
 					Assert.IsNull(UserSettings.DefaultCourse);
 					Assert.IsTrue(UserSettings.ReloadSettings());
 					Assert.AreEqual("course-7", UserSettings.DefaultCourse);

@@ -28,7 +28,7 @@ namespace UnitTest.WebApi
 			server.AddAccount("teacher@example.org", "s3cret", "Terry", "Teacher", "Example College", "HIGHER_EDUCATION");
 			Environment.SetEnvironmentVariable("LANBEROIN_USER", "teacher@example.org");
 			Environment.SetEnvironmentVariable("LANBEROIN_PASSWORD", "s3cret");
-			RegionsServer.Initialize(server.BaseUrl, JalraTix.CleanInstance);
+			RegionsServer.Initialize(server.BaseUrl, ApiRequestHandler.CleanInstance);
 			Assert.IsTrue(RegionsServer.Instance.LoadRegions());
 			RegionsServer.SelectedRegion = RegionsServer.Instance.GetRegion("local");
 		}
@@ -46,7 +46,7 @@ namespace UnitTest.WebApi
 			string credentials;
 			AuthenticationModule.DoLogin(null, out credentials);
 			Assert.IsTrue(AuthenticationModule.AffirmCredentials(credentials), "credentials: " + credentials+ " " + AuthenticationModule.loginException);
-			JalraTix.Initialize(BelviTroAccount.AuthCookie, BelviTroAccount.IdentCookie, BelviTroAccount.GatewayServer);
+			ApiRequestHandler.Initialize(BelviTroAccount.AuthCookie, BelviTroAccount.IdentCookie, BelviTroAccount.GatewayServer);
 		}
 
 		[TestMethod]
@@ -93,14 +93,14 @@ namespace UnitTest.WebApi
 			Assert.IsNull(RegionsServer.Instance.GetRegion("elsewhere"));
 			Assert.AreEqual(server.BaseUrl + "/account", BelviTroAccount.AccountServer);
 
-			RegionsServer.Initialize("http://127.0.0.1:1", JalraTix.CleanInstance);
+			RegionsServer.Initialize("http://127.0.0.1:1", ApiRequestHandler.CleanInstance);
 			try
 			{
 				Assert.IsFalse(RegionsServer.Instance.LoadRegions());
 			}
 			finally
 			{
-				RegionsServer.Initialize(server.BaseUrl, JalraTix.CleanInstance);
+				RegionsServer.Initialize(server.BaseUrl, ApiRequestHandler.CleanInstance);
 				RegionsServer.Instance.LoadRegions();
 			}
 		}
@@ -113,12 +113,12 @@ namespace UnitTest.WebApi
 			Assert.AreEqual(page, AccountServer.RequestUrl(page), "not initialized");
 
 			SignIn();
-			AccountServer.Initialize(BelviTroAccount.AccountServer, JalraTix.Instance);
+			AccountServer.Initialize(BelviTroAccount.AccountServer, ApiRequestHandler.Instance);
 			string signed = AccountServer.RequestUrl(page);
 			StringAssert.StartsWith(signed, server.BaseUrl + "/account/authenticateApi/redirect?token=");
 			StringAssert.EndsWith(signed, "&callback=" + Uri.EscapeDataString(page));
 
-			AccountServer.Initialize(BelviTroAccount.AccountServer, JalraTix.CleanInstance);
+			AccountServer.Initialize(BelviTroAccount.AccountServer, ApiRequestHandler.CleanInstance);
 			Assert.AreEqual(page, AccountServer.RequestUrl(page), "refused without the session");
 		}
 
@@ -126,7 +126,7 @@ namespace UnitTest.WebApi
 		public void UploadImage_ReturnsItsIdOrUrl_AndTheBytesAreThere()
 		{
 			SignIn();
-			ContentServer.Initialize(BelviTroAccount.GatewayServer, JalraTix.Instance);
+			ContentServer.Initialize(BelviTroAccount.GatewayServer, ApiRequestHandler.Instance);
 			byte[] image = Enumerable.Range(0, 5000).Select(i => (byte)(i * 7)).ToArray();
 
 			string url = ContentServer.Instance.UploadImage("shot.jpg", image, true);
@@ -139,7 +139,7 @@ namespace UnitTest.WebApi
 		public void ResultQuestions_ReadAndEditTheirCorrectAnswers()
 		{
 			SignIn();
-			ResultsServer.Initialize(BelviTroAccount.GatewayServer, JalraTix.Instance);
+			ResultsServer.Initialize(BelviTroAccount.GatewayServer, ApiRequestHandler.Instance);
 			server.AddResultQuestion("rs1", JObject.Parse("{id:'q1',type:'multipleChoice',answers:[{id:'a',text:'Red',isCorrect:false},{id:'b',text:'Blue',isCorrect:false}]}"));
 			server.AddResultQuestion("rs1", JObject.Parse("{id:'q2',type:'numeric'}"));
 			server.AddResultQuestion("rs1", JObject.Parse("{id:'q3',type:'shortAnswer'}"));
@@ -192,7 +192,7 @@ namespace UnitTest.WebApi
 		public void Roster_ListsCoursesPageByPage_AndKeepsResultsSessions()
 		{
 			SignIn();
-			RosterServer.Initialize(BelviTroAccount.GatewayServer, JalraTix.Instance);
+			RosterServer.Initialize(BelviTroAccount.GatewayServer, ApiRequestHandler.Instance);
 			int changes = 0;
 			EventHandler onChange = (s, e) => changes++;
 			RosterServer.CourseChangedEvent += onChange;
@@ -223,7 +223,7 @@ namespace UnitTest.WebApi
 			RosterServer.Instance.DeleteResultsSession(sessionId);
 			RosterServer.Instance.DeleteResultsSession(sessionId);
 
-			RosterServer.Initialize(BelviTroAccount.GatewayServer, JalraTix.CleanInstance);
+			RosterServer.Initialize(BelviTroAccount.GatewayServer, ApiRequestHandler.CleanInstance);
 			Assert.IsNull(RosterServer.Instance.GetResultsSession(out sessionName), "refused without the session");
 			Assert.AreEqual(0, RosterServer.Instance.DownloadCourses().Count);
 

@@ -55,7 +55,7 @@ namespace BelviTroApi.Account
                     .Where(pair => pair.Length == 2)
                     .Select(pair => new Cookie(pair[0].Trim(), pair[1].Trim()))
                     .ToList();
-                JalraTix handler = JalraTix.NewInstance(cookies.FirstOrDefault(c => c.Name.StartsWith("A_T")), cookies.FirstOrDefault(c => c.Name.StartsWith("I_T")), AccountServer);
+                ApiRequestHandler handler = ApiRequestHandler.NewInstance(cookies.FirstOrDefault(c => c.Name.StartsWith("A_T")), cookies.FirstOrDefault(c => c.Name.StartsWith("I_T")), AccountServer);
                 if (continueSession)
                 {
                     handler.Request(AccountServer + CONTINUE_SESSION, "POST", "01", null);

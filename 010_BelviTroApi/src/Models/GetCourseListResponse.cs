@@ -4,7 +4,7 @@ using Newtonsoft.Json;
 namespace BelviTroApi.Models
 {
     /// <summary> One page of the user's courses; the paging fetches the others. </summary>
-    public class GetCourseListResponse : JalraTix.PagingModel
+    public class GetCourseListResponse : ApiRequestHandler.PagingModel
     {
         public class CourseInfoModel
         {

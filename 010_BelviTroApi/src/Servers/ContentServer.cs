@@ -44,7 +44,7 @@ namespace BelviTroApi.Servers
 
         public string ImageUploadURL
         {
-            get { return JalraTix.ConstructUri(_url, "/images/"); }
+            get { return ApiRequestHandler.ConstructUri(_url, "/images/"); }
         }
 
         private ContentServer(string url, IRequestHandler serverHandler)
@@ -72,7 +72,7 @@ namespace BelviTroApi.Servers
             {
                 bodyString = JsonConvert.SerializeObject(request);
                 response = JsonConvert.DeserializeObject<UploadFileResponse>(
-                    requestHandler.Request(JalraTix.ConstructUri(_url, UPLOAD_IMAGE_URI), "POST", "01", bodyString));
+                    requestHandler.Request(ApiRequestHandler.ConstructUri(_url, UPLOAD_IMAGE_URI), "POST", "01", bodyString));
                 fileId = response.fileId;
                 downloadUrl = response.downloadUrl;
             }

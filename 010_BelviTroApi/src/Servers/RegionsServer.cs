@@ -49,7 +49,7 @@ namespace BelviTroApi.Servers
             bool bStatus = false;
             try
             {
-                RegionResponse response = JsonConvert.DeserializeObject<RegionResponse>(requestHandler.Request(_url + GET_REGIONS, "GET", "05", null, JalraTix.DEFAULT_TIMEOUT, JalraTix.APPLICATION_KEY, false));
+                RegionResponse response = JsonConvert.DeserializeObject<RegionResponse>(requestHandler.Request(_url + GET_REGIONS, "GET", "05", null, ApiRequestHandler.DEFAULT_TIMEOUT, ApiRequestHandler.APPLICATION_KEY, false));
                 Regions = response.regions;
                 bStatus = true;
             }

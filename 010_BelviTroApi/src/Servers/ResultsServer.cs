@@ -53,7 +53,7 @@ namespace BelviTroApi.Servers
             try
             {
                 return JsonConvert.DeserializeObject<GetResultQuestionResponse>(requestHandler.Request(
-                    JalraTix.ConstructUri(_url, GET_SESSION_QUESTION, sessionId, questionId), "GET", "17", null),
+                    ApiRequestHandler.ConstructUri(_url, GET_SESSION_QUESTION, sessionId, questionId), "GET", "17", null),
                      QuestionModelConverter.Instance).questions.Last();
             }
             catch (Exception e)
@@ -68,7 +68,7 @@ namespace BelviTroApi.Servers
             try
             {
                 return JsonConvert.DeserializeObject<GetResultQuestionResponse>(requestHandler.Request(
-                    JalraTix.ConstructUri(_url, GET_SESSION_QUESTIONS, sessionId), "GET", "10", null),
+                    ApiRequestHandler.ConstructUri(_url, GET_SESSION_QUESTIONS, sessionId), "GET", "10", null),
                      QuestionModelConverter.Instance).questions.Last();
             }
             catch (Exception e)
@@ -84,7 +84,7 @@ namespace BelviTroApi.Servers
             {
                 string bodyString = JsonConvert.SerializeObject(question);
 
-                requestHandler.Request(JalraTix.ConstructUri(_url, EDIT_MULTIPLE_CHOICE, sessionId, question.id),
+                requestHandler.Request(ApiRequestHandler.ConstructUri(_url, EDIT_MULTIPLE_CHOICE, sessionId, question.id),
                     "PUT", "16", bodyString);
             }
             catch (Exception e)
@@ -100,7 +100,7 @@ namespace BelviTroApi.Servers
             {
                 string bodyString = JsonConvert.SerializeObject(question);
 
-                requestHandler.Request(JalraTix.ConstructUri(_url, EDIT_NUMERIC_RESPONSE, sessionId, question.id),
+                requestHandler.Request(ApiRequestHandler.ConstructUri(_url, EDIT_NUMERIC_RESPONSE, sessionId, question.id),
                     "PUT", "16", bodyString);
             }
             catch (Exception e)
@@ -116,7 +116,7 @@ namespace BelviTroApi.Servers
             {
                 string bodyString = JsonConvert.SerializeObject(question);
 
-                requestHandler.Request(JalraTix.ConstructUri(_url, EDIT_SHORT_ANSWER, sessionId, question.id),
+                requestHandler.Request(ApiRequestHandler.ConstructUri(_url, EDIT_SHORT_ANSWER, sessionId, question.id),
                     "PUT", "16", bodyString);
             }
             catch (Exception e)
@@ -132,7 +132,7 @@ namespace BelviTroApi.Servers
             {
                 string bodyString = JsonConvert.SerializeObject(question);
 
-                requestHandler.Request(JalraTix.ConstructUri(_url, EDIT_HOT_SPOT, sessionId, question.id),
+                requestHandler.Request(ApiRequestHandler.ConstructUri(_url, EDIT_HOT_SPOT, sessionId, question.id),
                     "PUT", "16", bodyString);
             }
             catch (Exception e)

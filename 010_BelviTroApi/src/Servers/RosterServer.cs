@@ -47,7 +47,7 @@ namespace BelviTroApi.Servers
         {
             try
             {
-                string uri = JalraTix.ConstructUri(_url, COURSES);
+                string uri = ApiRequestHandler.ConstructUri(_url, COURSES);
                 GetCourseListResponse response = new GetCourseListResponse();
                 response.Load(requestHandler.Request(uri, "GET", "01", null));
                 response.FetchRemainingData(requestHandler, uri, "GET", "01", null);
@@ -65,7 +65,7 @@ namespace BelviTroApi.Servers
         public string CreateManualCourse(string name)
         {
             var course = JsonConvert.DeserializeObject<GetCourseListResponse.CourseInfoModel>(requestHandler.Request(
-                JalraTix.ConstructUri(_url, COURSES), "POST", "01", JsonConvert.SerializeObject(new NameModel { name = name })));
+                ApiRequestHandler.ConstructUri(_url, COURSES), "POST", "01", JsonConvert.SerializeObject(new NameModel { name = name })));
             DownloadCourses();
             return course.id;
         }
@@ -76,7 +76,7 @@ namespace BelviTroApi.Servers
             sessionName = null;
             try
             {
-                var session = JsonConvert.DeserializeObject<SessionModel>(requestHandler.Request(JalraTix.ConstructUri(_url, RESULTS_SESSIONS), "POST", "01",
+                var session = JsonConvert.DeserializeObject<SessionModel>(requestHandler.Request(ApiRequestHandler.ConstructUri(_url, RESULTS_SESSIONS), "POST", "01",
                     JsonConvert.SerializeObject(new NameModel { name = DateTime.Now.ToString("MM-dd-yyyy hh:mm tt") })));
                 sessionName = session.name;
                 return session.id;
@@ -92,7 +92,7 @@ namespace BelviTroApi.Servers
         {
             try
             {
-                requestHandler.Request(JalraTix.ConstructUri(_url, RESULTS_SESSION, id), "PUT", "01", JsonConvert.SerializeObject(new NameModel { name = name }));
+                requestHandler.Request(ApiRequestHandler.ConstructUri(_url, RESULTS_SESSION, id), "PUT", "01", JsonConvert.SerializeObject(new NameModel { name = name }));
             }
             catch (Exception e)
             {
@@ -104,7 +104,7 @@ namespace BelviTroApi.Servers
         {
             try
             {
-                requestHandler.Request(JalraTix.ConstructUri(_url, RESULTS_SESSION, id), "DELETE", "01", null);
+                requestHandler.Request(ApiRequestHandler.ConstructUri(_url, RESULTS_SESSION, id), "DELETE", "01", null);
             }
             catch (Exception e)
             {

@@ -44,7 +44,7 @@ namespace BelviTroApi.Servers
         {
             try
             {
-                return requestHandler.Request(JalraTix.ConstructUri(_url, USER_SETTINGS), "GET", "01", null);
+                return requestHandler.Request(ApiRequestHandler.ConstructUri(_url, USER_SETTINGS), "GET", "01", null);
             }
             catch (WebException e) when ((e.Response as HttpWebResponse)?.StatusCode == HttpStatusCode.NotFound)
             {
@@ -54,7 +54,7 @@ namespace BelviTroApi.Servers
 
         public void WriteUserSettings(string json)
         {
-            requestHandler.Request(JalraTix.ConstructUri(_url, USER_SETTINGS), "PUT", "01", json);
+            requestHandler.Request(ApiRequestHandler.ConstructUri(_url, USER_SETTINGS), "PUT", "01", json);
         }
     }
 }

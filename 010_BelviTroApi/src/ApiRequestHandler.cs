@@ -12,27 +12,27 @@ using Newtonsoft.Json.Converters;
 namespace BelviTroApi
 {
     [ExcludeFromCodeCoverage]
-    public class JalraTix : IRequestHandler
+    public class ApiRequestHandler : IRequestHandler
     {
         public const string APPLICATION_KEY = "YOUR-APPLICATION-KEY";
         public static readonly IsoDateTimeConverter jsonDateConverter = new IsoDateTimeConverter();
         private static NLog.Logger logger = NLog.LogManager.GetCurrentClassLogger();
         private List<Cookie> _cookies = new List<Cookie>();
         private SortedList<string, Cookie> _domaincookies = new SortedList<string, Cookie>();
-        private static JalraTix _instance = null;
+        private static ApiRequestHandler _instance = null;
 
         internal const int DEFAULT_TIMEOUT = 10000;
 
-        public static JalraTix Instance
+        public static ApiRequestHandler Instance
         {
             get { return _instance; }
         }
 
-        public static JalraTix CleanInstance {  get { return new JalraTix(); } }
+        public static ApiRequestHandler CleanInstance {  get { return new ApiRequestHandler(); } }
 
         public static void Initialize(Cookie authCookie, Cookie identCookie, string url)
         {
-            _instance = new JalraTix(authCookie, identCookie, url);
+            _instance = new ApiRequestHandler(authCookie, identCookie, url);
         }
 
         public void SetAuthentication(Cookie authCookie, Cookie identCookie, string url)
@@ -51,9 +51,9 @@ namespace BelviTroApi
             _instance = null;
         }
 
-        public static JalraTix NewInstance(Cookie authCookie, Cookie identCookie, string url)
+        public static ApiRequestHandler NewInstance(Cookie authCookie, Cookie identCookie, string url)
         {
-            return new JalraTix(authCookie, identCookie, url);
+            return new ApiRequestHandler(authCookie, identCookie, url);
         }
 
         internal static string ConstructUri(string primaryUri, string path, params string[] args)
@@ -83,19 +83,19 @@ namespace BelviTroApi
         }
 
 
-        private JalraTix(Cookie authCookie, Cookie identCookie, string url)
+        private ApiRequestHandler(Cookie authCookie, Cookie identCookie, string url)
         {
             _cookies.Clear();
             RegisterCookies(authCookie, identCookie, url);
         }
 
-        private JalraTix()
+        private ApiRequestHandler()
         {
             _cookies.Clear();
         }
 
         /// <summary>
-        /// Issue a request to the JalraTix
+        /// Issue a request to the ApiRequestHandler
         /// </summary>
         /// <param name="uri">The full URI, including account information, for this request</param>
         /// <param name="method">The HTTP method to be used for the request (GET, POST, PUT, DELETE)</param>
@@ -104,7 +104,7 @@ namespace BelviTroApi
         /// <param name="appKey">The application ID</param>
         /// <param name="useGzip">Build a compressed request</param>
         /// <returns>The full body of the response</returns>
-        public string Request(string uri, string method, string version, string body, int timeout = JalraTix.DEFAULT_TIMEOUT, string appKey = APPLICATION_KEY, bool useGzip = true)
+        public string Request(string uri, string method, string version, string body, int timeout = ApiRequestHandler.DEFAULT_TIMEOUT, string appKey = APPLICATION_KEY, bool useGzip = true)
         {
             HttpWebRequest webRequest = null;
             HttpWebResponse webResponse = null;

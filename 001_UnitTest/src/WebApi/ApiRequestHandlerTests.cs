@@ -13,7 +13,7 @@ using Microsoft.VisualStudio.TestTools.UnitTesting;
 namespace UnitTest.WebApi
 {
 	[TestClass]
-	public class JalraTixTests
+	public class ApiRequestHandlerTests
 	{
 		// Keeps each request and answers with the status it is given
 		private class RecordingHost : HttpHost
@@ -40,13 +40,13 @@ namespace UnitTest.WebApi
 		{
 			using (var host = new RecordingHost())
 			{
-				JalraTix handler = JalraTix.NewInstance(new Cookie("A_T", "token1"), new Cookie("I_T", "ident1"), host.BaseUrl);
+				ApiRequestHandler handler = ApiRequestHandler.NewInstance(new Cookie("A_T", "token1"), new Cookie("I_T", "ident1"), host.BaseUrl);
 				Assert.AreEqual("{\"ok\":true}", handler.Request(host.BaseUrl + "/x", "POST", "07", "{\"a\":1}"));
 
 				Request request = host.Requests.Take();
 				Assert.AreEqual("07", request.Header("Api-Version"));
-				Assert.AreEqual(JalraTix.APPLICATION_KEY, request.Header("Application-Id"));
-				Assert.AreEqual(Sha256(Encoding.UTF8.GetBytes(JalraTix.APPLICATION_KEY + DateTime.Now.ToString("MM-dd-yyyy"))), request.Header("Application-Secret"));
+				Assert.AreEqual(ApiRequestHandler.APPLICATION_KEY, request.Header("Application-Id"));
+				Assert.AreEqual(Sha256(Encoding.UTF8.GetBytes(ApiRequestHandler.APPLICATION_KEY + DateTime.Now.ToString("MM-dd-yyyy"))), request.Header("Application-Secret"));
 				Assert.AreEqual("gzip", request.Header("Content-Encoding"));
 				Assert.AreEqual(Sha256(request.Body), request.Header("hash"));
 				using (var unzip = new StreamReader(new GZipStream(new MemoryStream(request.Body), CompressionMode.Decompress)))
@@ -54,7 +54,7 @@ namespace UnitTest.WebApi
 				Assert.AreEqual("token1", request.Cookie("A_T"));
 				Assert.AreEqual("ident1", request.Cookie("I_T"));
 
-				JalraTix.NewInstance(new Cookie("A_T", "token2"), null, "http://account.elsewhere.example/").Request(host.BaseUrl + "/y", "GET", "01", null, 10000, "other-app", false);
+				ApiRequestHandler.NewInstance(new Cookie("A_T", "token2"), null, "http://account.elsewhere.example/").Request(host.BaseUrl + "/y", "GET", "01", null, 10000, "other-app", false);
 				request = host.Requests.Take();
 				Assert.IsNull(request.Cookie("A_T"), "a cookie of another domain stays home");
 				Assert.AreEqual("other-app", request.Header("Application-Id"));
@@ -67,7 +67,7 @@ namespace UnitTest.WebApi
 		{
 			using (var host = new RecordingHost { Status = 401 })
 			{
-				var error = Assert.ThrowsException<WebException>(() => JalraTix.CleanInstance.Request(host.BaseUrl + "/z", "GET", "01", null));
+				var error = Assert.ThrowsException<WebException>(() => ApiRequestHandler.CleanInstance.Request(host.BaseUrl + "/z", "GET", "01", null));
 				Assert.AreEqual(HttpStatusCode.Unauthorized, ((HttpWebResponse)error.Response).StatusCode);
 			}
 		}
