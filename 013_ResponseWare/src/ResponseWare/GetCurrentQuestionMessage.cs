@@ -30,7 +30,7 @@ namespace ResponseWare
     {
       get
       {
-        return string.Format("/instructor-polling/session/{0}/presentation/polling", (object)this.id);
+        return string.Format("/instructor-polling/session/{0}/presentation/polling", this.id);
       }
     }
 

@@ -8,7 +8,7 @@ namespace ResponseWare
     private static Logger logger = LogManager.GetCurrentClassLogger();
     public bool Success = true;
     public ErrorCodes Failure = ErrorCodes.UNKNOWN_ERROR;
-    public Exception Exception = (Exception)null;
+    public Exception Exception = null;
 
     internal static ResponseWareResult CreateSuccess()
     {
@@ -36,9 +36,9 @@ namespace ResponseWare
       Exception RootException)
     {
       if (RootException != null)
-        ResponseWareResult.logger.Error(RootException, "ResponseWareServer failure " + Enum.GetName(typeof(ErrorCodes), (object)Failure));
+        ResponseWareResult.logger.Error(RootException, "ResponseWareServer failure " + Enum.GetName(typeof(ErrorCodes), Failure));
       else
-        ResponseWareResult.logger.Error("ResponseWareServer failure " + Enum.GetName(typeof(ErrorCodes), (object)Failure));
+        ResponseWareResult.logger.Error("ResponseWareServer failure " + Enum.GetName(typeof(ErrorCodes), Failure));
       return new ResponseWareResult()
       {
         Success = false,

@@ -17,7 +17,7 @@ namespace ResponseWare
 
     public static ShowCorrectAnswerMessage Create(string sessionId, RWCorrectAnswerInfo correctAnswerInfo)
     {
-      ShowCorrectAnswerMessage correctAnswerMessage = (ShowCorrectAnswerMessage)null;
+      ShowCorrectAnswerMessage correctAnswerMessage = null;
       if (correctAnswerInfo != null)
       {
         correctAnswerMessage = new ShowCorrectAnswerMessage(sessionId);

@@ -77,7 +77,7 @@ namespace ResponseWare
       {
         this.socket.Abort();
         this.socket.Dispose();
-        this.socket = (ClientWebSocket)null;
+        this.socket = null;
       }
       NetworkChange.NetworkAddressChanged -= new NetworkAddressChangedEventHandler(this.networkchange_NetworkAddressChanged);
       NetworkChange.NetworkAvailabilityChanged -= new NetworkAvailabilityChangedEventHandler(this.networkchange_NetworkAvailabilityChanged);
@@ -103,21 +103,19 @@ namespace ResponseWare
 
     private string MakeCookie(List<Cookie> cookies)
     {
-      string str = (string)null;
+      string cookieHeader = null;
       foreach (Cookie cookie in cookies)
       {
-        if (!string.IsNullOrEmpty(str))
-          str += "; ";
-        str = str + cookie.Name + "=" + cookie.Value;
+        if (!string.IsNullOrEmpty(cookieHeader))
+          cookieHeader += "; ";
+        cookieHeader = cookieHeader + cookie.Name + "=" + cookie.Value;
       }
-      return str;
+      return cookieHeader;
     }
 
     public bool OpenConnection(Uri url, List<Cookie> cookies)
     {
-      string uriString = url.ToString();
-      string str = uriString.Replace("https://", "wss://");
-      string uriString1 = str.Replace("http://", "ws://");
+      string socketUri = url.ToString().Replace("https://", "wss://").Replace("http://", "ws://");
       if (this.socket != null && this.socket.State != WebSocketState.Aborted && (this.socket.State != WebSocketState.Closed && this.socket.State != WebSocketState.None))
       {
         if (this.socket.State != WebSocketState.CloseSent && this.socket.State != WebSocketState.Closed)
@@ -125,7 +123,7 @@ namespace ResponseWare
         DateTime now = DateTime.Now;
         while (this.socket.State != WebSocketState.Closed && (DateTime.Now - now).TotalMilliseconds < 5000.0)
           Thread.Sleep(1);
-        this.socket = (ClientWebSocket)null;
+        this.socket = null;
       }
       this.socket = new ClientWebSocket();
       foreach (Cookie cookie in cookies)
@@ -134,7 +132,7 @@ namespace ResponseWare
         {
           this.socket.Options.Cookies = new CookieContainer();
         }
-        this.socket.Options.Cookies.Add(new Uri(uriString1), cookie);
+        this.socket.Options.Cookies.Add(new Uri(socketUri), cookie);
       }
       this.socket.Options.SetRequestHeader("API-Version", ResponseWareServer.API_VERSION);
       this.socket.Options.SetRequestHeader("X-Atmosphere-Framework", "2.2.1");
@@ -151,7 +149,7 @@ namespace ResponseWare
       else if (this.socket.Options.Proxy != null)
         WebsocketTransport.logger.Warn("ResponseWareServer using Proxy '" + this.socket.Options.Proxy.GetProxy(url).ToString() + "'");
       CancellationToken cancellationToken = this.cancelTokenSource.Token;
-      this.socket.ConnectAsync(new Uri(uriString1), cancellationToken);
+      this.socket.ConnectAsync(new Uri(socketUri), cancellationToken);
       DateTime dt = DateTime.Now.AddSeconds(2.0);
       while (this.socket.State == WebSocketState.Connecting)
       {
@@ -160,7 +158,7 @@ namespace ResponseWare
         {
           this.cancelTokenSource.Cancel();
           this.cancelTokenSource = new CancellationTokenSource();
-          this.socket = (ClientWebSocket)null;
+          this.socket = null;
           return false;
         }
       }
@@ -172,7 +170,7 @@ namespace ResponseWare
       }
       if (this.socket.State != WebSocketState.Open)
       {
-        WebsocketTransport.logger.Trace(("ResponseWareServer received " + (object)this.socket.State + " message"));
+        WebsocketTransport.logger.Trace("ResponseWareServer received " + this.socket.State + " message");
         return false;
       }
       WebsocketTransport.logger.Trace("ResponseWareServer received Open message");
@@ -214,7 +212,7 @@ namespace ResponseWare
         return;
       this.socket.CloseOutputAsync(WebSocketCloseStatus.NormalClosure, string.Empty, CancellationToken.None).Wait(5000);
       this.socket.Dispose();
-      this.socket = (ClientWebSocket)null;
+      this.socket = null;
     }
 
     private void networkchange_NetworkAddressChanged(object sender, EventArgs e)
@@ -223,7 +221,7 @@ namespace ResponseWare
         return;
       this.socket.Abort();
       this.socket.Dispose();
-      this.socket = (ClientWebSocket)null;
+      this.socket = null;
       ConnectionDisruptionEventHandler disruption = this.ConnectionDisruption;
       if (disruption == null)
         return;
@@ -238,7 +236,7 @@ namespace ResponseWare
         return;
       this.socket.Abort();
       this.socket.Dispose();
-      this.socket = (ClientWebSocket)null;
+      this.socket = null;
       ConnectionDisruptionEventHandler disruption = this.ConnectionDisruption;
       if (disruption == null)
         return;
@@ -248,11 +246,11 @@ namespace ResponseWare
     private void worker_DoWork(object sender, DoWorkEventArgs e)
     {
       WebSocketReceiveResult result = null;
-      byte[] numArray = new byte[8193];
-      ArraySegment<byte> buffer = new ArraySegment<byte>(numArray);
+      byte[] received = new byte[8193];
+      ArraySegment<byte> buffer = new ArraySegment<byte>(received);
       CancellationToken cancellationToken = this.cancelTokenSource.Token;
       StringBuilder stringBuilder = new StringBuilder();
-      string str1 = (string)null;
+      string message = null;
       while (this.socket != null && this.socket.State == WebSocketState.Open)
       {
         try
@@ -275,15 +273,15 @@ namespace ResponseWare
               }
             }
             else
-              stringBuilder.Append(Encoding.UTF8.GetString(numArray, 0, result.Count));
+              stringBuilder.Append(Encoding.UTF8.GetString(received, 0, result.Count));
           }
           while (!result.EndOfMessage);
-          WebsocketTransport.logger.Trace(("Atmosphere Message Received (" + (object)stringBuilder.Length + ")"));
-          str1 = stringBuilder.ToString();
+          WebsocketTransport.logger.Trace("Atmosphere Message Received (" + stringBuilder.Length + ")");
+          message = stringBuilder.ToString();
           stringBuilder.Clear();
           ReceivedMessageEventHandler receivedMessage = this.ReceivedMessage;
           if (receivedMessage != null)
-            receivedMessage(str1);
+            receivedMessage(message);
           this._lastMessage = DateTime.Now;
         }
         catch (Exception ex)
@@ -296,7 +294,7 @@ namespace ResponseWare
               if (this.socket.State == WebSocketState.Open)
                 this.socket.Abort();
               this.socket.Dispose();
-              this.socket = (ClientWebSocket)null;
+              this.socket = null;
             }
             ConnectionDisruptionEventHandler disruption = this.ConnectionDisruption;
             if (disruption != null)
@@ -310,7 +308,7 @@ namespace ResponseWare
         if (this.socket.State == WebSocketState.Open)
           this.socket.Abort();
         this.socket.Dispose();
-        this.socket = (ClientWebSocket)null;
+        this.socket = null;
       }
       ConnectionDisruptionEventHandler disruption1 = this.ConnectionDisruption;
       if (disruption1 == null)
