@@ -141,7 +141,7 @@ namespace TTChartEngine.ChartEngines
 
             this._barThickness = (this._chartWidth) / (this._barCount + (majorWidth * 2))/(this._barCount/ (this._barCount + (.033f)));
             
-            this._scalewidth = this._scalewidth = (int)(this._barThickness /3);
+            this._scalewidth = (int)(this._barThickness /3);
 
 
             this.DetermineLabelWidths();
@@ -418,9 +418,9 @@ namespace TTChartEngine.ChartEngines
                                 (1.0 - (barResult / this._maxResult)));
 
                 result.answerBox = new RectangleF(
-                        this._image.Width == 0 ? 0 : (float)((float)((float)(currentBarX - this._barThickness)) / (float)(this._image.Width)),
+                        this._image.Width == 0 ? 0 : (float)(currentBarX - this._barThickness) / this._image.Width,
                         0,
-                        this._image.Width == 0 ? 0 : (float)((float)(barWidth * 1.5 + this._barThickness) / (float)(this._image.Width)),
+                        this._image.Width == 0 ? 0 : (float)(barWidth * 1.5 + this._barThickness) / this._image.Width,
                         (float)1);
 
                 if (this._using3D)
