@@ -24,11 +24,12 @@ namespace UnitTest.Settings
 		{
 			public readonly Dictionary<string, string> Files = new Dictionary<string, string>();
 			public int Writes;
+			public readonly ManualResetEventSlim Open = new ManualResetEventSlim(true), Entered = new ManualResetEventSlim();
 			public override string GetFolderPath(Environment.SpecialFolder folder) { return "appdata"; }
 			public override void CreateDirectory(string path) { }
 			public override bool FileExists(string path) { lock (Files) return Files.ContainsKey(path); }
 			public override string FileReadAllText(string path) { lock (Files) return Files[path]; }
-			public override void FileWriteAllText(string path, string content) { lock (Files) { Files[path] = content; Writes++; } }
+			public override void FileWriteAllText(string path, string content) { Entered.Set(); Open.Wait(); lock (Files) { Files[path] = content; Writes++; } }
 		}
 
 		private MemoryFiles files;
@@ -43,7 +44,7 @@ namespace UnitTest.Settings
 			UserSettings.Override = null;
 		}
 
-		// Saving runs in the background and drops a request while one still runs: wait until it has written
+		// Saving runs in the background: wait until it has written
 		private JObject SavedFile(int writes = 1)
 		{
 			for (int i = 0; i < 500 && files.Writes < writes; i++)
@@ -68,6 +69,15 @@ namespace UnitTest.Settings
 			Assert.IsFalse((bool)saved["supportsClickers"]);
 			Assert.AreEqual("HORIZONTAL", (string)saved["chartType"]);
 			Assert.AreEqual(7, (int)saved["laterVersionKey"]);
+
+			// A change made while the save before it still writes is saved after that one
+			files.Open.Reset();
+			files.Entered.Reset();
+			UserSettings.SupportsClickers = true;
+			files.Entered.Wait(5000);
+			UserSettings.SupportsClickers = false;
+			files.Open.Set();
+			Assert.IsFalse((bool)SavedFile(3)["supportsClickers"]);
 		}
 
 		[TestMethod]
