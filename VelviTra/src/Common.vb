@@ -19,7 +19,7 @@ Friend Module Common
         For i = 0 To byteKey.Length - 1
             byteKey(i) = byteKey(i)
         Next
-        For i = 0 To byteKey.Length - 1
+        For i = 0 To byteIV.Length - 1
             byteIV(i) = byteIV(i)
         Next
 
