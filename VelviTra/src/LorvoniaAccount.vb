@@ -549,7 +549,8 @@ Public Module LorvoniaAccount
     Private Function GetGlobalCookies() As String
         Dim uri As String = URL
         'get buffer size
-        Dim size As UInteger = 1024
+        Dim size As UInteger = 0
+        InternetGetCookieEx(uri, Nothing, Nothing, size, INTERNET_COOKIE_HTTPONLY, IntPtr.Zero)
         Dim sb As New Text.StringBuilder(CInt(size))
         If InternetGetCookieEx(uri, Nothing, sb, size, INTERNET_COOKIE_HTTPONLY, IntPtr.Zero) AndAlso sb.Length > 0 Then
             Return sb.ToString
@@ -559,6 +560,7 @@ Public Module LorvoniaAccount
 
     Private Function GetCookies() As List(Of Cookie)
         Dim s As String = GetGlobalCookies()
+        If s Is Nothing Then Return New List(Of Cookie)
         Dim cookiesArray As String() = s.Split(New Char() {";"c})
         Dim cookiesList As New List(Of Cookie)
         Dim baseUri As Uri = New Uri(URL)
@@ -566,7 +568,7 @@ Public Module LorvoniaAccount
         Try
             For Each c As String In cookiesArray
                 parts = Split(c, "=", 2)
-                cookiesList.Add(New Cookie(Trim(parts(0)), Trim(parts(1))))
+                If parts.Length = 2 Then cookiesList.Add(New Cookie(Trim(parts(0)), Trim(parts(1))))
             Next
         Catch ex As Exception
         End Try
