@@ -141,6 +141,7 @@ Module Common
             Next
             File.Copy(sSource, sPath & sFileName, True)
         Catch ex As IO.IOException
+            Return False
         Catch ex As Exception
             ' IOException is caught by the clause above, so only other exceptions reach the
             ' caller.
@@ -171,9 +172,9 @@ Module Common
     End Function
 
     ''' <summary>
-    ''' Null or empty input returns String.Empty. Each attribute is taken to be the last one in its
-    ''' tag: text from its leading space through the quote before "&gt;" is removed and "&gt;" is
-    ''' kept. For example, &lt;img src="a" _mce_src="a"&gt; becomes &lt;img src="a"&gt;.
+    ''' Null or empty input returns String.Empty. For each attribute, text from its leading space
+    ''' through the closing quote of its value is removed and the rest of the tag is kept. For
+    ''' example, &lt;img src="a" _mce_src="a"&gt; becomes &lt;img src="a"&gt;.
     ''' </summary>
     Public Function RemoveMCETags(html As String) As String
         'Removes the MCE tags from the html
@@ -184,12 +185,15 @@ Module Common
             ' Only the first _mce_src is removed, while the loop below removes every _mce_style. A
             ' match at index 0 is ignored.
             If iStart > 0 Then
-                iEnd = sTemp.IndexOf(Chr(34) & ">", iStart, StringComparison.CurrentCultureIgnoreCase)
-                sTemp = sTemp.Remove(iStart, iEnd - iStart + 1)
+                iEnd = sTemp.IndexOf(Chr(34), iStart + 11)
+                If iEnd >= 0 Then
+                    sTemp = sTemp.Remove(iStart, iEnd - iStart + 1)
+                End If
             End If
             iStart = sTemp.IndexOf(" _mce_style=" & Chr(34), StringComparison.CurrentCultureIgnoreCase)
             Do While iStart > 0
-                iEnd = sTemp.IndexOf(Chr(34) & ">", iStart, StringComparison.CurrentCultureIgnoreCase)
+                iEnd = sTemp.IndexOf(Chr(34), iStart + 13)
+                If iEnd < 0 Then Exit Do
                 sTemp = sTemp.Remove(iStart, iEnd - iStart + 1)
                 iStart = sTemp.IndexOf(" _mce_style=" & Chr(34), StringComparison.CurrentCultureIgnoreCase)
             Loop
