@@ -103,7 +103,7 @@ Friend Module HTMLUtilities
 
 							For Each style As String In styleList
 								If Trim(style).Length > 0 Then
-									keyValue = style.Split(":"c)
+									keyValue = style.Split(New Char() {":"c}, 2)
 									Me.Styles.Add(Trim(keyValue(0)), Trim(keyValue(1)))
 								End If
 							Next
@@ -183,8 +183,9 @@ Friend Module HTMLUtilities
 				index = result.IndexOf("px", 0, StringComparison.CurrentCultureIgnoreCase)
 
 				If index > 0 Then
-					value = CDbl(result.Substring(0, index - 1))
-					result = (value / 16) & "rem" & result.Substring(index + 2)
+					Dim quote As String = If(result.StartsWith("""") OrElse result.StartsWith("'"), result.Substring(0, 1), "")
+					value = CDbl(result.Substring(quote.Length, index - quote.Length))
+					result = quote & (value / 16) & "rem" & result.Substring(index + 2)
 					Me.Properties(key) = result
 				End If
 			End If
@@ -393,6 +394,8 @@ Friend Module HTMLUtilities
 
 							Else
 								Dim fileStream As New FileStream(workingPath + fileName, FileMode.Open)
+								picture = Nothing
+								Try
 
 								' The stream stays open while the Image is in use, since GDI+ may
 								' read from it for the image's lifetime.
@@ -461,6 +464,7 @@ Friend Module HTMLUtilities
 									fileStream.Dispose()
 								Else
 									fileName = """errorimage.png"""
+									tag.SetAttribute("src", fileName)
 									picture.Dispose()
 									fileStream.Close()
 									fileStream.Dispose()
@@ -468,6 +472,12 @@ Friend Module HTMLUtilities
 									' so the caller still gets the cleaned HTML.
 									check = True
 								End If
+								Finally
+									If picture IsNot Nothing Then
+										picture.Dispose()
+									End If
+									fileStream.Dispose()
+								End Try
 							End If
 						Else
 							' Without embedding, src becomes an absolute file URI.
