@@ -148,6 +148,7 @@ Public Class HotSpotRectangle
             ' Read moves past it.
             srData.Read()
         Catch ex As Exception
+            srData.Read()
         End Try
     End Sub
 
@@ -458,18 +459,21 @@ Public Class HotSpotQuestion
             ' whatever the source format was. The path is relative to WorkingDirectory.
             _image = IO.Path.Combine("HotSpotImages", System.Guid.NewGuid.ToString & ".jpg")
             Dim fOutput As FileStream = File.Create(IO.Path.Combine(Parent.WorkingDirectory, _image))
-            fMemStream.WriteTo(fOutput)
-            ' These sizes are written as the image attributes and are used for the placeholder
-            ' when the file is missing.
-            imageHeight = image.Height
-            imageWidth = image.Width
-            ' The cache is filled here, so the next LoadHotSpotImage skips the disk.
-            lastImageQuestion = Me
-            lastImage = image
-            fMemStream.Flush()
-            fMemStream.Close()
-            fOutput.Flush()
-            fOutput.Close()
+            Try
+                fMemStream.WriteTo(fOutput)
+                ' These sizes are written as the image attributes and are used for the placeholder
+                ' when the file is missing.
+                imageHeight = image.Height
+                imageWidth = image.Width
+                ' The cache is filled here, so the next LoadHotSpotImage skips the disk.
+                lastImageQuestion = Me
+                lastImage = image
+                fMemStream.Flush()
+                fMemStream.Close()
+                fOutput.Flush()
+            Finally
+                fOutput.Close()
+            End Try
         End If
     End Sub
 
