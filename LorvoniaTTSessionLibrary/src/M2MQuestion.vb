@@ -248,6 +248,38 @@ Public Class M2MQuestion
         srData.Read()
     End Sub
 
+    Private Sub LoadM2MTags(srData As XmlReader)
+        Dim tempName As String = String.Empty
+        Dim tempTime As Integer = 0
+        Dim tempDescription As String = String.Empty
+        srData.Read()
+        XMLMethods.EatWhiteSpace(srData)
+        Do While srData.NodeType <> XmlNodeType.EndElement OrElse srData.Name <> "tags"
+            Select Case srData.Name
+                Case "tag"
+                    If srData.NodeType = XmlNodeType.EndElement Then
+                        Dim countBefore As Integer = _tags.Count
+                        AddTag(tempName, tempTime \ PeriodLength)
+                        If _tags.Count > countBefore Then _tags(_tags.Count - 1).Description = tempDescription
+                    End If
+                    tempName = String.Empty
+                    tempTime = 0
+                    tempDescription = String.Empty
+                    srData.Read()
+                Case "name"
+                    tempName = XMLMethods.XMLUnEscape(XMLMethods.ReadXMLString(srData))
+                Case "time"
+                    tempTime = XMLMethods.ReadXMLInteger(srData)
+                Case "description"
+                    tempDescription = XMLMethods.XMLUnEscape(XMLMethods.ReadXMLString(srData))
+                Case Else
+                    XMLMethods.DestroyUnknownNode(srData)
+            End Select
+            XMLMethods.EatWhiteSpace(srData)
+        Loop
+        srData.Read()
+    End Sub
+
     Protected Overrides Function LoadChild(srData As XmlReader) As Boolean
 
         Select Case srData.Name
@@ -257,6 +289,8 @@ Public Class M2MQuestion
                 PeriodLength = XMLMethods.ReadXMLInteger(srData)
             Case "periodcount"
                 PeriodCount = XMLMethods.ReadXMLInteger(srData)
+            Case "tags"
+                LoadM2MTags(srData)
             Case "responsehistory"
                 LoadM2MHistory(srData)
             Case Else
