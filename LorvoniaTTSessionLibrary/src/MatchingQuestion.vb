@@ -113,7 +113,7 @@ Public Class MatchingQuestion
         ''' them.
         ''' </summary>
         Public Sub AddFile(sFile As String)
-            If Not _files.Contains(Trim(sFile)) Then
+            If Not _files.Contains(Replace(Trim(sFile), "\", "/")) Then
                 _files.Add(Replace(Trim(sFile), "\", "/"))
             End If
         End Sub
@@ -231,7 +231,7 @@ Public Class MatchingQuestion
 #Region "Delete Match"
     Public Function DeleteMatch(matchIndex As Integer) As Boolean
         ' At least two matches must remain.
-        If (_matches.Count <= 2) OrElse (matchIndex >= _matches.Count) Then Return False
+        If (_matches.Count <= 2) OrElse (matchIndex < 0) OrElse (matchIndex >= _matches.Count) Then Return False
         _matches.RemoveAt(matchIndex)
         ' Sets the base limit directly, which skips the padding setter, since the list is already
         ' the right size.
@@ -433,7 +433,7 @@ Public Class MatchingQuestion
         Dim iAns As Integer
         Dim Index As Integer
         ' One result row per match, labelled with the bullet of its correct answer.
-        For Index = 0 To ResponseLimit - 1
+        For Index = 0 To _matches.Count - 1
             Dim sBullet As String = GetBullet(_answers.IndexOf(Match(Index).Answer))
             result.AddResult(Match(Index).Text, New TTResult("(" & sBullet & ") " & Match(Index).Text))
         Next
