@@ -102,7 +102,7 @@ Public Class MultiChoiceQuestion
         Dim oPathList As New List(Of String)
         If srdata.IsEmptyElement Then
             srdata.Read()
-            Return _files
+            Return oPathList
         End If
         srdata.Read()
         EatWhiteSpace(srdata)
@@ -262,7 +262,7 @@ Public Class MultiChoiceQuestion
 
     Public Function AddAnswer(ByVal sAnswer As String, ByVal valueType As TTValueType, ByVal dPoints As Double) As TTAnswer
         Dim tmpAns As TTAnswer = AddAnswer(sAnswer, valueType)
-        tmpAns.SetPoints(dPoints)
+        If tmpAns IsNot Nothing Then tmpAns.SetPoints(dPoints)
         Return tmpAns
     End Function
 
@@ -424,6 +424,7 @@ Public Class MultiChoiceQuestion
                 oHead.AddChoice(Answers(i).Text)
             Next
             For Each oResp As TTResponse In _responses.Values
+                If String.IsNullOrEmpty(oResp.Response) Then Continue For
                 Dim oPart As TTParticipant = oResp.Responder.Participant
                 oPart.Header(sHeader) = AnswerLookup(oResp.Response.Substring(0, 1)).Text
             Next
@@ -507,6 +508,7 @@ Public Class MultiChoiceQuestion
     ''' empty string, and retracts the device's response.
     ''' </summary>
     Private Function AddSingleResponse(ByVal deviceID As String, ByVal response As String, ByVal timeStamp As DateTime) As TTResponse
+        If response Is Nothing Then response = String.Empty
         If response.Length > 1 Then Return DealWithInvalid(deviceID, response, timeStamp)
         If Valid.Contains(response) = False Then Return DealWithInvalid(deviceID, response, timeStamp)
         If String.IsNullOrEmpty(response) Then
@@ -823,7 +825,7 @@ Public Class MultiChoiceQuestion
         ' the last answer index with a non-zero count.
         _highestResponse = -1
 
-        score.Mean = Mean / totalResponses
+        If totalResponses > 0 Then score.Mean = Mean / totalResponses
         ' From here Mean is reused as the sum of squared deviations for the variance.
         Mean = 0
         For i = 0 To Valid.Length - 1
