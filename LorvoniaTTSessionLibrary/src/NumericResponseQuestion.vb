@@ -356,7 +356,7 @@ Public Class NumericResponseQuestion
         Dim Count As Double = 0, TR As New TTResults
         TR.Title = Me.Text
         Dim Sum As Double = 0
-        Dim ResultIndex As Long = 0
+        Dim ResultIndex As Double = 0
         Dim MedianFound As Boolean = False
         Dim HaveMedianFirst As Boolean = False
         For Each R In GetRestrictedResponseSet(oList)
@@ -376,9 +376,8 @@ Public Class NumericResponseQuestion
                 End If
             End If
         Next
-        ' With no valid answers this is 0/0, so Mean is NaN. Variance and deviation are set to 0
-        ' further down.
-        TR.Mean = Sum / Count
+        ' With no valid answers Mean stays 0, as variance and deviation do further down.
+        If Count > 0 Then TR.Mean = Sum / Count
         Sum = 0
         For Each Result In Results.Values
             ' Population variance: the sum is divided by Count, not Count - 1.
