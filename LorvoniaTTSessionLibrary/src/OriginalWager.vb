@@ -50,10 +50,11 @@ Public Class OriginalWager
         Dim q As TTQuestion
         Dim i As Int32 = 0
         Dim dPoints As Double = 0
+        Dim sKey As String = LTrimZeros(oResponse.Responder.DeviceID)
         ' Add in all the points the student has earned in questions thus far.
-        If _points.ContainsKey(oResponse.Responder.DeviceID) Then
-            dPoints = _points(oResponse.Responder.DeviceID)
-        ElseIf _wagers.ContainsKey(oResponse.Responder.DeviceID) Then
+        If _points.ContainsKey(sKey) Then
+            dPoints = _points(sKey)
+        ElseIf _wagers.ContainsKey(sKey) Then
 
             'Note, this will cache the initial q points they earned
             q = _question.Parent.Question(0)
@@ -84,7 +85,7 @@ Public Class OriginalWager
             End If
             ' Add throws if the device is already cached, so this branch runs at most once per
             ' device.
-            _points.Add(oResponse.Responder.DeviceID, dPoints)
+            _points.Add(sKey, dPoints)
         End If
 
 
@@ -182,6 +183,7 @@ Public Class OriginalWager
     ''' Removes both the wager and its cached points, so a later wager is scored again from scratch.
     ''' </summary>
     Public Overrides Sub DeleteWager(deviceId As String)
+        deviceId = LTrimZeros(deviceId)
         If _wagers.ContainsKey(deviceId) Then
             _wagers.Remove(deviceId)
         End If
