@@ -179,7 +179,11 @@ Public Class PriorityRankingQuestion
         Next
         _highestResponse = -1
         ' The mean is the weight-averaged rank. Continuing the example, 39 / 19 gives about 2.05.
-        oResults.Mean = iVariance / iTotal
+        If iTotal = 0 Then
+            oResults.Mean = 0
+        Else
+            oResults.Mean = iVariance / iTotal
+        End If
         iVariance = 0.0
         Dim i2 As Integer
         For i = 0 To Valid.Length - 1
