@@ -70,10 +70,10 @@ Public Class SessionMergeByParticipants
                     If Not idLookup.ContainsKey(participant.ID) Then
                         newParticipant = _merged.ParticipantList.AddParticipant
                         participant.CopyInfoTo(newParticipant, False)
-                        If _merged.Responder(participant.AssignedDeviceID) Is Nothing Then
+                        If _merged.ParticipantList.Participants(participant.AssignedDeviceID) Is Nothing Then
                             newParticipant.AssignDeviceID(participant.AssignedDeviceID)
                         Else
-                            If _merged.Responder(participant.AssignedDeviceID).Participant Is newParticipant Then
+                            If _merged.ParticipantList.Participants(participant.AssignedDeviceID) Is newParticipant Then
                                 newParticipant.AssignDeviceID(participant.AssignedDeviceID)
                             Else
                                 newParticipant.AssignDeviceID(FindFreeDeviceID(_merged, participant.AssignedDeviceID))
