@@ -42,6 +42,14 @@ Public Class SessionMergeByQuestionAndParticipant
                             newResponder = _merged.AddResponder(participant.Responder.DeviceID, participant.Responder.FirstName, participant.Responder.LastName, participant.Responder.UserID, participant.Responder.Email)
                             usedDeviceIds.Add(participant.Responder.DeviceID, participant.Responder)
                         ElseIf newResponder.ResponseCount = 0 AndAlso participant.Responder.ResponseCount > 0 Then ''old participant responds, new does not
+                            If participant.Responder.DeviceID <> newResponder.DeviceID Then
+                                If usedDeviceIds.ContainsKey(participant.Responder.DeviceID) Then
+                                    participant.Responder.DeviceID = FindFreeDeviceID(_merged, participant.Responder.DeviceID)
+                                End If
+                                newResponder = _merged.AddResponder(participant.Responder.DeviceID, participant.Responder.FirstName, participant.Responder.LastName, participant.Responder.UserID, participant.Responder.Email)
+                                newParticipant = _merged.ParticipantList.FindParticipantByID(participant.ID)
+                                If Not newParticipant Is Nothing Then newParticipant.AssignDeviceID(newResponder.DeviceID)
+                            End If
                             If usedDeviceIds.ContainsKey(participant.Responder.DeviceID) Then
                                 usedDeviceIds(participant.Responder.DeviceID) = participant.Responder
                             Else
