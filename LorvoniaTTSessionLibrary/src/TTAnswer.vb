@@ -98,7 +98,7 @@ Public Class TTAnswer
     End Property
 
     Public Sub AddFile(sFile As String)
-        If _files.Contains(Trim(sFile)) Then Exit Sub
+        If _files.Contains(Replace(Trim(sFile), "\", "/")) Then Exit Sub
         ' Paths are stored with forward slashes. DeleteFile normalises the same way, so either
         ' separator removes the entry.
         _files.Add(Replace(Trim(sFile), "\", "/"))
@@ -153,12 +153,13 @@ Public Class TTAnswer
         Text = oSource.Text
         HTML = oSource.HTML
         _points = oSource._points
+        _isOverridden = oSource._isOverridden
         _valueType = oSource._valueType
         If _properties Is Nothing Then _properties = New SortedList(Of String, String)
         Dim sTemp As String
         If oSource._properties IsNot Nothing Then
             For Each sTemp In oSource._properties.Keys
-                _properties.Add(sTemp, oSource._properties(sTemp))
+                _properties(sTemp) = oSource._properties(sTemp)
             Next
         End If
         For Each sTemp In oSource.Files
