@@ -42,6 +42,7 @@ Public Class TTGradeEntry
                     If Not _parent._deviceLookup.ContainsKey(_assignedDevice) Then
                         _parent._deviceLookup.Add(_assignedDevice, Me)
                     Else
+                        _parent._deviceLookup(_assignedDevice)._assignedDevice = String.Empty
                         _parent._deviceLookup(_assignedDevice) = Me
                         value = String.Empty
                     End If
