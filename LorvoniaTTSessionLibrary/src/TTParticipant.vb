@@ -95,6 +95,7 @@ Public Class TTParticipant
     Public ReadOnly Property TotalCorrect As Integer
         Get
             Dim iCorrectCount As Integer = 0
+            If Responses Is Nothing Then Return 0
             For Each oResponse As TTResponse In Responses
                 If Not oResponse.Question.IsGraded Then Continue For
                 If oResponse.State = TTValueType.Correct Then
@@ -872,10 +873,10 @@ Public Class TTParticipant
         End Get
         Set(ByVal value As String)
 
-            ' The old ID always leaves the lookup. A new ID already present keeps pointing at its
-            ' first owner.
+            ' The old ID leaves the lookup when this participant owns it. A new ID already present
+            ' keeps pointing at its first owner.
             If Not _id = String.Empty Then
-                If Parent._participantIDLookup.ContainsKey(_id) Then
+                If Parent._participantIDLookup.ContainsKey(_id) AndAlso Parent._participantIDLookup(_id) Is Me Then
                     Parent._participantIDLookup.Remove(_id)
                 End If
             End If
@@ -907,7 +908,7 @@ Public Class TTParticipant
         Userinfo = ""
 
         If Not _id Is Nothing Then
-            If Parent._participantIDLookup.ContainsKey(_id) Then
+            If Parent._participantIDLookup.ContainsKey(_id) AndAlso Parent._participantIDLookup(_id) Is Me Then
                 Parent._participantIDLookup.Remove(_id)
             End If
         End If
@@ -1298,8 +1299,8 @@ Public Class TTParticipant
                 Case "lastname"
                     _lastName = value
                 Case "userid"
-                    ' Writes the field directly, so _userIdLookup is not updated, unlike Userinfo.
-                    _userId = value
+                    ' Goes through Userinfo, so _userIdLookup is updated.
+                    Userinfo = value
                 Case "email"
                     _email = value
                 Case "votingweight"
