@@ -208,7 +208,7 @@ Public MustInherit Class TTQuestion
         Set(value As Boolean)
             If _useCorrectAnswerIndicator <> value Then
                 _useCorrectAnswerIndicator = value
-                NotifyPropertyChanged("UseCorrectIndicator")
+                NotifyPropertyChanged("UseCorrectAnswerIndicator")
             End If
         End Set
     End Property
@@ -265,8 +265,8 @@ Public MustInherit Class TTQuestion
                 If _group IsNot Nothing Then
                     _group._questions.Remove(Me)
                 End If
+                _group = value
                 If value IsNot Nothing Then
-                    _group = value
                     value._questions.Add(Me)
                 End If
                 NotifyPropertyChanged("Group")
@@ -792,11 +792,11 @@ Public MustInherit Class TTQuestion
     ''' normalising so it finds them.
     ''' </summary>
     Public Sub AddFile(ByVal sFile As String)
-        If Not _files.Contains(Trim(sFile)) Then _files.Add(Replace(Trim(sFile), "\", "/"))
+        If Not _files.Contains(Replace(Trim(sFile), "\", "/")) Then _files.Add(Replace(Trim(sFile), "\", "/"))
     End Sub
 
     Public Sub AddRationaleFile(ByVal sFile As String)
-        If Not _filesRationale.Contains(Trim(sFile)) Then _filesRationale.Add(Replace(Trim(sFile), "\", "/"))
+        If Not _filesRationale.Contains(Replace(Trim(sFile), "\", "/")) Then _filesRationale.Add(Replace(Trim(sFile), "\", "/"))
     End Sub
 
     Public Sub DeleteFile(ByVal sFile As String)
@@ -859,6 +859,7 @@ Public MustInherit Class TTQuestion
         'pass 2 - reuest group
         If oSource.Group IsNot Nothing Then
             If Not IsNothing(_group) Then _group._questions.Remove(Me)
+            _group = Nothing
             'search for group if it exists
             For x As Integer = 0 To Parent.GroupCount - 1
                 If Parent.Group(x).ID = oSource.Group.ID Then
@@ -1643,7 +1644,7 @@ Public MustInherit Class TTQuestion
         XMLMethods.SimpleNode(xWriter, "questiontext", XMLMethods.XMLEscape(_text))
         XMLMethods.ConditionalNode(xWriter, "questiontexthtml", XMLMethods.XMLEscape(_html))
         xWriter.WriteStartElement("rationale")
-        XMLMethods.SimpleNode(xWriter, "rationaletext", XMLMethods.XMLEscape(_htmlRationale))
+        XMLMethods.SimpleNode(xWriter, "rationaletext", XMLMethods.XMLEscape(_textRationale))
         XMLMethods.ConditionalNode(xWriter, "rationalehtml", XMLMethods.XMLEscape(_htmlRationale))
         If _filesRationale.Count > 0 Then SaveFiles(xWriter, _filesRationale)
         xWriter.WriteEndElement()
@@ -1970,19 +1971,28 @@ Public MustInherit Class TTQuestion
     End Sub
 
     ''' <summary>
-    ''' Reads before checking each name, so the loop begins inside the rationale element and
-    ''' stops at its closing tag.
+    ''' Each element read leaves the reader on the next node, so only other nodes are stepped
+    ''' over, up to the closing rationale tag.
     ''' </summary>
     Protected Sub LoadRationale(ByVal srData As XmlReader)
+        srData.Read()
         Do Until srData.NodeType = XmlNodeType.EndElement AndAlso srData.Name = "rationale"
-            srData.Read()
             Select Case srData.Name
                 Case "rationaletext"
                     TextRationale = XMLMethods.XMLUnEscape(XMLMethods.ReadXMLString(srData))
                 Case "rationalehtml"
                     HTMLRationale = XMLMethods.XMLUnEscape(XMLMethods.ReadXMLString(srData))
                 Case "files"
+                    Dim mainFiles As New List(Of String)(_files)
+                    _files.Clear()
                     LoadFiles(srData)
+                    For Each f As String In _files
+                        AddRationaleFile(f)
+                    Next
+                    _files.Clear()
+                    _files.AddRange(mainFiles)
+                Case Else
+                    srData.Read()
             End Select
         Loop
         ' When the rationale has plain text but its HTML is empty or "0", the plain text is
