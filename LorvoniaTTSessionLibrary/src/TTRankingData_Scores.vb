@@ -271,7 +271,7 @@ Public Class TTRankingData
         Dim settings As New XmlWriterSettings
         settings.Indent = True
         settings.IndentChars = Space(4)
-        settings.Encoding = System.Text.Encoding.UTF8
+        settings.Encoding = New System.Text.UTF8Encoding(False)
 
         Dim xWriter As XmlWriter = XmlWriter.Create(ms, settings)
 
@@ -280,7 +280,7 @@ Public Class TTRankingData
         xWriter.WriteEndDocument()
         xWriter.Flush()
 
-        Dim prevVal = System.Text.Encoding.UTF8.GetString(ms.GetBuffer)
+        Dim prevVal = System.Text.Encoding.UTF8.GetString(ms.ToArray)
 
         Return prevVal
 
@@ -385,7 +385,7 @@ Public Class TTRankingItem
         Dim settings As New XmlWriterSettings
         settings.Indent = True
         settings.IndentChars = Space(4)
-        settings.Encoding = System.Text.Encoding.UTF8
+        settings.Encoding = New System.Text.UTF8Encoding(False)
 
         Dim xWriter As XmlWriter = XmlWriter.Create(ms, settings)
 
@@ -394,7 +394,7 @@ Public Class TTRankingItem
         xWriter.WriteEndDocument()
         xWriter.Flush()
 
-        Dim prevVal = System.Text.Encoding.UTF8.GetString(ms.GetBuffer)
+        Dim prevVal = System.Text.Encoding.UTF8.GetString(ms.ToArray)
 
         Return prevVal
 
@@ -402,7 +402,7 @@ Public Class TTRankingItem
 
     Friend Shared Function Load(srData As Xml.XmlReader) As List(Of TTRankingItem)
         Dim oList = New List(Of TTRankingItem)
-        If Not srData.NodeType = XmlNodeType.EndElement Then
+        If Not srData.NodeType = XmlNodeType.EndElement AndAlso Not srData.IsEmptyElement Then
             srData.Read()
             Do Until srData.NodeType = XmlNodeType.EndElement AndAlso srData.Name = "items"
                 If srData.NodeType = XmlNodeType.Element AndAlso srData.Name = "item" Then ' there was some odd node order where an unknown node was labeled with the NodeType of "element"
@@ -528,7 +528,7 @@ Public Class TTRankingQuestionInfo
 
     Friend Shared Function Load(srData As Xml.XmlReader, oData As TTRankingData) As List(Of TTRankingQuestionInfo)
         Dim oList = New List(Of TTRankingQuestionInfo)
-        If Not srData.NodeType = XmlNodeType.EndElement Then
+        If Not srData.NodeType = XmlNodeType.EndElement AndAlso Not srData.IsEmptyElement Then
             srData.Read()
             Do Until srData.NodeType = XmlNodeType.EndElement AndAlso srData.Name = "questions"
                 If srData.NodeType = XmlNodeType.Element AndAlso srData.Name = "question" Then
