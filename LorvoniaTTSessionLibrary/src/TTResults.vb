@@ -279,8 +279,8 @@ Public Class TTResults
         oResultList.Sort(New CountSorter)
 
         Dim iOtherCount As Integer
-        ' With exactly maximumResults entries the list still goes to one of the branches below.
-        If oResultList.Count < maximumResults Then
+        ' With exactly maximumResults entries the list is kept as it is.
+        If oResultList.Count <= maximumResults Then
             'Do nothing
         ElseIf includeOthers = False Then
             ' Keeps the top maximumResults entries by count.
