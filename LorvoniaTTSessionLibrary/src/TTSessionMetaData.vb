@@ -307,6 +307,7 @@ Public Class TTSessionMetaData
   Public Sub RemoveGradeEntry(ByVal oGradeEntry As TTGradeEntry)
     _gradeEntries.Remove(oGradeEntry)
     If Not oGradeEntry.ParticipantID = String.Empty Then _idLookup.Remove(oGradeEntry.ParticipantID)
+    If Not String.IsNullOrEmpty(oGradeEntry.AssignedDevice) AndAlso _deviceLookup.ContainsKey(oGradeEntry.AssignedDevice) AndAlso _deviceLookup(oGradeEntry.AssignedDevice) Is oGradeEntry Then _deviceLookup.Remove(oGradeEntry.AssignedDevice)
     UnallocateSeat(oGradeEntry)
     MakeDirty()
   End Sub
@@ -795,7 +796,7 @@ Public Class TTSessionMetaData
           ' when they are.
           _isOverriden = True
           _overridenPoints = ReadXMLDouble(srData)
-        Case "uploadedscore"
+        Case "uploadedscore", "updatablescores"
           _updatableScores = ReadXMLDouble(srData)
 
         Case "gradeentries"
