@@ -22,6 +22,7 @@ Public Class TTStandard
 	''' one, the Text values must match exactly.
 	''' </summary>
 	Public Overloads Function Equals(other As TTStandard) As Boolean Implements IEquatable(Of TTStandard).Equals
+		If other Is Nothing Then Return False
 		If other.ID IsNot Nothing AndAlso other.ID <> String.Empty Then
 			If UCase(ID) = UCase(other.ID) Then
 				Return True
@@ -47,10 +48,16 @@ Public Class TTStandard
 		End If
 	End Function
 
+	' Equality may match by ID or by text, so no field-based hash agrees with it; all standards share one.
+	Public Overrides Function GetHashCode() As Integer
+		Return 0
+	End Function
+
 	Public Shared Operator =(oFirst As TTStandard, oSecond As TTStandard) As Boolean
+		If oFirst Is Nothing Then Return oSecond Is Nothing
 		Return oFirst.Equals(oSecond)
 	End Operator
 	Public Shared Operator <>(oFirst As TTStandard, oSecond As TTStandard) As Boolean
-		Return Not oFirst.Equals(oSecond)
+		Return Not (oFirst = oSecond)
 	End Operator
 End Class
