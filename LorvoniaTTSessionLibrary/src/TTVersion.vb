@@ -366,7 +366,7 @@ Public Class TTVersion
                     oQuestion = _Session.FindQuestionByID(New Guid(QuidEncoding))
 
                     If oQuestion Is Nothing Then
-                        Stop
+                        Exit Select
                     End If
 
                     oVersionedQuestion = AddQuestion(oQuestion)
@@ -379,6 +379,10 @@ Public Class TTVersion
                         oMultiChoiceVersionedQuestion = oVersionedQuestion
                     End If
                 Case "answermap"
+                    If oQuestion Is Nothing Then
+                        DestroyUnknownNode(srData)
+                        Exit Select
+                    End If
 
                     Dim Answer As String
 
