@@ -149,8 +149,8 @@ Public Class TTVersionedMultiChoiceQuestion
                 res.AddResult(baseResult.Name & _multichoiceBase.Valid(i), baseResult)
 
             Next
-            res.Participants = Parent.ParticipantCount
-            res.Responders = Parent.ParticipantCount
+            res.Participants = oList.Count
+            res.Responders = basR.Responders
             res.Responses = basR.Responses
             res.Title = basR.Title
 
@@ -186,7 +186,7 @@ Public Class TTVersionedMultiChoiceQuestion
             Dim oRet(9) As Integer
             For i = 0 To 9
                 oRet(i) = -1
-                If i < _multichoiceBase.AnswerCount Then
+                If i < _answers.Count Then
                     Dim answer As TTAnswer
                     answer = _answers(i)
                     For j = 0 To _multichoiceBase.AnswerCount - 1
@@ -267,7 +267,10 @@ Public Class TTVersionedMultiChoiceQuestion
     End Sub
 
     Public Function HasCorrectAnswer(Optional answerNumber As Integer = -1) As Boolean
-        Return MultichoiceBase.HasCorrectAnswer(-1)
+        If answerNumber >= 0 AndAlso answerNumber < _answers.Count Then
+            Return MultichoiceBase.HasCorrectAnswer(FindBaseAnswerIndex(_answers(answerNumber)))
+        End If
+        Return MultichoiceBase.HasCorrectAnswer(answerNumber)
     End Function
 
     Public ReadOnly Property HasAdvancedPoints As Boolean Implements ITTMultiChoiceQuestion.HasAdvancedPoints
