@@ -42,7 +42,7 @@ Public Class TTVersionedQuestion
         Set(value As String)
             If Not (_base.HTML = value) Then
                 _base.HTML = value
-                NotifyPropertyChanged("Text")
+                NotifyPropertyChanged("HTML")
             End If
         End Set
     End Property
@@ -54,7 +54,7 @@ Public Class TTVersionedQuestion
         Set(value As String)
             If Not (_base.HTMLRationale = value) Then
                 _base.HTMLRationale = value
-                NotifyPropertyChanged("Text")
+                NotifyPropertyChanged("HTMLRationale")
             End If
         End Set
     End Property
@@ -142,7 +142,9 @@ Public Class TTVersionedQuestion
     End Function
 
     Public Overridable Function RemoveResponse(deviceID As String) As Boolean
-        Return _base.RemoveResponse(deviceID)
+        Dim removed As Boolean = _base.RemoveResponse(deviceID)
+        _responses.Remove(deviceID)
+        Return removed
     End Function
 
     Public ReadOnly Property ResponseCount As Integer Implements ITTQuestion.ResponseCount
