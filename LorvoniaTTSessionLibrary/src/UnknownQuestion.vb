@@ -62,12 +62,21 @@ Public Class UnknownQuestion
     ''' reader, otherwise the loop never ends.
     ''' </summary>
     Public Overrides Sub Load(srData As XmlReader)
+        If srData.IsEmptyElement Then
+            srData.Read()
+            Return
+        End If
+        Dim iDepth As Integer = srData.Depth
         srData.Read()
 
-        While srData.NodeType <> XmlNodeType.EndElement AndAlso
-                srData.Name <> _nodeName
+        While srData.NodeType <> XmlNodeType.EndElement OrElse
+                srData.Depth <> iDepth
 
-            MyBase.LoadChild(srData)
+            If srData.NodeType = XmlNodeType.EndElement Then
+                srData.Read()
+            Else
+                MyBase.LoadChild(srData)
+            End If
             XMLMethods.EatWhiteSpace(srData)
         End While
         ' Consumes the closing element so the caller continues after this question.
