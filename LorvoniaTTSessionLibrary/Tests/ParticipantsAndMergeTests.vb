@@ -115,6 +115,14 @@ Public Class ParticipantsAndMergeTests
         Assert.AreEqual(1, byBoth.MergedSession.QuestionCount)
         Assert.AreEqual(2, byBoth.MergedSession.Question(0).ResponseCount)
         Assert.AreEqual(2, byBoth.MergedSession.ParticipantList.Count, "one participant a roster ID")
+
+        Dim moved = Roster()
+        moved.FindParticipantByID("u1").AssignDeviceID("21")
+        Dim later = Quiz("21", "1")
+        later.ApplyParticipantList(moved)
+        Dim keptDevice As New SessionMergeByQuestionAndParticipant(New List(Of TTSession) From {second, later})
+        Assert.IsTrue(keptDevice.MergeSessions(folder))
+        Assert.AreEqual("1", keptDevice.MergedSession.ParticipantList.FindParticipantByID("u1").Responses.Single().Response, "answered only from its new device")
     End Sub
 
     <TestMethod>
@@ -179,6 +187,9 @@ Public Class ParticipantsAndMergeTests
         Assert.AreEqual("Cost", ranked(0).Name)
         Assert.AreEqual(5.0 / 3.0, ranked(0).X, 0.000001, "answers worth 1 and 2 points: (1 + 2 * 2) / 3")
         Assert.AreSame(data, session.FetchRankingData(data.ID))
+
+        Dim unranked As New TTRankingData(session, New List(Of TTRankingItem), New List(Of TTRankingQuestionInfo), {"x", "y", "z"})
+        Assert.AreEqual(0, New TTRankingData(session).LoadText(unranked.SaveText()).GetResults().Count, "nothing ranked yet")
     End Sub
 
 End Class

@@ -19,6 +19,7 @@ Public Class ScoringAndResultsTests
     Public Sub Responses_AreScored_AndCountedPerAnswer()
         Dim session As New TTSession(TTSessionType.DraleZa)
         Dim question = ColourQuestion(session)
+        Assert.AreEqual(0.0, question.GetResults().Mean, "no answers yet")
         question.AddResponse("007", "2", Now)
         question.AddResponse("8", "1", Now)
         question.AddResponse("9", "2", Now)

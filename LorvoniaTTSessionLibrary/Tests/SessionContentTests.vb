@@ -61,8 +61,12 @@ Public Class SessionContentTests
         numeric.NumericValueType = NumericResponseValueType.RangeOnly
         numeric.MinimumValue = 1.5
         numeric.MaximumValue = 2.5
-        session.AddQuestion(TTQuestionType.M2M)
-        session.AddQuestion(TTQuestionType.Essay)
+        Dim m2m As M2MQuestion = session.AddQuestion(TTQuestionType.M2M)
+        m2m.AddTag("Turn", 3)
+        Dim essay As TTQuestion = session.AddQuestion(TTQuestionType.Essay)
+        essay.TextRationale = "Because"
+        essay.HTMLRationale = "<p>Because</p>"
+        essay.AddRationaleFile("images\a.png")
 
         Dim loaded = Reload(session)
         Assert.AreEqual(6, loaded.QuestionCount)
@@ -72,7 +76,12 @@ Public Class SessionContentTests
         Assert.AreEqual(TTQuestionType.PriorityRanking, loaded.Question(2).TPQuestionType)
         Assert.AreEqual(2.5, CType(loaded.Question(3), NumericResponseQuestion).MaximumValue)
         Assert.AreEqual(TTQuestionType.M2M, loaded.Question(4).BaseQuestionType)
+        Assert.AreEqual(3, CType(loaded.Question(4), M2MQuestion).FindTag("Turn").Period)
         Assert.AreEqual(TTQuestionType.Essay, loaded.Question(5).TPQuestionType)
+        Assert.AreEqual("Because", loaded.Question(5).TextRationale)
+        Assert.AreEqual("<p>Because</p>", loaded.Question(5).HTMLRationale)
+        Assert.AreEqual("images/a.png", loaded.Question(5).FilesRational.Single())
+        Assert.AreEqual(0, loaded.Question(5).Files.Count())
     End Sub
 
     <TestMethod>
