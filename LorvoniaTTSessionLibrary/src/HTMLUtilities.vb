@@ -397,81 +397,81 @@ Friend Module HTMLUtilities
 								picture = Nothing
 								Try
 
-								' The stream stays open while the Image is in use, since GDI+ may
-								' read from it for the image's lifetime.
-								picture = Image.FromStream(fileStream, False, False)
+									' The stream stays open while the Image is in use, since GDI+ may
+									' read from it for the image's lifetime.
+									picture = Image.FromStream(fileStream, False, False)
 
-								width = GetNumericValue(width)
-								height = GetNumericValue(height)
+									width = GetNumericValue(width)
+									height = GetNumericValue(height)
 
-								' Set the width
-								If String.IsNullOrEmpty(width) Then
-									' Width empty, set it to the actual width of the image
-									If String.IsNullOrEmpty(height) Then
-										width = picture.Width
-									ElseIf height.EndsWith("%") Then
+									' Set the width
+									If String.IsNullOrEmpty(width) Then
+										' Width empty, set it to the actual width of the image
+										If String.IsNullOrEmpty(height) Then
+											width = picture.Width
+										ElseIf height.EndsWith("%") Then
+											' Width comes from the container
+											tag.SetStyle("height", height)
+											width = picture.Width
+										Else
+											' Scales the image based off the height
+											width = picture.Width * (CDbl(height) / picture.Height)
+										End If
+									ElseIf width.EndsWith("%") Then
 										' Width comes from the container
-										tag.SetStyle("height", height)
+										tag.SetStyle("width", width)
 										width = picture.Width
-									Else
-										' Scales the image based off the height
-										width = picture.Width * (CDbl(height) / picture.Height)
 									End If
-								ElseIf width.EndsWith("%") Then
-									' Width comes from the container
-									tag.SetStyle("width", width)
-									width = picture.Width
-								End If
 
-								' Set the height
-								If String.IsNullOrEmpty(height) Then
-									' Height is empty, base the empty size off the width
-									height = picture.Height * (CDbl(width) / picture.Width)
-								ElseIf height.EndsWith("%") Then
-									' Height comes from the container
-									tag.SetStyle("height", height)
-									height = picture.Height
-								End If
-
-								' The limit is on pixel area: 1600x1200 (1,920,000) passes, while
-								' 2000x1250 (2,500,000) does not.
-								If CDbl(width) * CDbl(height) < 2500000 Then
-									' I'm too impatient to fix TinyMCE from providing really big width/height properties
-									' so I am just resizing to ensure the bitmap gets into the base64 string, technically
-									' makes the string smaller in memory and actual size.
-									picture = ResizeImage(picture, CInt(width), CInt(height))
-									Dim memoryStream As New MemoryStream
-									' A case-sensitive match: ".JPG" or ".jpeg" files are
-									' re-encoded as PNG.
-									If fileName.EndsWith(".jpg") Then
-										picture.Save(memoryStream, Imaging.ImageFormat.Jpeg)
-										memoryStream.Flush()
-										' GetBuffer returns the whole underlying buffer, which may
-										' be longer than the data, so Length bounds the encoded
-										' bytes.
-										fileName = """data:image/jpg;base64," & Convert.ToBase64String(memoryStream.GetBuffer(), 0, CInt(memoryStream.Length)) & """"
-									Else
-										picture.Save(memoryStream, Imaging.ImageFormat.Png)
-										memoryStream.Flush()
-										fileName = """data:image/png;base64," & Convert.ToBase64String(memoryStream.GetBuffer(), 0, CInt(memoryStream.Length)) & """"
+									' Set the height
+									If String.IsNullOrEmpty(height) Then
+										' Height is empty, base the empty size off the width
+										height = picture.Height * (CDbl(width) / picture.Width)
+									ElseIf height.EndsWith("%") Then
+										' Height comes from the container
+										tag.SetStyle("height", height)
+										height = picture.Height
 									End If
-									memoryStream.Close()
-									memoryStream.Dispose()
-									tag.SetAttribute("src", fileName)
 
-									picture.Dispose()
-									fileStream.Close()
-									fileStream.Dispose()
-								Else
-									fileName = """errorimage.png"""
-									tag.SetAttribute("src", fileName)
-									picture.Dispose()
-									fileStream.Close()
-									fileStream.Dispose()
-									' The exception is deferred until the whole document is built,
-									' so the caller still gets the cleaned HTML.
-									check = True
-								End If
+									' The limit is on pixel area: 1600x1200 (1,920,000) passes, while
+									' 2000x1250 (2,500,000) does not.
+									If CDbl(width) * CDbl(height) < 2500000 Then
+										' I'm too impatient to fix TinyMCE from providing really big width/height properties
+										' so I am just resizing to ensure the bitmap gets into the base64 string, technically
+										' makes the string smaller in memory and actual size.
+										picture = ResizeImage(picture, CInt(width), CInt(height))
+										Dim memoryStream As New MemoryStream
+										' A case-sensitive match: ".JPG" or ".jpeg" files are
+										' re-encoded as PNG.
+										If fileName.EndsWith(".jpg") Then
+											picture.Save(memoryStream, Imaging.ImageFormat.Jpeg)
+											memoryStream.Flush()
+											' GetBuffer returns the whole underlying buffer, which may
+											' be longer than the data, so Length bounds the encoded
+											' bytes.
+											fileName = """data:image/jpg;base64," & Convert.ToBase64String(memoryStream.GetBuffer(), 0, CInt(memoryStream.Length)) & """"
+										Else
+											picture.Save(memoryStream, Imaging.ImageFormat.Png)
+											memoryStream.Flush()
+											fileName = """data:image/png;base64," & Convert.ToBase64String(memoryStream.GetBuffer(), 0, CInt(memoryStream.Length)) & """"
+										End If
+										memoryStream.Close()
+										memoryStream.Dispose()
+										tag.SetAttribute("src", fileName)
+
+										picture.Dispose()
+										fileStream.Close()
+										fileStream.Dispose()
+									Else
+										fileName = """errorimage.png"""
+										tag.SetAttribute("src", fileName)
+										picture.Dispose()
+										fileStream.Close()
+										fileStream.Dispose()
+										' The exception is deferred until the whole document is built,
+										' so the caller still gets the cleaned HTML.
+										check = True
+									End If
 								Finally
 									If picture IsNot Nothing Then
 										picture.Dispose()
