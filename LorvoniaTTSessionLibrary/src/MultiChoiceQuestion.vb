@@ -791,9 +791,9 @@ Public Class MultiChoiceQuestion
         Dim totalResponders As Integer = 0
         Dim Mean As Double = 0
         Dim ResultsSum As Long = 0
-        Dim stop500 As Boolean = False
-        Dim stop501 As Boolean = False
-        Dim iInvalidIndex As Integer = 0
+        Dim medianFound As Boolean = False
+        Dim haveMedianFirst As Boolean = False
+        Dim iKeyNumber As Integer = 0
         ' Eleven slots (0 to 10) let both numbering schemes fit: zero-based styles use 0 to 9
         ' and the others 1 to 10.
         Dim Results(10) As Integer
@@ -804,11 +804,11 @@ Public Class MultiChoiceQuestion
         For Each oResponse As TTResponse In GetRestrictedResponseSet(oList)
             totalResponders += oResponse.VotingWeight
             For i = 0 To oResponse.Response.Length - 1
-                iInvalidIndex = Val(oResponse.Response(i))
+                iKeyNumber = Val(oResponse.Response(i))
 
-                If iInvalidIndex = 0 AndAlso BulletStyle <> TTBulletStyle.NUMERIC_ZERO Then iInvalidIndex = 10
-                Results(iInvalidIndex) += oResponse.VotingWeight
-                Mean += iInvalidIndex * oResponse.VotingWeight
+                If iKeyNumber = 0 AndAlso BulletStyle <> TTBulletStyle.NUMERIC_ZERO Then iKeyNumber = 10
+                Results(iKeyNumber) += oResponse.VotingWeight
+                Mean += iKeyNumber * oResponse.VotingWeight
                 totalResponses += oResponse.VotingWeight
             Next
 
@@ -836,34 +836,34 @@ Public Class MultiChoiceQuestion
             End If
             item.ValueType = _answers(i).ValueType
             If BulletStyle = TTBulletStyle.NUMERIC_ZERO Then
-                iInvalidIndex = i
+                iKeyNumber = i
                 item.Count = Results(i)
             Else
                 If i = 9 Then
-                    iInvalidIndex = 10
+                    iKeyNumber = 10
                     item.Count = Results(10)
                 Else
-                    iInvalidIndex = i + 1
+                    iKeyNumber = i + 1
                     item.Count = Results(i + 1)
                 End If
             End If
             If item.Count > 0 Then _highestResponse = i
-            Mean += ((iInvalidIndex - score.Mean) ^ 2) * item.Count
+            Mean += ((iKeyNumber - score.Mean) ^ 2) * item.Count
             ResultsSum += item.Count
             ' Median walk over cumulative counts. When the running total lands exactly on
             ' half, that value is held and averaged with the next value that passes half.
             ' Counts 2, 0, 2 for keys 1, 2, 3 (total 4) give (1 + 3) / 2 = 2.
-            If Not stop500 Then
-                If (ResultsSum * 2) = totalResponses AndAlso stop501 = False Then
-                    score.Median = iInvalidIndex
-                    stop501 = True
+            If Not medianFound Then
+                If (ResultsSum * 2) = totalResponses AndAlso haveMedianFirst = False Then
+                    score.Median = iKeyNumber
+                    haveMedianFirst = True
                 ElseIf (ResultsSum * 2) > totalResponses Then
-                    If stop501 Then
-                        score.Median = (score.Median + iInvalidIndex) / 2
+                    If haveMedianFirst Then
+                        score.Median = (score.Median + iKeyNumber) / 2
                     Else
-                        score.Median = iInvalidIndex
+                        score.Median = iKeyNumber
                     End If
-                    stop500 = True
+                    medianFound = True
                 End If
             End If
             ' Keys combine the answer text with its keypad character, so two answers with the
