@@ -356,7 +356,7 @@ Public Class NumericResponseQuestion
         Dim Count As Double = 0, TR As New TTResults
         TR.Title = Me.Text
         Dim Sum As Double = 0
-        Dim ResultIndex As Double = 0
+        Dim RunningCount As Double = 0
         Dim MedianFound As Boolean = False
         Dim HaveMedianFirst As Boolean = False
         For Each R In GetRestrictedResponseSet(oList)
@@ -382,15 +382,15 @@ Public Class NumericResponseQuestion
         For Each Result In Results.Values
             ' Population variance: the sum is divided by Count, not Count - 1.
             Sum += ((CDbl(Result.Key) - TR.Mean) ^ 2 * Result.Count)
-            ResultIndex = ResultIndex + Result.Count
+            RunningCount = RunningCount + Result.Count
             ' Weighted median from the cumulative count. For 1,2,3,4 (Count 4), index 2 hits half
             ' exactly, then 3 passes it, giving (2+3)/2 = 2.5. For 1,2,3, value 2 is the first to
             ' pass half.
             If MedianFound = False Then
-                If ResultIndex * 2 = Count Then
+                If RunningCount * 2 = Count Then
                     TR.Median = CDbl(Result.Key)
                     HaveMedianFirst = True
-                ElseIf ResultIndex * 2 > Count Then
+                ElseIf RunningCount * 2 > Count Then
                     If HaveMedianFirst Then
                         TR.Median = (TR.Median + CDbl(Result.Key)) / 2.0
                     Else
