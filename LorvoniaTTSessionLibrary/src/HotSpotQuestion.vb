@@ -449,12 +449,12 @@ Public Class HotSpotQuestion
 
             Dim fMemStream As New MemoryStream
             image = CompressImage(image)
-            Dim jgpEncoder As Imaging.ImageCodecInfo = Imaging.ImageCodecInfo.GetImageEncoders.FirstOrDefault(Function(x) x.FormatID = Imaging.ImageFormat.Jpeg.Guid)
+            Dim jpegEncoder As Imaging.ImageCodecInfo = Imaging.ImageCodecInfo.GetImageEncoders.FirstOrDefault(Function(x) x.FormatID = Imaging.ImageFormat.Jpeg.Guid)
             Dim myEncoderParameters As New Imaging.EncoderParameters(1)
             ' Images are always re-encoded as JPEG at quality 80.
             myEncoderParameters.Param(0) = New Imaging.EncoderParameter(Imaging.Encoder.Quality, 80L)
 
-            image.Save(fMemStream, jgpEncoder, myEncoderParameters)
+            image.Save(fMemStream, jpegEncoder, myEncoderParameters)
             ' Every save gets a fresh GUID name, so the stored path always ends in .jpg
             ' whatever the source format was. The path is relative to WorkingDirectory.
             _image = IO.Path.Combine("HotSpotImages", System.Guid.NewGuid.ToString & ".jpg")

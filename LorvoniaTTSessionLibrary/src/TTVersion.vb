@@ -348,7 +348,7 @@ Public Class TTVersion
     ''' </summary>
     Private Sub LoadQuestion(ByVal srData As XmlReader)
 
-        Dim QuidEncoding As String = String.Empty
+        Dim GuidEncoding As String = String.Empty
         Dim oQuestion As TTQuestion = Nothing
         Dim oVersionedQuestion As TTVersionedQuestion = Nothing
         Dim oMultiChoiceVersionedQuestion As TTVersionedMultiChoiceQuestion = Nothing
@@ -359,11 +359,11 @@ Public Class TTVersion
         Do Until ((srData.NodeType = XmlNodeType.EndElement) AndAlso (srData.Name = "question"))
             Select Case srData.Name
                 Case "guid"
-                    QuidEncoding = ReadXMLString(srData)
+                    GuidEncoding = ReadXMLString(srData)
 
                     ' The guid is looked up among questions already in the session, so the
                     ' session's questions must be loaded before its versions.
-                    oQuestion = _Session.FindQuestionByID(New Guid(QuidEncoding))
+                    oQuestion = _Session.FindQuestionByID(New Guid(GuidEncoding))
 
                     If oQuestion Is Nothing Then
                         Exit Select
