@@ -280,9 +280,7 @@ Public Class TTRankingData
         xWriter.WriteEndDocument()
         xWriter.Flush()
 
-        Dim prevVal = System.Text.Encoding.UTF8.GetString(ms.ToArray)
-
-        Return prevVal
+        Return System.Text.Encoding.UTF8.GetString(ms.ToArray)
 
     End Function
 
@@ -394,9 +392,7 @@ Public Class TTRankingItem
         xWriter.WriteEndDocument()
         xWriter.Flush()
 
-        Dim prevVal = System.Text.Encoding.UTF8.GetString(ms.ToArray)
-
-        Return prevVal
+        Return System.Text.Encoding.UTF8.GetString(ms.ToArray)
 
     End Function
 
