@@ -88,27 +88,27 @@ namespace ResponseWare
 
         private string MakeCookie(List<Cookie> cookies)
         {
-            string str = null;
+            string cookieHeader = null;
             foreach (Cookie cookie in cookies)
             {
-                if (! String.IsNullOrEmpty(str))
+                if (! String.IsNullOrEmpty(cookieHeader))
                 {
-                    str += "; ";
+                    cookieHeader += "; ";
                 }
 
-                str += cookie.Name + "=" + cookie.Value;
+                cookieHeader += cookie.Name + "=" + cookie.Value;
             }
 
-            return str;
+            return cookieHeader;
         }
 
         public bool OpenConnection(Uri url, List<Cookie> cookies)
         {
             if(ResponseWareServer.GetInstance()._oldUrl != null)
             {
-                string str = url.PathAndQuery;
-                str = str.Substring(str.LastIndexOf("/") + 1);
-                url = new Uri(ResponseWareServer.GetInstance()._oldUrl + MethodUris.OldAtmospherePresenterService + str);
+                string lastSegment = url.PathAndQuery;
+                lastSegment = lastSegment.Substring(lastSegment.LastIndexOf("/") + 1);
+                url = new Uri(ResponseWareServer.GetInstance()._oldUrl + MethodUris.OldAtmospherePresenterService + lastSegment);
             }
 
             string path = url.ToString();
