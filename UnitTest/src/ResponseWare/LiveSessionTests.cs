@@ -131,6 +131,7 @@ namespace UnitTest.ResponseWare
 			server.DropConnection(id);
 			Assert.AreEqual("lost", Next());
 			Assert.IsFalse(rw.IsConnected);
+			Assert.IsTrue(SpinWait.SpinUntil(() => rw.SessionId == null, 10000), "the lost session let go once the user declined");
 
 			Assert.IsTrue(rw.ReconnectSession(id).Success);
 			Assert.AreEqual(2, rw.ParticipantCount, "the devices still joined");
