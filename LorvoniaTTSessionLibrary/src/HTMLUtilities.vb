@@ -458,16 +458,9 @@ Friend Module HTMLUtilities
 										memoryStream.Close()
 										memoryStream.Dispose()
 										tag.SetAttribute("src", fileName)
-
-										picture.Dispose()
-										fileStream.Close()
-										fileStream.Dispose()
 									Else
 										fileName = """errorimage.png"""
 										tag.SetAttribute("src", fileName)
-										picture.Dispose()
-										fileStream.Close()
-										fileStream.Dispose()
 										' The exception is deferred until the whole document is built,
 										' so the caller still gets the cleaned HTML.
 										check = True
