@@ -1720,7 +1720,7 @@ Public MustInherit Class TTQuestion
     ''' <summary>
     ''' Handles an empty &lt;files/&gt; element, which has no closing tag to wait for.
     ''' </summary>
-    Protected Sub LoadFiles(ByVal srData As XmlReader)
+    Protected Sub LoadFiles(ByVal srData As XmlReader, Optional ByVal rationale As Boolean = False)
         Dim path As String = String.Empty
         If srData.IsEmptyElement Then
             srData.Read()
@@ -1731,9 +1731,9 @@ Public MustInherit Class TTQuestion
                 Select Case srData.Name
                     Case "file"
                         If srData.NodeType = XmlNodeType.EndElement Then
-                            ' AddFile skips paths already in the list, so repeated file
-                            ' elements are kept only once.
-                            AddFile(path)
+                            ' AddFile and AddRationaleFile skip paths already in the list, so
+                            ' repeated file elements are kept only once.
+                            If rationale Then AddRationaleFile(path) Else AddFile(path)
                         End If
                         srData.Read()
                     Case "path"
@@ -1983,14 +1983,7 @@ Public MustInherit Class TTQuestion
                 Case "rationalehtml"
                     HTMLRationale = XMLMethods.XMLUnEscape(XMLMethods.ReadXMLString(srData))
                 Case "files"
-                    Dim mainFiles As New List(Of String)(_files)
-                    _files.Clear()
-                    LoadFiles(srData)
-                    For Each f As String In _files
-                        AddRationaleFile(f)
-                    Next
-                    _files.Clear()
-                    _files.AddRange(mainFiles)
+                    LoadFiles(srData, True)
                 Case Else
                     srData.Read()
             End Select
