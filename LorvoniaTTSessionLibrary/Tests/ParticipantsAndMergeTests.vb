@@ -46,6 +46,7 @@ Public Class ParticipantsAndMergeTests
         Dim file As New MemoryStream()
         Using writer As XmlWriter = XmlWriter.Create(file)
             Dim list = Roster()
+            list.Header("deviceid").IsReadOnly = True
             list.Save(writer)
         End Using
         file.Position = 0
@@ -57,6 +58,17 @@ Public Class ParticipantsAndMergeTests
         Assert.AreEqual("Ada", loaded.FindParticipantByID("u1").FirstName)
         Assert.AreEqual("12", loaded.FindParticipantByID("u2").AssignedDeviceID)
         Assert.IsNull(loaded.FindParticipantByEmail("nobody@example.org"))
+        Assert.IsTrue(loaded.Header("deviceid").IsReadOnly)
+
+        ' A list of no session
+        Assert.IsFalse(loaded.HasDemographics)
+        Assert.IsTrue(loaded.CanAddParticipant("12"))
+        Dim ada As TTParticipant = loaded.FindParticipantByID("u1")
+        ada.Header("initialpoints") = ""
+        Assert.AreEqual(0.0, ada.InitialPoints)
+        ada.Header("userid") = "ada"
+        loaded.Clear()
+        Assert.IsNull(loaded.FindParticipantByUserID("ada"), "a cleared list finds no one")
     End Sub
 
     <TestMethod>
@@ -73,6 +85,9 @@ Public Class ParticipantsAndMergeTests
         Dim fresh = Quiz("11", "1")
         Assert.IsTrue(fresh.MakeAutoList())
         Assert.AreEqual(1, fresh.ParticipantList.Count)
+        Assert.IsNotNull(fresh.ParticipantList.CheckAddParticipant("31"))
+        fresh.ParticipantList.Clear()
+        Assert.IsNotNull(fresh.ParticipantList.CheckAddParticipant("31"), "a cleared list takes the device again")
     End Sub
 
     <TestMethod>

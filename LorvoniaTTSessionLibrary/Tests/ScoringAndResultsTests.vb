@@ -35,6 +35,11 @@ Public Class ScoringAndResultsTests
         Assert.AreEqual(1, question.TotalCorrect())
         Assert.AreEqual(10.0, session.Participants.First(Function(p) p.AssignedDeviceID = "9").TotalPoints)
         Assert.AreEqual(-2.0, session.Participants.First(Function(p) p.AssignedDeviceID = "8").TotalPoints)
+
+        ' A device ID in lower case is one responder on every question
+        question.AddResponse("ab", "2", Now)
+        ColourQuestion(session).AddResponse("ab", "1", Now)
+        Assert.AreEqual(4, session.Responders.Count())
     End Sub
 
     <TestMethod>

@@ -15,7 +15,7 @@ Public Class SessionContentTests
         Return loaded
     End Function
 
-    <TestMethod>
+    <TestMethod, Timeout(60000)>
     Public Sub QuestionList_SavesAndLoads_AndTheXmlStringHoldsTheSession()
         Dim session As New TTSession(TTSessionType.DraleZa)
         Dim question As MultiChoiceQuestion = session.AddQuestion(TTQuestionType.SingleResponse)
@@ -32,6 +32,9 @@ Public Class SessionContentTests
         Assert.AreEqual(2, other.QuestionCount)
         Assert.AreEqual("Paris", CType(other.Question(0), MultiChoiceQuestion).Answers(0).Text)
         Assert.AreEqual(TTQuestionType.Essay, other.Question(1).TPQuestionType)
+        Dim sessionFile As MemoryStream = session.Save()
+        sessionFile.Position = 0
+        Assert.IsFalse(New TTSession(TTSessionType.DraleZa).LoadQuestionList(sessionFile), "a session file has no question list at its top")
 
         StringAssert.Contains(CStr(session.GetXMLString()), "Capital of France?")
 
@@ -140,6 +143,9 @@ Public Class SessionContentTests
         Assert.AreEqual(second.Key, loadedVersion(0).Key)
         Assert.IsTrue(loaded.RemoveVersion(loadedVersion))
         Assert.AreEqual(0, loaded.Versions.Count())
+        Dim lower As TTVersion = loaded.AddVersion("d")
+        Assert.AreSame(lower, loaded.AddVersion("d"))
+        Assert.IsTrue(loaded.RenameVersion(lower, "e"))
     End Sub
 
     <TestMethod>

@@ -247,8 +247,8 @@ Public Class TTParticipant
                 If Not Parent._session Is Nothing Then
                     ' The session's responder table is keyed by device ID, and an existing entry
                     ' is left as is.
-                    If Not Parent._session._responders.ContainsKey(Me.Responder.DeviceID) Then
-                        Parent._session._responders.Add(Me.Responder.DeviceID, Me.Responder)
+                    If Not Parent._session._responders.ContainsKey(UCase(Me.Responder.DeviceID)) Then
+                        Parent._session._responders.Add(UCase(Me.Responder.DeviceID), Me.Responder)
                     End If
                 End If
             End If
@@ -285,8 +285,8 @@ Public Class TTParticipant
                 If Not Parent._session Is Nothing Then
                     ' The old responder's entry is removed from the session table before the new
                     ' one is added.
-                    If Parent._session._responders.ContainsKey(_responder.DeviceID) Then
-                        Parent._session._responders.Remove(Me.Responder.DeviceID)
+                    If Parent._session._responders.ContainsKey(UCase(_responder.DeviceID)) Then
+                        Parent._session._responders.Remove(UCase(Me.Responder.DeviceID))
                     End If
                 End If
             End If
@@ -296,8 +296,8 @@ Public Class TTParticipant
         If Not newResponder Is Nothing Then
             If Not Parent Is Nothing Then
                 If Not Parent._session Is Nothing Then
-                    If Not Parent._session._responders.ContainsKey(_responder.DeviceID) Then
-                        Parent._session._responders.Add(Me.Responder.DeviceID, Me.Responder)
+                    If Not Parent._session._responders.ContainsKey(UCase(_responder.DeviceID)) Then
+                        Parent._session._responders.Add(UCase(Me.Responder.DeviceID), Me.Responder)
                     End If
                 End If
             End If
@@ -1307,7 +1307,8 @@ Public Class TTParticipant
                     ' A non-numeric value resets the weight to 1.
                     If IsNumeric(value) Then VotingWeight = CInt(CLng(value)) Else VotingWeight = 1
                 Case "initialpoints"
-                    InitialPoints = value
+                    ' A non-numeric value resets the points to 0.
+                    If IsNumeric(value) Then InitialPoints = CDbl(value) Else InitialPoints = 0.0
 
                 Case "licenseexpiration"
                     Try

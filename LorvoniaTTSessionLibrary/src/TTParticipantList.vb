@@ -257,6 +257,7 @@ Public Class TTParticipantList
         ' Elements that are not participantlist are skipped whole with ReadOuterXml. Other node
         ' types are stepped over one at a time.
         While x.Name <> "participantlist"
+            If x.EOF Then Return False
             If x.NodeType = XmlNodeType.Element Then
                 x.ReadOuterXml()
             Else
@@ -266,7 +267,8 @@ Public Class TTParticipantList
         Return Load(x)
     End Function
     Private Sub LoadHeader(srData As XmlReader, headerName As String)
-        Dim oHeader As TTParticipantHeader = AddHeader(headerName)
+        ' A header that is already there, such as the device ID column, takes the attributes too.
+        Dim oHeader As TTParticipantHeader = If(AddHeader(headerName), Header(headerName))
         ' The attributes must be read while the reader is still on the start tag, before the
         ' caller's ReadXMLString consumes the element. Only attributes that are present override
         ' the header's flags.
@@ -867,7 +869,7 @@ Public Class TTParticipantList
         'At this stage we should be ok to assume that a participant doesn't exist
         'for the responder in the participant list.
         If _session IsNot Nothing Then
-            If Not _session._responders.ContainsKey(responder.DeviceID) Then _session._responders.Add(responder.DeviceID, responder)
+            If Not _session._responders.ContainsKey(UCase(responder.DeviceID)) Then _session._responders.Add(UCase(responder.DeviceID), responder)
         End If
 
         'Check to see if this responder matches another device already existing without having to add one.
@@ -954,7 +956,7 @@ Public Class TTParticipantList
         ' the session refuses new devices.
         If _participantDeviceLookup.ContainsKey(deviceID) Then
             Dim part As TTParticipant = _participantDeviceLookup(deviceID)
-            _session.RaiseParticipantInfoChanged(part)
+            _session?.RaiseParticipantInfoChanged(part)
             Return True
         End If
 
@@ -1011,6 +1013,8 @@ Public Class TTParticipantList
         _participantIDLookup.Clear()
         _participantDeviceLookup.Clear()
         _multiParticipantLookup.Clear()
+        _userIdLookup.Clear()
+        _existingDeviceIDCounts.Clear()
         _headers.Clear()
     End Sub
     Public ReadOnly Property HasDemographics() As Boolean
@@ -1018,6 +1022,7 @@ Public Class TTParticipantList
             For i = 0 To _headers.Count - 1
                 If _headers(i).Group Then Return True
             Next
+            If _session Is Nothing Then Return False
             For i = 0 To _session.QuestionCount - 1
                 If _session.Question(i).GroupAssignment Then Return True
             Next

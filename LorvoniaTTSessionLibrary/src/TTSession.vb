@@ -1181,8 +1181,8 @@ Partial Public Class TTSession
 
     ''' <summary>
     ''' Clears questions, events and messages and installs a fresh auto list before reading. The
-    ''' stream must contain a questionlist element. SourceID is then taken from the loaded
-    ''' SessionID, and the session is marked clean.
+    ''' stream must hold a questionlist element at its top, or False is returned. SourceID is then
+    ''' taken from the loaded SessionID, and the session is marked clean.
     ''' </summary>
     Public Function LoadQuestionList(ByVal dataStream As Stream, Optional ByVal counts As QuestionTypeCounts = Nothing, Optional ByVal allowAnonymousQuestions As Boolean = True) As Boolean
         Dim dataReader As XmlReader = XmlReader.Create(dataStream)
@@ -1196,6 +1196,7 @@ Partial Public Class TTSession
         _userFeedBack.Clear()
 
         While Not dataReader.Name = "questionlist"
+            If dataReader.EOF Then Return False
             If dataReader.NodeType = XmlNodeType.Element Then
                 dataReader.ReadOuterXml()
             Else
@@ -3008,11 +3009,11 @@ Partial Public Class TTSession
     ''' </summary>
     Private Function InternalAddResponder(ByVal addId As String, hasUserData As Boolean, Optional ByVal firstname As String = "", Optional ByVal lastname As String = "", Optional ByVal userId As String = "", Optional ByVal email As String = "") As TTResponder
         Dim deviceId As String = PublicMethods.LTrimZeros(addId)
-        If _responders.ContainsKey(deviceId) Then
+        If _responders.ContainsKey(UCase(deviceId)) Then
             If Me.SessionType = TTSessionType.LorvoniaKey AndAlso hasUserData Then
-                _responders(deviceId).AddUserData(firstname, lastname, userId, email)
+                _responders(UCase(deviceId)).AddUserData(firstname, lastname, userId, email)
             End If
-            Return _responders(deviceId)
+            Return _responders(UCase(deviceId))
         End If
         Dim oResponder As TTResponder
         If _unassignedAnonymousResponders.Count > 0 Then
@@ -3050,7 +3051,7 @@ Partial Public Class TTSession
     ''' </summary>
     Public Function RemoveResponder(ByVal removeId As String) As Boolean
         Dim deviceId As String = PublicMethods.LTrimZeros(removeId)
-        If _responders.ContainsKey(deviceId) Then
+        If _responders.ContainsKey(UCase(deviceId)) Then
             Dim participant As TTParticipant = Me.Participant(deviceId)
             If Not participant Is Nothing Then
                 ' this should return everything back to "unused device" state
@@ -3058,7 +3059,7 @@ Partial Public Class TTSession
                 participant._responder = Nothing
                 participant.UnassignDeviceID()
             End If
-            _responders.Remove(deviceId)
+            _responders.Remove(UCase(deviceId))
             Return True
         Else
             Return False
@@ -3106,8 +3107,8 @@ Partial Public Class TTSession
     ''' </summary>
     Public Function AddVersion(ByVal versionID As String) As TTVersion
         Dim oVersion As TTVersion
-        If _versions.ContainsKey(versionID) Then
-            oVersion = _versions(versionID)
+        If _versions.ContainsKey(UCase(versionID)) Then
+            oVersion = _versions(UCase(versionID))
         Else
             _versions.Add(UCase(versionID), New TTVersion(Me))
             oVersion = Version(UCase(versionID))
@@ -3136,10 +3137,10 @@ Partial Public Class TTSession
     ''' Renaming is refused when the version has responses or when the new code is already taken.
     ''' </summary>
     Public Function RenameVersion(ByVal oVersion As TTVersion, ByVal sCode As String) As Boolean
-        If _versions.ContainsKey(oVersion.Code) = True AndAlso _versions.ContainsKey(sCode) = False Then
+        If _versions.ContainsKey(UCase(oVersion.Code)) = True AndAlso _versions.ContainsKey(UCase(sCode)) = False Then
             If oVersion.HasResponses Then Return False
-            _versions.Remove(oVersion.Code)
-            _versions.Add(sCode, oVersion)
+            _versions.Remove(UCase(oVersion.Code))
+            _versions.Add(UCase(sCode), oVersion)
             oVersion.Code = sCode
             RaiseEvent VersionChanged(oVersion)
             Return True
