@@ -423,7 +423,7 @@ namespace RemotePollLib
         private static Tuple<string, DateTime> lastJoin = null;
         internal static void SendMessage(ControlMessage message)
         {
-            output.Enqueue(message);
+            lock (output) output.Enqueue(message);
         }
 
 
@@ -545,7 +545,8 @@ namespace RemotePollLib
         private static void Listen(Object sender, DoWorkEventArgs args)
         {
 
-            while (isRunning)
+            // A worker left over from a restart on another port ends once a new one has taken its place
+            while (isRunning && sender == worker)
             {
                 try
                 {
@@ -604,7 +605,8 @@ namespace RemotePollLib
                 {
                     while (output.Count > 0)
                     {
-                        TCPWrapperMessage toSend = TCPWrapperMessage.CreateControlMessage(output.Dequeue());
+                        TCPWrapperMessage toSend;
+                        lock (output) toSend = TCPWrapperMessage.CreateControlMessage(output.Dequeue());
 
                         // Don't expect any response to a ACK message
                         if (toSend.messageType != ACK)

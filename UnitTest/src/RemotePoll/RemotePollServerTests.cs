@@ -136,6 +136,31 @@ namespace UnitTest.RemotePoll
 			}
 		}
 
+		// A port changed while no bridge is there leaves one worker: a second link waits, unread, while the first is served
+		[TestMethod]
+		public void PortChange_LeavesOneWorker()
+		{
+			RemotePollServer.Port = 20487;
+			RemotePollServer.Start(Path.Combine(AppDirectory, "no-bridge-here"));
+			RemotePollServer.Port = 20488;
+			using (var first = new TcpClient("127.0.0.1", 20488))
+			{
+				WaitFor(() => RemotePollServer.IsConnected, "the server to accept");
+				using (var second = new TcpClient("127.0.0.1", 20488))
+				{
+					byte[] request = RawBridge.Frame(5, 1, "{\"messageType\":\"CONNECTION_REQUEST\",\"commVersion\":1.0}");
+					second.GetStream().Write(request, 0, request.Length);
+					Thread.Sleep(3000);
+					foreach (TcpClient link in new[] { first, second })
+					{
+						var received = new StringBuilder();
+						while (link.Available > 0) received.Append((char)link.GetStream().ReadByte());
+						Assert.IsFalse(received.ToString().Contains("\u0002\u0006"), "the request was read and acknowledged");
+					}
+				}
+			}
+		}
+
 		[TestMethod]
 		public void FrameSplitOverTwoReads_IsJoinedBeforeHandling()
 		{
