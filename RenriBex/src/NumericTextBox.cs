@@ -196,7 +196,9 @@ namespace RenriBex
 
             if (allowedCharacters.Contains(e.KeyChar))
             {
-                e.Handled = !IsValid(FutureText(e.KeyChar.ToString()));
+                // A negative number begins with its sign alone
+                string future = FutureText(e.KeyChar.ToString());
+                e.Handled = !IsValid(future) && !(MinValue < 0 && future == CultureInfo.CurrentCulture.NumberFormat.NegativeSign);
             }
             else
             {

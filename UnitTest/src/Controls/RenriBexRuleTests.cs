@@ -50,6 +50,12 @@ namespace UnitTest.Controls
 			Assert.IsTrue(box.Type('5'));
 			Assert.IsFalse(box.Type('5'), "one decimal at most");
 			Assert.AreEqual("123.5", box.Text);
+
+			box.MinValue = -50;
+			box.Text = "";
+			Assert.IsTrue(box.Type('-'), "a negative number begins with its sign");
+			Assert.IsTrue(box.Type('7'));
+			Assert.AreEqual(-7.0, box.Value);
 		}
 
 		[TestMethod]
