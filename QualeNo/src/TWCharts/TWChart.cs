@@ -191,8 +191,8 @@ namespace QualeNo.TWCharts
             }
             if (slide is Slides.MultipleChoiceResultSlide)
             {
-                ValvoTia.TWLabelFormat.TEXT.SaveValue();
-                (source.ChartValue == ValvoTia.ChartValueFormat.COUNT ? ValvoTia.TWDataValueFormat.ABS_COUNT : ValvoTia.TWDataValueFormat.PER_0_DEC).SaveValue();
+                tagList[LabelFormatTag] = ValvoTia.TWLabelFormat.TEXT.SaveValue();
+                tagList[NumberFormatTag] = (source.ChartValue == ValvoTia.ChartValueFormat.COUNT ? ValvoTia.TWDataValueFormat.ABS_COUNT : ValvoTia.TWDataValueFormat.PER_0_DEC).SaveValue();
             }
             if (chartShape == null)
             {
