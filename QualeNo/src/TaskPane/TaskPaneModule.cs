@@ -148,7 +148,8 @@ namespace QualeNo.TaskPane
                         {
                             logger.Error(ex, "Error in CleanTaskPanes");
                         }
-                        customTaskPanes[hwnd].Delete();
+                        // A pane whose object is gone throws again here; its entry is dropped all the same
+                        try { customTaskPanes[hwnd].Delete(); } catch { }
                         customTaskPanes.Remove(hwnd);
                     }
                 }
