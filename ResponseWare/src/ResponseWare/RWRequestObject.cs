@@ -154,7 +154,8 @@ namespace ResponseWare
                         if (!string.IsNullOrEmpty(body))
                         {
                             logger.Trace("BODY : " + body);
-                            httpWebRequest.Headers.Add("Content-Encoding", "gzip");
+                            // A multipart form is written as it is, so only the plain body is said to be zipped
+                            if (!message.IsMultiPartFileRequest) httpWebRequest.Headers.Add("Content-Encoding", "gzip");
                         }
 
                         if (message.IsMultiPartFileRequest)
