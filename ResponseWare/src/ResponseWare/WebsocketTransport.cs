@@ -220,6 +220,9 @@ namespace ResponseWare
       if (this.socket == null || this.socket.State != WebSocketState.Open)
         return;
       this.socket.Abort();
+      // A running worker sees the aborted socket, releases it and reports the disruption itself
+      if (this.worker != null && this.worker.IsBusy)
+        return;
       this.socket.Dispose();
       this.socket = null;
       ConnectionDisruptionEventHandler disruption = this.ConnectionDisruption;
@@ -235,6 +238,9 @@ namespace ResponseWare
       if (this.socket == null || this.socket.State != WebSocketState.Open)
         return;
       this.socket.Abort();
+      // A running worker sees the aborted socket, releases it and reports the disruption itself
+      if (this.worker != null && this.worker.IsBusy)
+        return;
       this.socket.Dispose();
       this.socket = null;
       ConnectionDisruptionEventHandler disruption = this.ConnectionDisruption;
