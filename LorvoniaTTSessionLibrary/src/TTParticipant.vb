@@ -245,8 +245,8 @@ Public Class TTParticipant
         If Not newResponder Is Nothing Then
             If Not Parent Is Nothing Then
                 If Not Parent._session Is Nothing Then
-                    ' The session's responder table is keyed by device ID, and an existing entry
-                    ' is left as is.
+                    ' The session's responder table is keyed by upper-cased device ID, and an
+                    ' existing entry is left as is.
                     If Not Parent._session._responders.ContainsKey(UCase(Me.Responder.DeviceID)) Then
                         Parent._session._responders.Add(UCase(Me.Responder.DeviceID), Me.Responder)
                     End If
